@@ -71,8 +71,8 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
     Private m_SrcRaiseUpdate As CParameter
 
     ''' <summary>
-    ''' Set when Next is pressed on the table page; afterwards the start page disables Cancel, Back
-    ''' and Next. It is cleared again when the device write ends with an error.
+    ''' Set when Finish on the table page passes its checks; afterwards the start page disables
+    ''' Cancel, Back and Next. It is cleared again when the device write ends with an error.
     ''' </summary>
     Private m_DoNotExecuteSetupAnyMore As Boolean                       ' Flag zur Spezialbehandlung beim Reopen
 
@@ -896,7 +896,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
         Try
             Dim l_path As String
             l_path = AppEnvironment.AppPath + "\Resources\PrivateImages\"
-            PictureBox1.Image = Image.FromFile((l_path + a_FileName).Replace("\", "\\"))
+            PictureBox1.Image = Image.FromFile((l_path + a_FileName).Replace("\"c, Path.DirectorySeparatorChar))
             PictureBox1.Visible = True
         Catch ex As Exception
             PictureBox1.Visible = False
@@ -1517,7 +1517,6 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                                 State = a_NewState
                             End If
                         Case "Next"
-                            m_DoNotExecuteSetupAnyMore = True
                             Dim j As Integer, l_valueA As String, l_value As Double
                             ' Nothing is written when the table equals the stored arguments.
                             If IsTableModified() = True Then
@@ -1573,6 +1572,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                                 Next
                                 UpdateDB(False, CLibTypes.eMethodUpdateInfo.TerminateFinish)
                             End If
+                            m_DoNotExecuteSetupAnyMore = True
                     End Select
             End Select
             m_ActualState = a_NewState
@@ -2280,6 +2280,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
 
                 UploadTableToChart()
         End Select
+        m_ActualTable.IncreasingType = m_ActualTable.Y(0) < m_ActualTable.Y(1)
     End Sub
 
     ''' <summary>
@@ -2492,6 +2493,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
             X = X + step_
             m_ActualTable.TableSize = i
         End While
+        m_ActualTable.IncreasingType = m_ActualTable.Y(0) < m_ActualTable.Y(1)
         UploadTableToChart()
     End Sub
 
