@@ -132,7 +132,7 @@ namespace JALDETO.GUI
             }
             foreach (var a in args) m_PendingWrites.Add(a.CommunicationItem);
             m_Comm.openConnection(TValidateType.vtSession);
-            m_Comm.writeAsyncGroup(args.Select(a => a.CommunicationItem).ToArray(), args.Select(a => a.Value).ToArray());
+            foreach (var a in args) m_Comm.writeAsync(a.CommunicationItem, a.Value);
         }
 
         private void OnWriteAsync(ICommunicationItemEventArgs a_args)

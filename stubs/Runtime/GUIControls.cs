@@ -80,12 +80,12 @@ namespace JALDETO.GUI.Controls
 
         public CJaldetoProgressBar()
         {
-            BackColor = CJaldetoStyleGuideColors.COLOR_JALDETO_NAVIGATION;
-            Size = new Size(632, 72);
-            DoubleBuffered = true;
             BackButton = NewButton("Back", "< Back");
             NextButton = NewButton("Next", "Next >");
             CancelButton = NewButton("Cancel", "Cancel");
+            BackColor = CJaldetoStyleGuideColors.COLOR_JALDETO_NAVIGATION;
+            Size = new Size(632, 72);
+            DoubleBuffered = true;
             State = 0;
         }
 
@@ -144,6 +144,7 @@ namespace JALDETO.GUI.Controls
         protected override void OnLayout(LayoutEventArgs e)
         {
             base.OnLayout(e);
+            if (CancelButton == null) return;
             var y = (Height - 24) / 2;
             CancelButton.Location = new Point(Width - 8 - 88, y);
             NextButton.Location = new Point(CancelButton.Left - 16 - 88, y);
