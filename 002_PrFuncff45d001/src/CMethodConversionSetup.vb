@@ -645,6 +645,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                 Next
 
             End If
+            FunctionArguments(idx_OldUnit).IntValue = FunctionArguments(idx_NewUnit).IntValue   ' also when no point was converted
 
         Catch ex As Exception
             AppEnvironment.ShowMessage("Unit coversion error:" & ex.Message, Translator.GetEntry("Ctrl_ConversionTable"), _
