@@ -76,7 +76,7 @@ namespace C1.Win.C1FlexGrid
         public int DefaultSize
         {
             get { return m_DefaultSize; }
-            set { m_DefaultSize = value; m_Grid.View.RowTemplate.Height = value; foreach (DataGridViewRow r in m_Grid.View.Rows) r.Height = value; }
+            set { m_DefaultSize = value; m_Grid.ApplyRowHeight(); }
         }
     }
 
@@ -136,7 +136,7 @@ namespace C1.Win.C1FlexGrid
                 m_StyleInfo = value ?? "";
                 Match f = Regex.Match(m_StyleInfo, @"Normal\{Font:([^;}]*);");
                 if (f.Success)
-                    try { View.Font = (Font)new FontConverter().ConvertFromInvariantString(f.Groups[1].Value); } catch (Exception) { }
+                    try { View.Font = (Font)new FontConverter().ConvertFromInvariantString(f.Groups[1].Value); ApplyRowHeight(); } catch (Exception) { }
             }
         }
 
@@ -251,7 +251,15 @@ namespace C1.Win.C1FlexGrid
             if (View.ColumnCount == 0) SetColumnCount(1);
             FinishEditing();
             View.RowCount = Math.Max(0, n);
-            foreach (DataGridViewRow r in View.Rows) r.Height = Rows.DefaultSize;
+            ApplyRowHeight();
+        }
+
+        /// <summary>Rows.DefaultSize, but high enough for the font (Mono's grid leaves out text that does not fit).</summary>
+        internal void ApplyRowHeight()
+        {
+            int h = Math.Max(Rows.DefaultSize, View.Font.Height + 8);
+            View.RowTemplate.Height = h;
+            foreach (DataGridViewRow r in View.Rows) r.Height = h;
         }
 
         /// <summary>Moves the cursor to the cell; raises AfterRowColChange when it moved.</summary>
@@ -345,27 +353,35 @@ namespace C1.Win.C1FlexGrid
             finally { m_Finishing = false; }
         }
 
+        /// <summary>Up and Down end the edit and move the cursor (Enter and Escape: see GridView).</summary>
         private void Editor_KeyDown(object sender, KeyEventArgs e)
         {
-            if (e.KeyCode == Keys.Escape) FinishEditing(true);
-            else if (e.KeyCode == Keys.Enter || e.KeyCode == Keys.Up || e.KeyCode == Keys.Down)
-            {
-                int row = m_EditRow + (e.KeyCode == Keys.Down ? 1 : e.KeyCode == Keys.Up ? -1 : 0);
-                if (FinishEditing() && row >= Rows.Fixed && row < Rows.Count) Select(row, m_EditCol);
-            }
-            else return;
+            if (e.KeyCode != Keys.Up && e.KeyCode != Keys.Down) return;
+            int row = m_EditRow + (e.KeyCode == Keys.Down ? 1 : -1);
+            if (FinishEditing() && row >= Rows.Fixed && row < Rows.Count) Select(row, m_EditCol);
             e.Handled = e.SuppressKeyPress = true;
         }
 
-        /// <summary>The DataGridView that shows the cells; Enter or F2 opens the editor.</summary>
+        /// <summary>The DataGridView that shows the cells. Enter or F2 opens the editor; while editing, Enter ends the
+        /// edit and Escape drops it (the editor's dialog keys come here).</summary>
         internal sealed class GridView : DataGridView
         {
             private readonly C1FlexGrid m_Grid;
             internal GridView(C1FlexGrid grid) { m_Grid = grid; }
             protected override bool ProcessDialogKey(Keys keyData)
             {
-                if ((keyData == Keys.Enter || keyData == Keys.F2) && m_Grid.StartEditing(m_Grid.Row, m_Grid.Col)) return true;
+                if (m_Grid.m_Editing && (keyData == Keys.Enter || keyData == Keys.Escape))
+                {
+                    m_Grid.FinishEditing(keyData == Keys.Escape);
+                    return true;
+                }
+                if (!m_Grid.m_Editing && (keyData == Keys.Enter || keyData == Keys.F2) && m_Grid.StartEditing(m_Grid.Row, m_Grid.Col)) return true;
                 return base.ProcessDialogKey(keyData);
+            }
+            protected override bool ProcessDataGridViewKey(KeyEventArgs e)
+            {
+                if (!m_Grid.m_Editing && (e.KeyData == Keys.Enter || e.KeyData == Keys.F2) && m_Grid.StartEditing(m_Grid.Row, m_Grid.Col)) return true;
+                return base.ProcessDataGridViewKey(e);
             }
         }
     }
