@@ -140,7 +140,7 @@ namespace C1.Win.C1FlexGrid
             }
         }
 
-        /// <summary>The cursor row (grid numbering: 0 is the caption row), -1 when there is none.</summary>
+        /// <summary>The cursor row (grid numbering: 0 is the caption row), -1 when the grid has no rows.</summary>
         public int Row { get { return m_Row; } }
         public int Col { get { return m_Col; } }
 
@@ -252,6 +252,9 @@ namespace C1.Win.C1FlexGrid
             FinishEditing();
             View.RowCount = Math.Max(0, n);
             ApplyRowHeight();
+            // The cursor starts on the first cell below and right of the fixed ones and stays within the rows.
+            if (m_Row < 0 && n > 0) { m_Row = Rows.Fixed; m_Col = Math.Min(Cols.Fixed, Cols.Count - 1); }
+            if (m_Row >= Rows.Count) m_Row = n > 0 ? Rows.Count - 1 : -1;
         }
 
         /// <summary>Rows.DefaultSize, but high enough for the font (Mono's grid leaves out text that does not fit).</summary>
