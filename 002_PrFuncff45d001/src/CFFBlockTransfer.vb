@@ -178,6 +178,8 @@ Friend Class CFFBlockTransfer
             Me.m_Timer = New System.Timers.Timer
             ' Single-shot, so the timer restarts only through Timeout.
             Me.m_Timer.AutoReset = False
+            ' Elapsed comes on the control's thread, as the replies do, so JobFinished always does.
+            Me.m_Timer.SynchronizingObject = Me
             Me.m_Comm.openConnection(TValidateType.vtSession)
             Return True
         Catch ex As Exception
@@ -255,6 +257,31 @@ Friend Class CFFBlockTransfer
         Return True
 
     End Function
+
+    ''' <summary>
+    ''' aDataParamCount is used as the inclusive last index, and aDataStartParam is also the
+    ''' argument InitJob checks. Items without a communication item are skipped. If none remain,
+    ''' CommItems stays Nothing: ReadParameters then shows an error and the job stays in
+    ''' CompleteUpload with no JobFinished.
+    ''' </summary>
+    Public Sub UploadConfigData(ByVal aDataStartParam As Integer, ByVal aDataParamCount As Integer)
+        InitJob(aDataStartParam)
+        m_JobCtrl.DataBeginParam = aDataStartParam
+        m_JobCtrl.DataEndParam = aDataParamCount
+        Dim CommItems() As String = Nothing
+        Dim idx As Integer
+        idx = 0
+        Dim i As Integer
+        For i = m_JobCtrl.DataBeginParam To m_JobCtrl.DataEndParam
+            If m_FunArgs(i).CommunicationItem <> "" Then
+                ReDim Preserve CommItems(idx)
+                CommItems(idx) = m_FunArgs(i).CommunicationItem
+                idx += 1
+            End If
+        Next
+        m_JobCtrl.State = eStates.CompleteUpload
+        ReadParameters(CommItems)
+    End Sub
 #End Region
     '************************************************************************
 #Region " Get AD from String "
@@ -344,6 +371,17 @@ Friend Class CFFBlockTransfer
 
         Return True
 
+    End Function
+
+    Public Function GetAD(ByRef a_ArrB() As Byte, ByVal a_Src As String, ByVal a_AnalysisDataSize As Integer) As Boolean
+        If a_Src Is Nothing Then Return False
+        If a_Src.Length < a_AnalysisDataSize * 2 Then Return False
+        Dim I As Integer
+        ReDim a_ArrB(0 To a_AnalysisDataSize - 1)
+        For I = 0 To a_AnalysisDataSize - 1
+            If m_RC.FromHex(a_ArrB(I), a_Src, I * 2) = False Then Return False
+        Next
+        Return True
     End Function
 #End Region
     '************************************************************************
@@ -525,8 +563,8 @@ Friend Class CFFBlockTransfer
     End Function
 
     Public Sub TerminateJob()
-        ' This only sets a flag. Each response handler turns it into CancelJob(UserRequest), and
-        ' Read/WriteParameter send nothing while it is set.
+        ' This only sets a flag. Each response handler and the timer turn it into
+        ' CancelJob(UserRequest), and Read/WriteParameter send nothing while it is set.
         m_JobCtrl.CancelJob = True
     End Sub
 
@@ -619,6 +657,20 @@ Friend Class CFFBlockTransfer
 
         '**********************************************************************
         Select Case m_JobCtrl.State
+            Case eStates.CompleteUpload
+                ' Matching is by communication item string. Each matching argument counts down
+                ' once, so a duplicated item counts, and in the data read appends, more than
+                ' once.
+                For Each IFA As IKS.DTM.PrivateFunctions.IFunctionArgument In m_FunArgs
+                    If IFA.CommunicationItem = a_args.Item Then
+                        IFA.Value = a_args.Value
+                        m_ParameterCounter -= 1
+                        Me.ProgBar.SetValue(Me.ProgBar.Value + 1.0#)
+                    End If
+                Next
+                If m_ParameterCounter <> 0 Then Exit Sub
+                m_JobCtrl.State = eStates.NoAction
+                RaiseEvent JobFinished(eJobFinishedReason.Success)
             Case eStates.RaiseJobFinishEvent
                 m_JobCtrl.State = eStates.NoAction
                 RaiseEvent JobFinished(m_JobCtrl.FinishReason)
@@ -691,6 +743,11 @@ Friend Class CFFBlockTransfer
 
     Private Sub WriteAsyncEvent(ByVal a_args As ICommunicationItemEventArgs) Handles m_Comm.WriteAsyncEvent
 
+        If (m_JobCtrl.CancelJob) Then
+            CancelJob(eJobFinishedReason.UserRequest)
+            Exit Sub
+        End If
+
         Select Case m_JobCtrl.State
             Case eStates.AnalysisStartUpdate
                 ' The first poll waits UpdateTimeout; later polls use RepeatTimeout.
@@ -733,10 +790,14 @@ Friend Class CFFBlockTransfer
     End Sub
 
     ''' <summary>
-    ''' Elapsed is raised on a thread-pool thread because no SynchronizingObject is set.
+    ''' Elapsed is raised on the control's thread (SynchronizingObject, set in Init).
     ''' </summary>
     Private Sub TimeElapsed(ByVal a_Obj As Object, ByVal a_EventArgs As System.Timers.ElapsedEventArgs) Handles m_Timer.Elapsed
         m_Timer.Enabled = False
+        If (m_JobCtrl.CancelJob) Then
+            CancelJob(eJobFinishedReason.UserRequest)
+            Exit Sub
+        End If
         Select Case m_JobCtrl.State
             Case eStates.AnalysisTimeout
                 m_JobCtrl.State = eStates.AnalysisUpdateInProgress

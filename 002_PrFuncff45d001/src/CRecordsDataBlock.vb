@@ -264,7 +264,7 @@ Friend Class CRecordsDataBlock
                     ByVal a_TimeStamp As Date, _
                     ByVal a_str As String)
         Dim l_bFinalArray() As Byte
-        Dim l_FBT As New CFBT_2
+        Dim l_FBT As New CFFBlockTransfer
         Dim l_bEmptySpectrum() As Byte
 
         Try

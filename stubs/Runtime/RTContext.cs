@@ -67,7 +67,8 @@ namespace IKS.DTM.Runtime
                 if (s.StartsWith("=")) return new FunctionArgument("", s.Substring(1));
                 FunctionArgument p;
                 if (!m_Parameters.TryGetValue(s, out p)) throw new ArgumentException("No parameter '" + s + "' in the data model.");
-                return new FunctionArgument(p.Name, p.Value, p.DefaultValue, p.CommunicationItem)
+                // Without a device (offline) the arguments carry no communication items.
+                return new FunctionArgument(p.Name, p.Value, p.DefaultValue, Environment.Communication != null ? p.CommunicationItem : "")
                 { TreeItemFlags = p.TreeItemFlags, ParameterFlags = p.ParameterFlags };
             }).ToArray();
         }
