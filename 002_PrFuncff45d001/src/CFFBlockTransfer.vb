@@ -743,11 +743,6 @@ Friend Class CFFBlockTransfer
 
     Private Sub WriteAsyncEvent(ByVal a_args As ICommunicationItemEventArgs) Handles m_Comm.WriteAsyncEvent
 
-        If (m_JobCtrl.CancelJob) Then
-            CancelJob(eJobFinishedReason.UserRequest)
-            Exit Sub
-        End If
-
         Select Case m_JobCtrl.State
             Case eStates.AnalysisStartUpdate
                 ' The first poll waits UpdateTimeout; later polls use RepeatTimeout.

@@ -34,6 +34,52 @@ Public Class EmptySpectrumTests
         Return Hbt
     End Function
 
+    ''' <summary>Opens the screen as the frame does (waits of the transfer in ms), shown in a_host.</summary>
+    Private Shared Function Open(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_wait As String, ByVal a_host As Form) As CUpDownEmptySpectrum
+        a_dtm.RTContext.Parameters("ES_UPDATE_TIMEOUT").Value = a_wait
+        a_dtm.RTContext.Parameters("ES_REPEAT_TIMEOUT").Value = a_wait
+        Dim Args As FunctionArgument() = Nothing
+        Dim Screen = CType(a_dtm.RTContext.CreateScreen("CUpDownEmptySpectrum", Args), CUpDownEmptySpectrum)
+        a_host.Controls.Add(Screen)
+        a_host.Show()
+        Return Screen
+    End Function
+
+    <Fact>
+    Public Sub UploadShowsProgressThenTheDevicesSpectrumAndOnYesStoresItInTheDataset()
+        Dim Dtm = Runtime.Start()
+        Runtime.Answer = DialogResult.Yes
+        Using Host As New Form
+            Dim Screen = Open(Dtm, "20", Host)
+            Dim Stored As String = Dtm.RTContext.Parameters("ES_COMPLETEDATA").Value
+            Assert.True(Screen.ctlSpectrumDisplay.Visible)
+            Assert.Equal(256, Screen.ctlSpectrumDisplay.C1Chart1.ChartGroups.Group1.ChartData.SeriesList(1).Y.Length)
+
+            Screen.btnUpload.PerformClick()
+            Assert.True(Screen.HBT_1.Visible)
+            Assert.False(Screen.ctlSpectrumDisplay.Visible)
+            Assert.True(Screen.btnCancel.Enabled)
+            Assert.True(WaitFor(Function() Screen.btnUpload.Enabled))
+
+            Dim Uploaded As String = Device(Dtm).Blocks(0).Data
+            Assert.NotEqual(Stored, Uploaded)
+            Assert.Equal({"Up/Download Empty Spectrum: The empty spectrum has been read from the device. Do you want to store it?"}, Runtime.Messages)
+            Assert.Equal(Uploaded, Dtm.RTContext.Parameters("ES_COMPLETEDATA").Value)
+            Assert.True(Screen.ctlSpectrumDisplay.Visible)
+            Assert.True(Screen.Close())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithoutADeviceItemForArgumentZeroTheScreenSaysTheDeviceIsNotConnected()
+        Dim Dtm = Runtime.Start()
+        Dim Args = Dtm.RTContext.BuildArguments("CUpDownEmptySpectrum")
+        Args(0) = New FunctionArgument(Args(0).Name, Args(0).Value)
+        Dim Screen As New CUpDownEmptySpectrum(Args, Dtm.RTContext.Environment)
+        Assert.Equal({"  Up/Download Empty Spectrum: The device is not connected."}, Runtime.Messages)
+        Assert.False(Screen.Enabled)
+    End Sub
+
     <Fact>
     Public Sub UploadPollsWhileBusyThenReadsThePiecesAndDownloadWaitsForReadyWritesThemAndThree()
         Dim Dtm = Runtime.Start()
@@ -59,21 +105,22 @@ Public Class EmptySpectrumTests
     End Sub
 
     <Fact>
-    Public Sub CancelEndsTheJobWhileTheStartWriteIsPendingAndWhileItWaitsOnItsTimer()
+    Public Sub CancelWhileTheStartWriteIsPendingOrWhileTheJobWaitsOnItsTimerEndsItAndTheButtonsComeBack()
         For Each WaitForStartWrite As Boolean In {False, True}
             Dim Dtm = Runtime.Start()
-            Dim Args As FunctionArgument() = Nothing
-            Dim Reasons As New List(Of CFFBlockTransfer.eJobFinishedReason)
-            Dim Hbt = Transfer(Dtm, "400", Args, Reasons)
             Dim Written As Boolean = False
             AddHandler Device(Dtm).WriteAsyncEvent, Sub(a) Written = True
-
-            Hbt.ReadEmptySpectrum(ES_OFFSET)
-            If WaitForStartWrite Then Assert.True(WaitFor(Function() Written))
-            Hbt.TerminateJob()
-            Assert.True(WaitFor(Function() Reasons.Count = 1))
-            Assert.Equal(CFFBlockTransfer.eJobFinishedReason.UserRequest, Reasons(0))
-            Assert.False(Hbt.IsInProgress)
+            Using Host As New Form
+                Dim Screen = Open(Dtm, "400", Host)
+                Screen.btnUpload.PerformClick()
+                If WaitForStartWrite Then Assert.True(WaitFor(Function() Written))
+                Screen.btnCancel.PerformClick()
+                Assert.True(WaitFor(Function() Screen.btnUpload.Enabled), "cancel after the start write: " & WaitForStartWrite)
+                Assert.True(Screen.btnDownload.Enabled)
+                Assert.False(Screen.btnCancel.Enabled)
+                Assert.False(Screen.HBT_1.Visible)
+                Assert.Empty(Runtime.Messages)
+            End Using
         Next
     End Sub
 
