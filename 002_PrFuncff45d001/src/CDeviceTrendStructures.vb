@@ -216,4 +216,40 @@ Public Class CDeviceTrendStructures
         Public spec As SSpectrumLine()
     End Structure
 
+    ''' <summary>
+    ''' Display-unit codes of lengths (SConfiguration.DisplayLengthUnit), as the device numbers them.
+    ''' </summary>
+    Public Enum LengthFormat
+        l_m
+        l_cm
+        l_mm
+        l_in
+        l_ft
+        l_ft_2_in
+        l_ft_2_in2
+    End Enum
+
+    ''' <summary>
+    ''' Display-unit codes of volumes, masses, lengths and flows (SConfiguration.DisplayVolumeUnit).
+    ''' </summary>
+    Public Enum VolumeFormat
+        v_m3
+        v_l
+        v_USgal
+        v_GBgal
+        v_ft3
+        v_bbls
+        v_kg
+        v_t
+        v_sht
+        v_lt
+        v_m
+        v_cm
+        v_mm
+        v_in
+        v_ft
+        v_m3_p_h
+        v_ft3_p_h
+    End Enum
+
 End Class

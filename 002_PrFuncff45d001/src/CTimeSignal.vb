@@ -418,6 +418,7 @@ Public Class CTimeSignal
                     End If
 
                     ' Searchwindow 
+                    Me.C1Chart1.ChartArea.PlotArea.AlarmZones.Clear()
                     Me.C1Chart1.ChartArea.PlotArea.AlarmZones.AddNewZone()
                     Me.C1Chart1.ChartArea.PlotArea.AlarmZones(0).BackColor = Color.Transparent
                     Me.C1Chart1.ChartArea.PlotArea.AlarmZones(0).ForeColor = Color.Blue
@@ -563,6 +564,7 @@ Public Class CTimeSignal
 
             Dim l_NumericalData As CDeviceTrendStructures.SNumericalData = m_TrendContainer.GetNumericalData(m_TrendContainer.Count - 1)
 
+            Me.C1Chart1.ChartGroups.Group1.ChartData.SeriesList.Clear()
             Me.C1Chart1.ChartGroups.Group1.ChartData.SeriesList.AddNewSeries()
             Me.C1Chart1.ChartGroups.Group1.ChartData.SeriesList(0).LineStyle.Color = Color.Violet
             Me.C1Chart1.ChartGroups.Group1.ChartData.SeriesList(0).SymbolStyle.Shape = C1.Win.C1Chart.SymbolShapeEnum.None
