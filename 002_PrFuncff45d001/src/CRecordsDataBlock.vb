@@ -595,8 +595,8 @@ Friend Class CRecordsDataBlock
         ' An upper bound of 138 gives 139 bytes. The fields start after the first 6 payload bytes,
         ' so the payload needs at least 145 bytes.
         Dim l_bData(SIZE_OF_NUMERIC_AND_ANALOG_DATA) As Byte
-        If m_DataPortion.Length < (6 + l_bData.Length) Then Return False
         If m_BlockInvalid = True Then Return False
+        If m_DataPortion.Length < (6 + l_bData.Length) Then Return False
         If m_BlockHeader.BlockIdentification <> eBlockID.AnalisisData Then Return False
 
         Array.Copy(m_DataPortion, 6, l_bData, 0, l_bData.Length)
