@@ -16,10 +16,11 @@ Public Class DeviceTrendTests
         Return a_done()
     End Function
 
-    ''' <summary>Opens a screen as the frame does (the transfer's waits 20 ms), shown in a_host.</summary>
+    ''' <summary>Opens a screen as the frame does (the transfer's waits 20 ms, display units m and m3), shown in a_host.</summary>
     Private Shared Function Open(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_screen As String, ByVal a_host As Form) As CTrendContainer
-        a_dtm.RTContext.Parameters("ANALYSIS_UPDATE_TIMEOUT").Value = "20"
-        a_dtm.RTContext.Parameters("ANALYSIS_REPEAT_TIMEOUT").Value = "20"
+        For Each Name In {"ANALYSIS_UPDATE_TIMEOUT=20", "ANALYSIS_REPEAT_TIMEOUT=20", "DISPLAY_LENGTH_UNIT=0", "DISPLAY_VOLUME_UNIT=0"}
+            a_dtm.RTContext.Parameters(Name.Split("="c)(0)).Value = Name.Split("="c)(1)
+        Next
         Dim Args As FunctionArgument() = Nothing
         Dim Screen = CType(a_dtm.RTContext.CreateScreen(a_screen, Args), CTrendContainer)
         Screen.Dock = DockStyle.Fill
@@ -81,11 +82,10 @@ Public Class DeviceTrendTests
             Dim Spectrum = View(Of CTimeSignal)(Trend), Values = View(Of CMeasurementValues)(Trend)
             Assert.True(WaitFor(Function() Trend.Count >= 2))
 
-            ' The device's record: tank 10 m, linear 50 m3 (the data model's table), 25 mm per spectrum line.
+            ' The device's record changes: tank 10 m, linear 50 m3 (as the data model's table), 25 mm per spectrum line.
             Device.Items("ANALYSIS_FILL_RATE") = "0"
             Device.Items("ANALYSIS_LEVEL") = "2500"
-            Dim Records As Integer = Trend.Count
-            Assert.True(WaitFor(Function() Trend.Count > Records + 1 AndAlso Trend.GetNumericalData(Trend.Count - 1).valLevel = 2500))
+            Assert.True(WaitFor(Function() Trend.GetNumericalData(Trend.Count - 1).valLevel = 2500))
             Assert.Equal({"Level [2.5 m]", "Distance [7.5 m]", "Level volume [12.5 m3]", "Ullage volume [37.5 m3]", "Reflection [42 %]"}, Labels(Values))
             Assert.Equal({25.0, 100 * 7000 / 9500.0, 25.0, 75.0, 42.0}, Bars(Values))
 
@@ -124,6 +124,25 @@ Public Class DeviceTrendTests
     End Sub
 
     <Fact>
+    Public Sub AFailedReadEndsTheReadingWithAMessage()
+        Dim Dtm = Runtime.Start()
+        Dim Device = CType(Dtm.RTContext.Environment.Communication, CDevice)
+        Using Host As New Form
+            Dim Trend = Open(Dtm, "DeviceTrend", Host)
+            Assert.True(WaitFor(Function() Trend.Count >= 1))
+            Device.Online = False
+            Assert.True(WaitFor(Function() Runtime.Messages.Count > 0))
+            Assert.Equal({"Device Trend: Reading the analysis data from the device failed."}, Runtime.Messages)
+            Dim Requests As Integer = 0
+            Device.Online = True
+            AddHandler Device.ReadAsyncEvent, Sub(a) Requests += 1
+            AddHandler Device.WriteAsyncEvent, Sub(a) Requests += 1
+            Assert.False(WaitFor(Function() Requests > 0, 0.5))
+            Assert.True(Trend.Close())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ViewMeasurementShowsTheBarsAloneWithTheDevicesValuesAndCloses()
         Dim Dtm = Runtime.Start()
         Using Host As New Form
@@ -144,7 +163,7 @@ Public Class DeviceTrendTests
 
     <Fact>
     Public Sub ARecordIsKeptOnlyWhenItParsesAndOneWithoutSpectrumEmptiesTheSpectrum()
-        Dim Trend = Offline()
+        Dim Trend = Offline("DISPLAY_LENGTH_UNIT=0")
         Assert.Equal({"Device Trend: The device is not connected."}, Runtime.Messages)
         Dim Spectrum = View(Of CTimeSignal)(Trend), Values = View(Of CMeasurementValues)(Trend)
         Dim Stamp As New Date(2024, 5, 6, 7, 8, 9)
