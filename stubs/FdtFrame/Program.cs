@@ -78,7 +78,10 @@ namespace FdtFrame
             foreach (var pair in a_pairs)
             {
                 var i = pair.IndexOf('=');
-                a_dtm.RTContext.Parameters[pair.Substring(0, i)].Value = pair.Substring(i + 1);
+                if (pair.Substring(0, i) == "CurrentAction")
+                    a_dtm.RTContext.Environment.CurrentAction = (TCurrentAction)Enum.Parse(typeof(TCurrentAction), pair.Substring(i + 1));
+                else
+                    a_dtm.RTContext.Parameters[pair.Substring(0, i)].Value = pair.Substring(i + 1);
             }
         }
 

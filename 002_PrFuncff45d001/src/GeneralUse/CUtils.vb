@@ -500,7 +500,7 @@ Out:
         ' Big-endian over eight characters: "00010000" gives "65536"; fewer than eight give "0".
         If a_StartPos < 0 Or a_StartPos > (a_HexStr.Length - 8) Then Return "0"
         Try
-            Return CType(((HexToByte(a_HexStr, a_StartPos) * 16777216) + _
+            Return CType(((CLng(HexToByte(a_HexStr, a_StartPos)) * 16777216) + _
                       (HexToByte(a_HexStr, a_StartPos + 2) * 65536) + _
                       (HexToByte(a_HexStr, a_StartPos + 4) * 256) + _
                       HexToByte(a_HexStr, a_StartPos + 6)), Long).ToString
