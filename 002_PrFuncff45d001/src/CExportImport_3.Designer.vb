@@ -41,7 +41,7 @@ Partial Class CExportImport_3
         Me.cbEmptySpectrum = New System.Windows.Forms.CheckBox
         Me.cbConversionData = New System.Windows.Forms.CheckBox
         Me.cbConfigData = New System.Windows.Forms.CheckBox
-        Me.HBT_1 = New JALDETO.Devices.PrivateFunctions.CFFBlockTransfer
+        Me.HBT_1 = New CFFBlockTransfer
         Me.pnl_Step2 = New System.Windows.Forms.Panel
         Me.lbl_Step2_Bottom = New System.Windows.Forms.Label
         Me.pnlFileInfo = New System.Windows.Forms.Panel
@@ -474,7 +474,7 @@ Partial Class CExportImport_3
     Friend WithEvents lbl_Step1_Header As System.Windows.Forms.Label
     Friend WithEvents txtFileComment As System.Windows.Forms.TextBox
     Friend WithEvents rbActionImport As System.Windows.Forms.RadioButton
-    Friend WithEvents HBT_1 As Global.JALDETO.Devices.PrivateFunctions.CFFBlockTransfer
+    Friend WithEvents HBT_1 As CFFBlockTransfer
     Friend WithEvents lbl_Step2_Bottom As System.Windows.Forms.Label
     Friend WithEvents lblFileIdentification As System.Windows.Forms.Label
     Friend WithEvents txtFileIdentification As System.Windows.Forms.TextBox

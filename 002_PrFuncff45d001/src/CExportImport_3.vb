@@ -693,7 +693,7 @@ Public Class CExportImport_3
                                     ' description.
                                     Me.txtDeviceDescr.Text = ""
                                     If Me.UploadDataFromFile(Me.m_FileName) = False Then
-                                        Me.AppEnvironment.ShowMessage(Me.Translator.GetEntry("ExpImp_FileIsCorrupted"), "ExpImp_Header", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                                        Me.AppEnvironment.ShowMessage(Me.Translator.GetEntry("ExpImp_FileIsCorrupted"), Me.Translator.GetEntry("ExpImp_Header"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                                         a_NewState = 0
                                         Me.State = a_NewState
                                     End If
@@ -718,7 +718,7 @@ Public Class CExportImport_3
                                     End If
                                 End If
                             Else
-                                Me.AppEnvironment.ShowMessage(Me.Translator.GetEntry("msg_PrivateDialogDisabled"), "ExpImp_Header", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+                                Me.AppEnvironment.ShowMessage(Me.Translator.GetEntry("msg_PrivateDialogDisabled"), Me.Translator.GetEntry("ExpImp_Header"), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                                 a_NewState = 0
                                 Me.State = a_NewState
                             End If

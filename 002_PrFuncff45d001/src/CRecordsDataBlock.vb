@@ -660,7 +660,7 @@ Friend Class CRecordsDataBlock
         GetDataFromArr(a_nd.fSNR, l_bData, 124)
         GetDataFromArr(a_nd.fSpectraLinesScale, l_bData, 128)
         GetDataFromArr(a_nd.TimeStampLastSuccessfulMeasure, l_bData, 132)
-        GetDataFromArr(a_nd.OperationRequestStatus, l_bData, 136)
+        GetDataFromArr(a_nd.OperationStatusSensor, l_bData, 136)
 
         Return True
     End Function

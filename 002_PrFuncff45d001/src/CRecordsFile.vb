@@ -1,0 +1,186 @@
+Imports IKS.DTM.PrivateFunctions
+
+''' <summary>
+''' The export/import file: a header (file identification, file comment, device description,
+''' the three firmware versions and the serial number, each a length-prefixed string) followed
+''' by record blocks as CRecordsDataBlock builds them (configuration, conversion table, empty
+''' spectrum, comment). Reading walks the blocks by BlockLength and stops at an invalid one.
+''' </summary>
+Friend Class CRecordsFile
+
+    Private Const CFG_PRMS_OFFSET As Integer = 4
+    Private Const CONVERSION_PRMS_OFFSET As Integer = 46
+    Private Const ES_HEX_OFFSET As Integer = 136
+
+    Private m_Stream As IO.FileStream
+
+    Private m_FileId As String = ""
+    Private m_FileComment As String = ""
+    Private m_DeviceDescription As String = ""
+    Private m_DeviceId As CDeviceTrendStructures.SDeviceID
+    Private m_CommentData As String = ""
+    Private m_Configuration As CDeviceTrendStructures.SConfiguration
+    Private m_Conversion As CDeviceTrendStructures.SConversion
+    Private m_EmptySpectrum As CDeviceTrendStructures.SEmptySpectrum
+
+    ''' <summary>
+    ''' a_Header holds the file identification, the file comment and the device description.
+    ''' The device id comes from a_args 0 to 3.
+    ''' </summary>
+    Friend Sub ExportData(ByVal a_FileName As String, ByVal a_Header() As String, ByVal a_Comment As String, ByVal a_args() As IFunctionArgument)
+        Dim l_Blocks As New List(Of CRecordsDataBlock)
+        Dim l_Block As CRecordsDataBlock
+        Dim l_Data() As Byte = Nothing
+
+        l_Block = New CRecordsDataBlock
+        l_Block.Init(CRecordsDataBlock.eBlockID.ConfigurationData, Date.Now, a_args, CFG_PRMS_OFFSET)
+        l_Blocks.Add(l_Block)
+        l_Block = New CRecordsDataBlock
+        l_Block.Init(CRecordsDataBlock.eBlockID.ConversionData, Date.Now, a_args, CONVERSION_PRMS_OFFSET)
+        l_Blocks.Add(l_Block)
+        l_Block = New CRecordsDataBlock
+        l_Block.Init(CRecordsDataBlock.eBlockID.EmptySpectrumData, Date.Now, a_args, ES_HEX_OFFSET)
+        l_Blocks.Add(l_Block)
+        l_Block = New CRecordsDataBlock
+        l_Block.Init(CRecordsDataBlock.eBlockID.CommentData, a_Comment)
+        l_Blocks.Add(l_Block)
+
+        Using l_fs As New IO.FileStream(a_FileName, IO.FileMode.Create, IO.FileAccess.Write)
+            Dim l_Writer As New IO.BinaryWriter(l_fs)
+            l_Writer.Write(a_Header(0))
+            l_Writer.Write(a_Header(1))
+            l_Writer.Write(a_Header(2))
+            For l_i As Integer = 0 To 3
+                l_Writer.Write(a_args(l_i).Value)
+            Next
+            ' A block its builder rejected is left out.
+            For Each l_Block In l_Blocks
+                If l_Block.GetBlockData(l_Data) Then
+                    l_Writer.Write(l_Data)
+                End If
+            Next
+            l_Writer.Flush()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Reads the header and the blocks. False when the file cannot be opened or its header not read.
+    ''' </summary>
+    Friend Function OpenRecords(ByVal a_FileName As String, ByVal a_env As IAppEnvironment) As Boolean
+        Dim l_Block As CRecordsDataBlock
+        Dim l_Comment As CRecordsDataBlock.T_COMMENT_DATA
+        Dim l_Offset As Integer
+
+        Try
+            m_Stream = New IO.FileStream(a_FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Dim l_Reader As New IO.BinaryReader(m_Stream, System.Text.Encoding.UTF8, True)
+            m_FileId = l_Reader.ReadString()
+            m_FileComment = l_Reader.ReadString()
+            m_DeviceDescription = l_Reader.ReadString()
+            m_DeviceId.FirmwareVersionConverter = l_Reader.ReadString()
+            m_DeviceId.FirmwareVersionSensor = l_Reader.ReadString()
+            m_DeviceId.FirmwareVersionHMI = l_Reader.ReadString()
+            m_DeviceId.ConvertSerNum = l_Reader.ReadString()
+            l_Offset = CInt(m_Stream.Position)
+        Catch ex As Exception
+            Me.Close()
+            Return False
+        End Try
+
+        Do While l_Offset < m_Stream.Length
+            l_Block = New CRecordsDataBlock
+            l_Block.Init(m_Stream, l_Offset)
+            If l_Block.IsBlockInvalid Then Exit Do
+            l_Block.OffsetInFile = l_Offset
+
+            Select Case l_Block.BlockId
+                Case CRecordsDataBlock.eBlockID.ConfigurationData
+                    l_Block.GetBlockData(m_Configuration)
+                Case CRecordsDataBlock.eBlockID.ConversionData
+                    l_Block.GetBlockData(m_Conversion)
+                Case CRecordsDataBlock.eBlockID.EmptySpectrumData
+                    l_Block.GetBlockData(m_EmptySpectrum)
+                Case CRecordsDataBlock.eBlockID.CommentData
+                    If l_Block.GetBlockData(l_Comment) Then m_CommentData = l_Comment.TextString
+            End Select
+
+            l_Offset += l_Block.BlockLength
+        Loop
+
+        Return True
+    End Function
+
+    Friend Sub Close()
+        If m_Stream IsNot Nothing Then
+            m_Stream.Close()
+            m_Stream = Nothing
+        End If
+    End Sub
+
+    Friend ReadOnly Property FileId() As String
+        Get
+            Return m_FileId
+        End Get
+    End Property
+
+    Friend ReadOnly Property FileComment() As String
+        Get
+            Return m_FileComment
+        End Get
+    End Property
+
+    Friend ReadOnly Property DeviceDescription() As String
+        Get
+            Return m_DeviceDescription
+        End Get
+    End Property
+
+    Friend ReadOnly Property CommentData() As String
+        Get
+            Return m_CommentData
+        End Get
+    End Property
+
+    Friend ReadOnly Property ReadFirmwareVersionConverter() As String
+        Get
+            Return m_DeviceId.FirmwareVersionConverter
+        End Get
+    End Property
+
+    Friend ReadOnly Property ReadFirmwareVersionSensor() As String
+        Get
+            Return m_DeviceId.FirmwareVersionSensor
+        End Get
+    End Property
+
+    Friend ReadOnly Property ReadFirmwareVersionHMI() As String
+        Get
+            Return m_DeviceId.FirmwareVersionHMI
+        End Get
+    End Property
+
+    Friend ReadOnly Property ReadDeviceSerialNumber() As String
+        Get
+            Return m_DeviceId.ConvertSerNum
+        End Get
+    End Property
+
+    Friend ReadOnly Property Configuration() As CDeviceTrendStructures.SConfiguration
+        Get
+            Return m_Configuration
+        End Get
+    End Property
+
+    Friend ReadOnly Property Conversion() As CDeviceTrendStructures.SConversion
+        Get
+            Return m_Conversion
+        End Get
+    End Property
+
+    Friend ReadOnly Property EmptySpectrum() As CDeviceTrendStructures.SEmptySpectrum
+        Get
+            Return m_EmptySpectrum
+        End Get
+    End Property
+
+End Class
