@@ -274,7 +274,7 @@ Friend Class CConversionTable_2
             Return False
         Else
             Dim i As Integer
-            For i = 0 To m_InitialTable.TableSize - 1
+            For i = 0 To m_ActualTable.TableSize - 1
                 If FunctionArguments(i + TABLE_HEADER_SIZE).DoubleValue <> m_ActualTable.X(i) Then
                     Return True
                 End If
@@ -767,16 +767,14 @@ Friend Class CConversionTable_2
                                 ' breaks this is blanked in the grid and ends the import, keeping
                                 ' the lines before it; its values are already in m_ActualTable but
                                 ' lie outside TableSize.
-                                If Rows > 1 Then
-                                    If (m_ActualTable.Y(RowIndex - 1) < m_ActualTable.Y(RowIndex - 2)) Or (m_ActualTable.Y(RowIndex - 1) < 0) Then
-                                        .Item(Rows, 2) = Nothing
-                                        .Item(Rows, 1) = Nothing
-                                        Exit Sub
-                                    ElseIf (m_ActualTable.X(RowIndex - 1) < m_ActualTable.X(RowIndex - 2)) Or (m_ActualTable.X(RowIndex - 1) < 0) Then
-                                        .Item(Rows, 1) = Nothing
-                                        .Item(Rows, 2) = Nothing
-                                        Exit Sub
-                                    End If
+                                If (Rows > 1 AndAlso m_ActualTable.Y(RowIndex - 1) < m_ActualTable.Y(RowIndex - 2)) Or (m_ActualTable.Y(RowIndex - 1) < 0) Then
+                                    .Item(Rows, 2) = Nothing
+                                    .Item(Rows, 1) = Nothing
+                                    Exit Sub
+                                ElseIf (Rows > 1 AndAlso m_ActualTable.X(RowIndex - 1) < m_ActualTable.X(RowIndex - 2)) Or (m_ActualTable.X(RowIndex - 1) < 0) Then
+                                    .Item(Rows, 1) = Nothing
+                                    .Item(Rows, 2) = Nothing
+                                    Exit Sub
                                 End If
 
                                 ' Same growth rule as fgTable_AfterEdit: a line extends the table

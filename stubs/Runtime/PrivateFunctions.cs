@@ -26,6 +26,7 @@ namespace IKS.DTM.PrivateFunctions
 
     public interface IFunctionArgument
     {
+        string Name { get; }
         string Value { get; set; }
         int IntValue { get; set; }
         double DoubleValue { get; set; }

@@ -550,5 +550,29 @@ Out:
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' Formats the number in a_Value (text with "." or "," as decimal mark) with the C printf format
+    ''' a_cFormat, e.g. ("2.5", "%3.2lf") gives "2.50" (always with "."). An empty format, or text that is no
+    ''' number, gives a_Value unchanged.
+    ''' </summary>
+    Friend Shared Function GetFormattedValue(ByVal a_Value As String, ByVal a_cFormat As String) As String
+        Dim l_Value As String = a_Value
+        If String.IsNullOrEmpty(a_cFormat) OrElse Not SetDecimalSeparator(l_Value) Then Return a_Value
+        Return String.Format(New CAnsiCFormatter.CAnsiCFormatter.CAnsiCFormatProvider, "{0:" & a_cFormat & "}", CDbl(l_Value))
+    End Function
+
+    ''' <summary>
+    ''' Replaces "." and "," in a_Value by the current culture's decimal separator, so that CDbl reads it.
+    ''' False when the text is then no number (NaN included).
+    ''' </summary>
+    Friend Shared Function SetDecimalSeparator(ByRef a_Value As String) As Boolean
+        If a_Value Is Nothing Then Return False
+        Dim l_Separator As String = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
+        a_Value = a_Value.Replace(".", l_Separator).Replace(",", l_Separator)
+        Dim l_Number As Double
+        Return Double.TryParse(a_Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, l_Number) _
+            AndAlso Not Double.IsNaN(l_Number)
+    End Function
 End Class
 End Namespace
