@@ -113,7 +113,22 @@ namespace FdtFrame
             var gui = CreateGUIControl(a_dtm);
             screen.Dock = DockStyle.Fill;
             gui.Controls.Add(screen);
-            Application.Run(HostForm(gui, screen as JALDETO.GUI.CJaldetoAuxPrivateGUI));
+            var form = HostForm(gui, screen as JALDETO.GUI.CJaldetoAuxPrivateGUI);
+            form.Shown += (s, e) => new System.Threading.Thread(() => ReadParameters(a_dtm, form)) { IsBackground = true }.Start();
+            Application.Run(form);
+        }
+
+        /// <summary>The frame's parameter view: each "name=value" line on standard input sets a parameter while a screen is open.</summary>
+        private static void ReadParameters(CDtmMainPrototypeFF a_dtm, Form a_form)
+        {
+            string line;
+            while ((line = Console.In.ReadLine()) != null)
+            {
+                var i = line.IndexOf('=');
+                if (i <= 0) continue;
+                string name = line.Substring(0, i).Trim(), value = line.Substring(i + 1).Trim();
+                a_form.BeginInvoke((Action)(() => a_dtm.RTContext.SetParameter(name, value)));
+            }
         }
 
         private static Form HostForm(CDtmActiveXInterface a_gui, JALDETO.GUI.CJaldetoAuxPrivateGUI a_screen)

@@ -137,12 +137,29 @@ namespace IKS.DTM.Runtime
             }
             var gui = screen as JALDETO.GUI.CJaldetoAuxPrivateGUI;
             if (gui != null)
+            {
                 gui.UpdateDataRequested += () =>
                 {
                     gui.UpdateDataFromExternalControl(args, Environment);
                     TakeBack(args, true);
                 };
+                m_Screens.Add(Tuple.Create(gui, args));
+            }
             return (Control)screen;
+        }
+
+        private readonly List<Tuple<JALDETO.GUI.CJaldetoAuxPrivateGUI, FunctionArgument[]>> m_Screens =
+            new List<Tuple<JALDETO.GUI.CJaldetoAuxPrivateGUI, FunctionArgument[]>>();
+
+        /// <summary>Sets a dataset parameter (as the frame's parameter view does) and hands it to the open screens that use it.</summary>
+        public void SetParameter(string a_name, string a_value)
+        {
+            m_Parameters[a_name].Value = a_value;
+            foreach (var s in m_Screens.Where(s => s.Item2.Any(a => a.Name == a_name)))
+            {
+                foreach (var a in s.Item2.Where(a => a.Name == a_name)) a.Value = a_value;
+                s.Item1.UpdateDataToExternalControl(s.Item2, Environment);
+            }
         }
 
         /// <summary>The parameters whose value or flags differ from the start: "name: old -> new".</summary>
