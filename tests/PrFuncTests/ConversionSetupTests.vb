@@ -34,11 +34,7 @@ Public Class ConversionSetupTests
 
     Private Sub Press(ByVal a_tag As String)
         With m_Wizard.CJaldetoProgressBar1
-            Select Case a_tag
-                Case "Next" : .NextButton.PerformClick()
-                Case "Back" : .BackButton.PerformClick()
-                Case Else : .CancelButton.PerformClick()
-            End Select
+            If a_tag = "Next" Then .NextButton.PerformClick() Else .CancelButton.PerformClick()
         End With
     End Sub
 
