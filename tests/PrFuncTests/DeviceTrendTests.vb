@@ -6,16 +6,6 @@ Imports PrFunc_ff45d001
 ''' </summary>
 Public Class DeviceTrendTests
 
-    ''' <summary>Pumps the UI thread (device replies, the transfer's timer) until a_done holds; False after a_seconds.</summary>
-    Private Shared Function WaitFor(ByVal a_done As Func(Of Boolean), Optional ByVal a_seconds As Double = 10) As Boolean
-        Dim Until As Date = Date.Now.AddSeconds(a_seconds)
-        While Not a_done() AndAlso Date.Now < Until
-            Application.DoEvents()
-            Threading.Thread.Sleep(5)
-        End While
-        Return a_done()
-    End Function
-
     ''' <summary>Opens a screen as the frame does (the transfer's waits 20 ms, display units m and m3), shown in a_host.</summary>
     Private Shared Function Open(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_screen As String, ByVal a_host As Form) As CTrendContainer
         For Each Name In {"ANALYSIS_UPDATE_TIMEOUT=20", "ANALYSIS_REPEAT_TIMEOUT=20", "DISPLAY_LENGTH_UNIT=0", "DISPLAY_VOLUME_UNIT=0"}

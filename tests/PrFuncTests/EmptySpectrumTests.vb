@@ -7,16 +7,6 @@ Imports PrFunc_ff45d001
 Public Class EmptySpectrumTests
     Private Const ES_OFFSET As Integer = 14
 
-    ''' <summary>Pumps the UI thread (device replies, the transfer's timer) until a_done holds; False after 10 s.</summary>
-    Private Shared Function WaitFor(ByVal a_done As Func(Of Boolean)) As Boolean
-        Dim Until As Date = Date.Now.AddSeconds(10)
-        While Not a_done() AndAlso Date.Now < Until
-            Application.DoEvents()
-            Threading.Thread.Sleep(5)
-        End While
-        Return a_done()
-    End Function
-
     Private Shared Function Device(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF) As CDevice
         Return CType(a_dtm.RTContext.Environment.Communication, CDevice)
     End Function

@@ -5,15 +5,6 @@ Imports JALDETO.GUI.Controls
 ''' S7: the parameter protection screen, opened by the runtime, against the device stand-in.
 ''' </summary>
 Public Class ParameterProtectionTests
-    Private Shared Function WaitFor(ByVal a_done As Func(Of Boolean)) As Boolean
-        Dim l_Until As Date = Date.Now.AddSeconds(10)
-        While Not a_done() AndAlso Date.Now < l_Until
-            Application.DoEvents()
-            Threading.Thread.Sleep(5)
-        End While
-        Return a_done()
-    End Function
-
     Private Shared Function Texts(ByVal a_screen As Control) As String
         Return String.Join("|", a_screen.Controls.OfType(Of Label).Select(Function(l) l.Text))
     End Function

@@ -19,4 +19,14 @@ Friend Module Runtime
                                          End Function
         Return FdtFrame.Program.CreateDtm()
     End Function
+
+    ''' <summary>Pumps the UI thread (device replies, timers) until a_done holds; False after a_seconds.</summary>
+    Friend Function WaitFor(ByVal a_done As Func(Of Boolean), Optional ByVal a_seconds As Double = 10) As Boolean
+        Dim Until As Date = Date.Now.AddSeconds(a_seconds)
+        While Not a_done() AndAlso Date.Now < Until
+            Application.DoEvents()
+            Threading.Thread.Sleep(5)
+        End While
+        Return a_done()
+    End Function
 End Module
