@@ -360,6 +360,8 @@ namespace C1.Win.C1Chart
             Changed();
             return z;
         }
+
+        public void Clear() { if (Items.Count == 0) return; Items.Clear(); Changed(); }
     }
 
     public partial class PlotArea : ChartPart

@@ -2,6 +2,7 @@
 // put into the hex text of device octet strings. The text is the raw memory image, two hex chars per byte, so
 // multi-byte values are in the order they lie in memory (little-endian, as BitConverter reads them).
 using System;
+using System.Linq;
 
 namespace IksDtmPrivateFunctions
 {
@@ -44,6 +45,24 @@ namespace IksDtmPrivateFunctions
         public ushort IntToUInt16(int a_value)
         {
             return unchecked((ushort)a_value);
+        }
+
+        /// <summary>The unsigned 16-bit value as an Integer (0..65535).</summary>
+        public int UInt16ToInt(ushort a_value) { return a_value; }
+
+        public string ToHex(byte a_value) { return a_value.ToString("X2"); }
+
+        /// <summary>Hex text of the value's bytes in memory order (a_swap 0), or reversed (a_swap not 0).</summary>
+        public string ToHex(ushort a_value, int a_swap) { return Hex(BitConverter.GetBytes(a_value), a_swap); }
+
+        public string ToHex(short a_value, int a_swap) { return Hex(BitConverter.GetBytes(a_value), a_swap); }
+
+        public string ToHex(float a_value, int a_swap) { return Hex(BitConverter.GetBytes(a_value), a_swap); }
+
+        private static string Hex(byte[] a_bytes, int a_swap)
+        {
+            if (a_swap != 0) Array.Reverse(a_bytes);
+            return string.Concat(a_bytes.Select(b => b.ToString("X2")));
         }
 
         private static bool Bytes(string a_src, int a_charOffset, int a_count, out byte[] a_bytes)
