@@ -58,17 +58,20 @@ namespace IKS.DTM.Runtime
             return row;
         }
 
-        /// <summary>Builds the argument array of a function: copies of its parameters, and constants ("=value").</summary>
+        /// <summary>Builds the argument array of a function: copies of its parameters (one copy for a parameter named
+        /// more than once, so that a value written through either place is the one taken back), and constants ("=value").</summary>
         public FunctionArgument[] BuildArguments(string a_function)
         {
             var list = Field(FunctionRow(a_function), "Args");
+            var copies = new Dictionary<string, FunctionArgument>();
             return list.Split(';').Select(s => s.Trim()).Where(s => s.Length > 0).Select(s =>
             {
                 if (s.StartsWith("=")) return new FunctionArgument("", s.Substring(1));
                 FunctionArgument p;
+                if (copies.TryGetValue(s, out p)) return p;
                 if (!m_Parameters.TryGetValue(s, out p)) throw new ArgumentException("No parameter '" + s + "' in the data model.");
                 // Without a device (offline) the arguments carry no communication items.
-                return new FunctionArgument(p.Name, p.Value, p.DefaultValue, Environment.Communication != null ? p.CommunicationItem : "")
+                return copies[s] = new FunctionArgument(p.Name, p.Value, p.DefaultValue, Environment.Communication != null ? p.CommunicationItem : "")
                 { TreeItemFlags = p.TreeItemFlags, ParameterFlags = p.ParameterFlags };
             }).ToArray();
         }

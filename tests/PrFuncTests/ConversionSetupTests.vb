@@ -59,8 +59,8 @@ Public Class ConversionSetupTests
         Open()
         Press("Next")
         Assert.Equal(1, m_Wizard.State)
-        m_Dtm.RTContext.SetParameter("CT_LENGTH_UNIT", "1013")
-        m_Dtm.RTContext.SetParameter("CT_VOLUME_UNIT", "1034")
+        m_Dtm.RTContext.SetParameter("LENGTH_UNIT", "1013")
+        m_Dtm.RTContext.SetParameter("CONVERSION_UNIT", "1034")
         Press("Next")
         Assert.Equal(2, m_Wizard.State)
         m_Wizard.TankShape.SelectedIndex = 3
@@ -103,7 +103,7 @@ Public Class ConversionSetupTests
     Public Sub ShapeTableEndsOnTheFullTank(ByVal a_shape As Integer, ByVal a_dim1 As String, ByVal a_dim2 As String,
                                            ByVal a_height As Double, ByVal a_volume As Double, ByVal a_tolerance As Double)
         ' Defaults: H 2.9, W 1, L 1, D 1, bottom 0.5 × 0.5, ends 0.5 deep; the two given dimensions replace them.
-        Open("CT_LENGTH_UNIT=1010", "CT_VOLUME_UNIT=1034", "CS_TANK_H=2.9", "CS_TANK_W=1", "CS_TANK_L=1", "CS_TANK_D=1",
+        Open("LENGTH_UNIT=1010", "CONVERSION_UNIT=1034", "CS_TANK_H=2.9", "CS_TANK_W=1", "CS_TANK_L=1", "CS_TANK_D=1",
              "CS_TANK_A=0.5", "CS_TANK_B=0.5", "CS_TANK_END1=0.5", "CS_TANK_END2=0.5", a_dim1, a_dim2)
         Press("Next")
         Press("Next")
@@ -122,9 +122,9 @@ Public Class ConversionSetupTests
     <InlineData(5, 73.65)>
     <InlineData(3, 15.87)>
     Public Sub FlowUnitLeadsToTheFlumeTable(ByVal a_flume As Integer, ByVal a_flow As Double)
-        Open("CT_LENGTH_UNIT=1010", "CS_FLOW_MAX_LEVEL=2.9", "CS_FLOW_WIDTH=0.3", "CS_FLOW_ANGLE=90")
+        Open("LENGTH_UNIT=1010", "CS_FLOW_MAX_LEVEL=2.9", "CS_FLOW_WIDTH=0.3", "CS_FLOW_ANGLE=90")
         Press("Next")
-        m_Dtm.RTContext.SetParameter("CT_VOLUME_UNIT", "1349")
+        m_Dtm.RTContext.SetParameter("CONVERSION_UNIT", "1349")
         Press("Next")
         Assert.Equal(3, m_Wizard.State)
         Assert.Equal(5, m_Wizard.FlumeType.SelectedIndex)
@@ -139,14 +139,14 @@ Public Class ConversionSetupTests
 
     <Fact>
     Public Sub LengthUnitGoesStraightToTheStoredTableAndAnInvalidDimensionStopsNext()
-        Open("CT_TABLE_SIZE=30", "CT_VOLUME_UNIT=1013")
+        Open("CT_TABLE_SIZE=30", "CONVERSION_UNIT=1013")
         Press("Next")
         Press("Next")
         Assert.Equal(5, m_Wizard.State)
         Assert.False(m_Wizard.TankShape.Visible)
         Assert.Equal(Stored("CT_VOLUME_30"), Cell(30, 2), 3)
 
-        Open("CT_VOLUME_UNIT=1034")
+        Open("CONVERSION_UNIT=1034")
         Press("Next")
         Press("Next")
         TypeInto(eFunctionArgument.a_h_, "abc")
@@ -158,7 +158,7 @@ Public Class ConversionSetupTests
     ''' <summary>Finish refused by a check stores nothing; after Cancel the setup can be run again.</summary>
     <Fact>
     Public Sub RefusedFinishThenCancelLeavesTheSetupRunnable()
-        Open("CT_LENGTH_UNIT=1013", "CT_VOLUME_UNIT=1034", "CT_TANK_HEIGHT=2000")
+        Open("LENGTH_UNIT=1013", "CONVERSION_UNIT=1034", "TB.TANK_HEIGHT=2000")
         Press("Next")
         Press("Next")
         m_Wizard.TankShape.SelectedIndex = 3

@@ -3,7 +3,7 @@ Imports PrFunc_ff45d001
 
 ''' <summary>
 ''' S1: the conversion table editor CConversionTable_2, opened by the runtime on the stored table (30 points,
-''' levels 0..2900 mm, tank height 3000 mm).
+''' levels 0..2900 mm, tank height 10000 mm).
 ''' </summary>
 Public Class ConversionTableTests
 
@@ -72,7 +72,7 @@ Public Class ConversionTableTests
     Public Sub S1_AnEditedPointIsStoredOnAccept()
         Using e As New Editor()
             Assert.Equal(2900.0, e.Cell(30, 1))
-            Assert.Equal(39.631, e.Cell(30, 2))
+            Assert.Equal(50.0, e.Cell(30, 2))
             Assert.Equal(30, e.ChartPoints())
             Assert.False(e.Screen.btnAccept.Enabled)
             e.Edit(5, 1, "450")
@@ -89,14 +89,14 @@ Public Class ConversionTableTests
     Public Sub EditsOutOfOrderOrRangeAreRefusedAndTheCellKeepsItsValue()
         Using e As New Editor()
             e.Edit(5, 1, "300")
-            e.Edit(30, 1, "3000.5")
+            e.Edit(30, 1, "10000.5")
             e.Edit(3, 2, "-1")
-            e.Edit(3, 2, "2.2")
+            e.Edit(3, 2, "2.8")
             Assert.Equal({"Conversion Table: The value must be greater than 300",
-                          "Conversion Table: The value must not be greater than 3000",
+                          "Conversion Table: The value must not be greater than 10000",
                           "Conversion Table: The value must not be negative.",
-                          "Conversion Table: The value must be less than 2.168"}, Messages)
-            Assert.Equal({400.0, 2900.0, 1.193}, {CDbl(e.Cell(5, 1)), CDbl(e.Cell(30, 1)), CDbl(e.Cell(3, 2))})
+                          "Conversion Table: The value must be less than 2.75"}, Messages)
+            Assert.Equal({400.0, 2900.0, 1.5}, {CDbl(e.Cell(5, 1)), CDbl(e.Cell(30, 1)), CDbl(e.Cell(3, 2))})
             Assert.False(e.Screen.btnAccept.Enabled)
         End Using
     End Sub
@@ -139,13 +139,13 @@ Public Class ConversionTableTests
     <Fact>
     Public Sub UnitChangesConvertBothColumnsOfTheTable()
         Using e As New Editor()
-            e.Dtm.RTContext.SetParameter("CT_LENGTH_UNIT", "1010")
+            e.Dtm.RTContext.SetParameter("LENGTH_UNIT", "1010")
             Assert.Equal({0.1, 2.9}, {CDbl(e.Cell(2, 1)), CDbl(e.Cell(30, 1))})
             Assert.Equal("Level    [m]", e.Screen.fgTable.Cols(1).Caption)
             Assert.Equal({"1010", "2.9"}, {e.Value("CT_PREVIOUS_LENGTH_UNIT"), e.Value("CT_LEVEL_30")})
-            e.Dtm.RTContext.SetParameter("CT_VOLUME_UNIT", "1038")
-            Assert.Equal(39631.0, CDbl(e.Cell(30, 2)), 6)
-            Assert.Equal(39631.0, Double.Parse(e.Value("CT_VOLUME_30"), Globalization.CultureInfo.InvariantCulture), 6)
+            e.Dtm.RTContext.SetParameter("CONVERSION_UNIT", "1038")
+            Assert.Equal(50000.0, CDbl(e.Cell(30, 2)), 6)
+            Assert.Equal(50000.0, Double.Parse(e.Value("CT_VOLUME_30"), Globalization.CultureInfo.InvariantCulture), 6)
             Assert.False(e.Screen.btnAccept.Enabled)
             Assert.Empty(Messages)
         End Using
@@ -166,7 +166,7 @@ Public Class ConversionTableTests
             Assert.True(e.Screen.Close())
             Assert.Equal(2, Messages.Count)
             Assert.EndsWith("Close and discard the changes?", Messages(0))
-            Assert.Equal("3.3", e.Value("CT_VOLUME_5"))
+            Assert.Equal("4.125", e.Value("CT_VOLUME_5"))
         End Using
     End Sub
 

@@ -201,7 +201,7 @@ Public Class DeviceTrendTests
     <Fact>
     Public Sub TheBarsArePercentOfTankHeightOfTheMeasuringRangeAndOfTheTablesLastVolumeAtLeastTwoTenths()
         ' Tank 20 ft (6096 mm), blocking distance 2 ft; the table's last volume 50 US gal (189.27 l).
-        Dim Trend = Offline("LENGTH_UNIT=1018", "TANK_HEIGHT=20", "BLOCKING_DISTANCE=2", "CONVERSION_UNIT=1048")
+        Dim Trend = Offline("LENGTH_UNIT=1018", "TB.TANK_HEIGHT=20", "TB.BLOCKING_DISTANCE=2", "CONVERSION_UNIT=1048")
         Dim Values = View(Of CMeasurementValues)(Trend)
         Trend.AddRecord(Date.Now, Record(1524, 3352.8, 94.635, 141.9525, 42))
         Dim Expected = {25.0, 50.0, 50.0, 75.0, 42.0}

@@ -133,9 +133,9 @@ Public Class FunctionsTests
 
     <Fact>
     Public Sub F4_VerifyConversionTableChecksSizeAndLevelRange()
-        Assert.True(CallFn("VerifyConversionTable", "TB.LIN_LEVEL_1=-5", "TB.LIN_LEVEL_30=10000"))
-        Assert.False(CallFn("VerifyConversionTable", "TB.LIN_LEVEL_3=10000.5"))
-        Assert.False(CallFn("VerifyConversionTable", "TB.LIN_LEVEL_3=0", "TB.LIN_TABLE_SIZE=5", "TB.LIN_TABLE_POINTS=4"))
+        Assert.True(CallFn("VerifyConversionTable", "CT_LEVEL_1=-5", "CT_LEVEL_30=10000"))
+        Assert.False(CallFn("VerifyConversionTable", "CT_LEVEL_3=10000.5"))
+        Assert.False(CallFn("VerifyConversionTable", "CT_LEVEL_3=200", "TB.LIN_TABLE_SIZE=5", "CT_TABLE_SIZE=4"))
         Assert.Equal({"Conversion table: A level of the conversion table is greater than the tank height.",
                       "Conversion table: The conversion table has an invalid number of points (4)."}, Messages)
         Messages.Clear()
@@ -210,12 +210,12 @@ Public Class FunctionsTests
         Assert.True(CallFn("ConvertToOtherUnits", "TB.TANK_HEIGHT=1000"))
         Assert.Equal(39.37, P("TB.TANK_HEIGHT_INCH").DoubleValue, 2)
         Assert.Equal(3.28, P("TB.TANK_HEIGHT_FEET").DoubleValue, 2)
-        Assert.Equal({"1013", "1000"}, {P("TB.LENGTH_UNIT").Value, P("TB.TANK_HEIGHT").Value})
+        Assert.Equal({"1013", "1000"}, {P("LENGTH_UNIT").Value, P("TB.TANK_HEIGHT").Value})
     End Sub
 
     <Fact>
     Public Sub F7_UnconvertibleUnitsAndAnUnpairedTargetAreReported()
-        Assert.False(CallFn("ConvertToOtherUnits", "TB.LENGTH_UNIT=1034"))
+        Assert.False(CallFn("ConvertToOtherUnits", "LENGTH_UNIT=1034"))
         Dim a As FunctionArgument() = Args("LengthUnit", "1010", "2", "1013", "", "1019")
         Assert.False(m_Rt.CallFunction("ConvertToOtherUnits", a))
         Assert.Equal({"2000", "1010"}, {a(4).Value, a(1).Value})
@@ -226,9 +226,9 @@ Public Class FunctionsTests
     <Fact>
     Public Sub F8_DeactivateParametersFollowsTheControlParameter()
         CallFn("DeactivateParameters", "TB.TANK_TYPE=3")
-        Assert.Equal(TParameterFlags.pf_NORMALMODE_READONLY, P("TB.PIPE_DIAMETER").ParameterFlags)
+        Assert.Equal(TParameterFlags.pf_NORMALMODE_READONLY, P("PIPE_DIAMETER").ParameterFlags)
         CallFn("DeactivateParameters", "TB.TANK_TYPE=7")
-        Assert.Equal(TParameterFlags.pf_GUI_INVISIBLE Or TParameterFlags.pf_TARGETMODE_INVERTED Or TParameterFlags.pf_TARGETMODE_READONLY, P("TB.PIPE_HEIGHT").ParameterFlags)
+        Assert.Equal(TParameterFlags.pf_GUI_INVISIBLE Or TParameterFlags.pf_TARGETMODE_INVERTED Or TParameterFlags.pf_TARGETMODE_READONLY, P("PIPE_HEIGHT").ParameterFlags)
         ' Switches that are off leave their bit; the control parameter is not a candidate of itself.
         Dim a As FunctionArgument() = Args("0", "1", "0", "1", "CTRLPAR", "4", "5", "DEPPARS", "")
         a(8).ParameterFlags = TParameterFlags.pf_GUI_INVISIBLE Or TParameterFlags.pf_NORMALMODE_READONLY
