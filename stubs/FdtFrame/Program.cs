@@ -73,7 +73,7 @@ namespace FdtFrame
                 }
         }
 
-        private static void SetValues(CDtmMainPrototypeFF a_dtm, System.Collections.Generic.IEnumerable<string> a_pairs)
+        public static void SetValues(CDtmMainPrototypeFF a_dtm, System.Collections.Generic.IEnumerable<string> a_pairs)
         {
             foreach (var pair in a_pairs)
             {

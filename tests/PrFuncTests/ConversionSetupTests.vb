@@ -16,16 +16,10 @@ Public Class ConversionSetupTests
     ''' <summary>Opens the wizard after setting the dataset parameters "name=value", as `open` on the command line.</summary>
     Private Sub Open(ByVal ParamArray a_values() As String)
         m_Dtm = Runtime.Start()
-        For Each l_pair As String In {"CT_TABLE_SIZE=0"}.Concat(a_values)
-            Dim i As Integer = l_pair.IndexOf("="c)
-            m_Dtm.RTContext.Parameters(l_pair.Substring(0, i)).Value = l_pair.Substring(i + 1)
-        Next
-        Dim l_args As FunctionArgument() = Nothing
-        m_Wizard = CType(m_Dtm.RTContext.CreateScreen("CMethodConversionSetup", l_args), CMethodConversionSetup)
+        FdtFrame.Program.SetValues(m_Dtm, {"CT_TABLE_SIZE=0"}.Concat(a_values))
         If m_Form IsNot Nothing Then m_Form.Dispose()
-        m_Form = New Form With {.ClientSize = m_Wizard.Size}
-        m_Form.Controls.Add(m_Wizard)
-        m_Form.Show()
+        m_Form = New Form
+        m_Wizard = CType(Show(m_Dtm, "CMethodConversionSetup", m_Form), CMethodConversionSetup)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

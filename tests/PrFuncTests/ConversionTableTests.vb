@@ -16,14 +16,8 @@ Public Class ConversionTableTests
         Private WithEvents m_Timer As New Timer With {.Interval = 100}
 
         Friend Sub New(ByVal ParamArray a_values() As String)
-            For Each v As String In a_values
-                Dtm.RTContext.Parameters(v.Substring(0, v.IndexOf("="c))).Value = v.Substring(v.IndexOf("="c) + 1)
-            Next
-            Dim l_args() As FunctionArgument = Nothing
-            Screen = CType(Dtm.RTContext.CreateScreen("CConversionTable_2", l_args), CConversionTable_2)
-            m_Form.ClientSize = Screen.Size
-            m_Form.Controls.Add(Screen)
-            m_Form.Show()
+            FdtFrame.Program.SetValues(Dtm, a_values)
+            Screen = CType(Show(Dtm, "CConversionTable_2", m_Form), CConversionTable_2)
         End Sub
 
         ''' <summary>Types the text into a cell and leaves it, as the user does.</summary>

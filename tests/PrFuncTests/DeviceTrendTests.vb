@@ -8,9 +8,7 @@ Public Class DeviceTrendTests
 
     ''' <summary>Opens a screen as the frame does (the transfer's waits 20 ms, display units m and m3), shown in a_host.</summary>
     Private Shared Function Open(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_screen As String, ByVal a_host As Form) As CTrendContainer
-        For Each Name In {"ANALYSIS_UPDATE_TIMEOUT=20", "ANALYSIS_REPEAT_TIMEOUT=20", "DISPLAY_LENGTH_UNIT=0", "DISPLAY_VOLUME_UNIT=0"}
-            a_dtm.RTContext.Parameters(Name.Split("="c)(0)).Value = Name.Split("="c)(1)
-        Next
+        FdtFrame.Program.SetValues(a_dtm, {"ANALYSIS_UPDATE_TIMEOUT=20", "ANALYSIS_REPEAT_TIMEOUT=20", "DISPLAY_LENGTH_UNIT=0", "DISPLAY_VOLUME_UNIT=0"})
         Dim Args As FunctionArgument() = Nothing
         Dim Screen = CType(a_dtm.RTContext.CreateScreen(a_screen, Args), CTrendContainer)
         Screen.Dock = DockStyle.Fill
@@ -23,9 +21,7 @@ Public Class DeviceTrendTests
     ''' <summary>The device trend on the data model's arguments (parameter=value pairs set first), offline: records come only through AddRecord.</summary>
     Private Shared Function Offline(ByVal ParamArray a_values() As String) As CTrendContainer
         Dim Dtm = Runtime.Start()
-        For Each Pair In a_values
-            Dtm.RTContext.Parameters(Pair.Split("="c)(0)).Value = Pair.Split("="c)(1)
-        Next
+        FdtFrame.Program.SetValues(Dtm, a_values)
         Dim Args = Dtm.RTContext.BuildArguments("DeviceTrend")
         Args(0) = New FunctionArgument(Args(0).Name, Args(0).Value)
         Return New CTrendContainer(Args, Dtm.RTContext.Environment)

@@ -28,11 +28,7 @@ Public Class EmptySpectrumTests
     Private Shared Function Open(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_wait As String, ByVal a_host As Form) As CUpDownEmptySpectrum
         a_dtm.RTContext.Parameters("ES_UPDATE_TIMEOUT").Value = a_wait
         a_dtm.RTContext.Parameters("ES_REPEAT_TIMEOUT").Value = a_wait
-        Dim Args As FunctionArgument() = Nothing
-        Dim Screen = CType(a_dtm.RTContext.CreateScreen("CUpDownEmptySpectrum", Args), CUpDownEmptySpectrum)
-        a_host.Controls.Add(Screen)
-        a_host.Show()
-        Return Screen
+        Return CType(Show(a_dtm, "CUpDownEmptySpectrum", a_host), CUpDownEmptySpectrum)
     End Function
 
     <Fact>

@@ -5,17 +5,12 @@ Imports IKS.DTM.Runtime
 ''' The private functions (jobs F1-F11), called by name through the runtime as the frame calls them.
 ''' </summary>
 Public Class FunctionsTests
-    Private ReadOnly m_Rt As CRTContext = Runtime.Start().RTContext
+    Private ReadOnly m_Dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF = Runtime.Start()
+    Private ReadOnly m_Rt As CRTContext = m_Dtm.RTContext
 
     ''' <summary>Sets dataset values ("NAME=value") and calls the function with its data-model arguments.</summary>
     Private Function CallFn(ByVal a_function As String, ByVal ParamArray a_values() As String) As Object
-        For Each v As String In a_values
-            If v.StartsWith("CurrentAction=") Then
-                m_Rt.Environment.CurrentAction = CType([Enum].Parse(GetType(TCurrentAction), v.Substring(14)), TCurrentAction)
-            Else
-                m_Rt.Parameters(v.Substring(0, v.IndexOf("="c))).Value = v.Substring(v.IndexOf("="c) + 1)
-            End If
-        Next
+        FdtFrame.Program.SetValues(m_Dtm, a_values)
         Return m_Rt.CallFunction(a_function)
     End Function
 

@@ -20,6 +20,16 @@ Friend Module Runtime
         Return FdtFrame.Program.CreateDtm()
     End Function
 
+    ''' <summary>Opens a screen as the frame does, in a_host sized to it and shown.</summary>
+    Friend Function Show(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_screen As String, ByVal a_host As Form) As Control
+        Dim l_args As FunctionArgument() = Nothing
+        Dim l_screen As Control = a_dtm.RTContext.CreateScreen(a_screen, l_args)
+        a_host.ClientSize = l_screen.Size
+        a_host.Controls.Add(l_screen)
+        a_host.Show()
+        Return l_screen
+    End Function
+
     ''' <summary>Pumps the UI thread (device replies, timers) until a_done holds; False after a_seconds.</summary>
     Friend Function WaitFor(ByVal a_done As Func(Of Boolean), Optional ByVal a_seconds As Double = 10) As Boolean
         Dim Until As Date = Date.Now.AddSeconds(a_seconds)
