@@ -257,31 +257,6 @@ Friend Class CFFBlockTransfer
         Return True
 
     End Function
-
-    ''' <summary>
-    ''' aDataParamCount is used as the inclusive last index, and aDataStartParam is also the
-    ''' argument InitJob checks. Items without a communication item are skipped. If none remain,
-    ''' CommItems stays Nothing: ReadParameters then shows an error and the job stays in
-    ''' CompleteUpload with no JobFinished.
-    ''' </summary>
-    Public Sub UploadConfigData(ByVal aDataStartParam As Integer, ByVal aDataParamCount As Integer)
-        InitJob(aDataStartParam)
-        m_JobCtrl.DataBeginParam = aDataStartParam
-        m_JobCtrl.DataEndParam = aDataParamCount
-        Dim CommItems() As String = Nothing
-        Dim idx As Integer
-        idx = 0
-        Dim i As Integer
-        For i = m_JobCtrl.DataBeginParam To m_JobCtrl.DataEndParam
-            If m_FunArgs(i).CommunicationItem <> "" Then
-                ReDim Preserve CommItems(idx)
-                CommItems(idx) = m_FunArgs(i).CommunicationItem
-                idx += 1
-            End If
-        Next
-        m_JobCtrl.State = eStates.CompleteUpload
-        ReadParameters(CommItems)
-    End Sub
 #End Region
     '************************************************************************
 #Region " Get AD from String "
@@ -371,17 +346,6 @@ Friend Class CFFBlockTransfer
 
         Return True
 
-    End Function
-
-    Public Function GetAD(ByRef a_ArrB() As Byte, ByVal a_Src As String, ByVal a_AnalysisDataSize As Integer) As Boolean
-        If a_Src Is Nothing Then Return False
-        If a_Src.Length < a_AnalysisDataSize * 2 Then Return False
-        Dim I As Integer
-        ReDim a_ArrB(0 To a_AnalysisDataSize - 1)
-        For I = 0 To a_AnalysisDataSize - 1
-            If m_RC.FromHex(a_ArrB(I), a_Src, I * 2) = False Then Return False
-        Next
-        Return True
     End Function
 #End Region
     '************************************************************************
@@ -657,20 +621,6 @@ Friend Class CFFBlockTransfer
 
         '**********************************************************************
         Select Case m_JobCtrl.State
-            Case eStates.CompleteUpload
-                ' Matching is by communication item string. Each matching argument counts down
-                ' once, so a duplicated item counts, and in the data read appends, more than
-                ' once.
-                For Each IFA As IKS.DTM.PrivateFunctions.IFunctionArgument In m_FunArgs
-                    If IFA.CommunicationItem = a_args.Item Then
-                        IFA.Value = a_args.Value
-                        m_ParameterCounter -= 1
-                        Me.ProgBar.SetValue(Me.ProgBar.Value + 1.0#)
-                    End If
-                Next
-                If m_ParameterCounter <> 0 Then Exit Sub
-                m_JobCtrl.State = eStates.NoAction
-                RaiseEvent JobFinished(eJobFinishedReason.Success)
             Case eStates.RaiseJobFinishEvent
                 m_JobCtrl.State = eStates.NoAction
                 RaiseEvent JobFinished(m_JobCtrl.FinishReason)

@@ -264,7 +264,7 @@ Friend Class CRecordsDataBlock
                     ByVal a_TimeStamp As Date, _
                     ByVal a_str As String)
         Dim l_bFinalArray() As Byte
-        Dim l_FBT As New CFFBlockTransfer
+        Dim l_FBT As New CFBT_2
         Dim l_bEmptySpectrum() As Byte
 
         Try
@@ -595,8 +595,8 @@ Friend Class CRecordsDataBlock
         ' An upper bound of 138 gives 139 bytes. The fields start after the first 6 payload bytes,
         ' so the payload needs at least 145 bytes.
         Dim l_bData(SIZE_OF_NUMERIC_AND_ANALOG_DATA) As Byte
-        If m_BlockInvalid = True Then Return False
         If m_DataPortion.Length < (6 + l_bData.Length) Then Return False
+        If m_BlockInvalid = True Then Return False
         If m_BlockHeader.BlockIdentification <> eBlockID.AnalisisData Then Return False
 
         Array.Copy(m_DataPortion, 6, l_bData, 0, l_bData.Length)
@@ -660,7 +660,7 @@ Friend Class CRecordsDataBlock
         GetDataFromArr(a_nd.fSNR, l_bData, 124)
         GetDataFromArr(a_nd.fSpectraLinesScale, l_bData, 128)
         GetDataFromArr(a_nd.TimeStampLastSuccessfulMeasure, l_bData, 132)
-        GetDataFromArr(a_nd.OperationStatusSensor, l_bData, 136)
+        GetDataFromArr(a_nd.OperationRequestStatus, l_bData, 136)
 
         Return True
     End Function

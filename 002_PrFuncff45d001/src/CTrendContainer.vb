@@ -129,6 +129,7 @@ Public Class CTrendContainer
         Dim l_Record As T_RECORD
 
         l_Block.Init(CRecordsDataBlock.eBlockID.AnalisisData, a_TimeStamp, a_Data)
+        If l_Block.IsBlockInvalid Then Exit Sub
         If Not l_Block.GetBlockData(l_Record.NumericalData) Then Exit Sub
         l_Block.GetBlockData(l_Record.AnalogSignal)
         l_Record.TimeStamp = a_TimeStamp

@@ -17,9 +17,9 @@ namespace IKS.DTM.PrivateFunctions
         pf_NONE = 0, pf_GUI_INVISIBLE = 1, pf_NORMALMODE_READONLY = 2, pf_TARGETMODE_INVERTED = 4, pf_TARGETMODE_READONLY = 8
     }
 
-    public enum TValidateType { vtSession }
+    public enum TValidateType { vtSession, VALIDATE_CONNECTION = vtSession }
 
-    public enum TResponseCodeClass { rcc_OK, rcc_Error }
+    public enum TResponseCodeClass { rcc_OK, rcc_Error, RC_CLASS_IKS }
 
     /// <summary>A private screen or control the runtime hosts in the DTM window.</summary>
     public interface IExternGUIControl { }
