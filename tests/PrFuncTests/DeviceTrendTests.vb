@@ -6,17 +6,8 @@ Imports PrFunc_ff45d001
 ''' </summary>
 Public Class DeviceTrendTests
 
-    ''' <summary>Opens a screen as the frame does (the transfer's waits 20 ms, display units m and m3), shown in a_host.</summary>
-    Private Shared Function Open(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_screen As String, ByVal a_host As Form) As CTrendContainer
-        FdtFrame.Program.SetValues(a_dtm, {"ANALYSIS_UPDATE_TIMEOUT=20", "ANALYSIS_REPEAT_TIMEOUT=20", "DISPLAY_LENGTH_UNIT=0", "DISPLAY_VOLUME_UNIT=0"})
-        Dim Args As FunctionArgument() = Nothing
-        Dim Screen = CType(a_dtm.RTContext.CreateScreen(a_screen, Args), CTrendContainer)
-        Screen.Dock = DockStyle.Fill
-        a_host.ClientSize = New Drawing.Size(776, 640)
-        a_host.Controls.Add(Screen)
-        a_host.Show()
-        Return Screen
-    End Function
+    ''' <summary>The transfer's waits 20 ms, display units m and m3.</summary>
+    Private Shared ReadOnly Fast As String() = {"ANALYSIS_UPDATE_TIMEOUT=20", "ANALYSIS_REPEAT_TIMEOUT=20", "DISPLAY_LENGTH_UNIT=0", "DISPLAY_VOLUME_UNIT=0"}
 
     ''' <summary>The device trend on the data model's arguments (parameter=value pairs set first), offline: records come only through AddRecord.</summary>
     Private Shared Function Offline(ByVal ParamArray a_values() As String) As CTrendContainer
@@ -64,7 +55,7 @@ Public Class DeviceTrendTests
         Dim Dtm = Runtime.Start()
         Dim Device = CType(Dtm.RTContext.Environment.Communication, CDevice)
         Using Host As New Form
-            Dim Trend = Open(Dtm, "DeviceTrend", Host)
+            Dim Trend = CType(Show(Dtm, "DeviceTrend", Host, Fast), CTrendContainer)
             Dim Spectrum = View(Of CTimeSignal)(Trend), Values = View(Of CMeasurementValues)(Trend)
             Assert.True(WaitFor(Function() Trend.Count >= 2))
 
@@ -114,7 +105,7 @@ Public Class DeviceTrendTests
         Dim Dtm = Runtime.Start()
         Dim Device = CType(Dtm.RTContext.Environment.Communication, CDevice)
         Using Host As New Form
-            Dim Trend = Open(Dtm, "DeviceTrend", Host)
+            Dim Trend = CType(Show(Dtm, "DeviceTrend", Host, Fast), CTrendContainer)
             Assert.True(WaitFor(Function() Trend.Count >= 1))
             Device.Online = False
             Assert.True(WaitFor(Function() Runtime.Messages.Count > 0))
@@ -132,7 +123,7 @@ Public Class DeviceTrendTests
     Public Sub ViewMeasurementShowsTheBarsAloneWithTheDevicesValuesAndCloses()
         Dim Dtm = Runtime.Start()
         Using Host As New Form
-            Dim Screen = Open(Dtm, "ViewMeasurement", Host)
+            Dim Screen = CType(Show(Dtm, "ViewMeasurement", Host, Fast), CTrendContainer)
             Assert.IsType(Of CFFMeasurement)(Screen)
             Assert.Null(View(Of CTimeSignal)(Screen))
             Dim Values = View(Of CMeasurementValues)(Screen)

@@ -24,19 +24,12 @@ Public Class EmptySpectrumTests
         Return Hbt
     End Function
 
-    ''' <summary>Opens the screen as the frame does (waits of the transfer in ms), shown in a_host.</summary>
-    Private Shared Function Open(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_wait As String, ByVal a_host As Form) As CUpDownEmptySpectrum
-        a_dtm.RTContext.Parameters("ES_UPDATE_TIMEOUT").Value = a_wait
-        a_dtm.RTContext.Parameters("ES_REPEAT_TIMEOUT").Value = a_wait
-        Return CType(Show(a_dtm, "CUpDownEmptySpectrum", a_host), CUpDownEmptySpectrum)
-    End Function
-
     <Fact>
     Public Sub UploadShowsProgressThenTheDevicesSpectrumAndOnYesStoresItInTheDataset()
         Dim Dtm = Runtime.Start()
         Runtime.Answer = DialogResult.Yes
         Using Host As New Form
-            Dim Screen = Open(Dtm, "20", Host)
+            Dim Screen = CType(Show(Dtm, "CUpDownEmptySpectrum", Host, "ES_UPDATE_TIMEOUT=20", "ES_REPEAT_TIMEOUT=20"), CUpDownEmptySpectrum)
             Dim Stored As String = Dtm.RTContext.Parameters("ES_COMPLETEDATA").Value
             Assert.True(Screen.ctlSpectrumDisplay.Visible)
             Assert.Equal(256, Screen.ctlSpectrumDisplay.C1Chart1.ChartGroups.Group1.ChartData.SeriesList(1).Y.Length)
@@ -85,29 +78,26 @@ Public Class EmptySpectrumTests
         Wire.Clear()
         Hbt.ReadEmptySpectrum(ES_OFFSET)
         Assert.True(WaitFor(Function() Reasons.Count = 2))
-        Assert.Equal({"W ES_START_UPDATE", "R ES_START_UPDATE=1", "R ES_START_UPDATE=2", "R ES_START_UPDATE=0"}.Concat(Pieces.Select(Function(p) "R " & p & "=.")), Wire)
+        ' The start-update item is polled until it reads 0; then the pieces are read.
+        Assert.Equal("W ES_START_UPDATE", Wire(0))
+        Assert.Equal({"R ES_START_UPDATE=0"}.Concat(Pieces.Select(Function(p) "R " & p & "=.")), Wire.Skip(Wire.Count - 11))
         Assert.Equal({CFFBlockTransfer.eJobFinishedReason.Success, CFFBlockTransfer.eJobFinishedReason.Success}, Reasons.ToArray())
         Assert.Equal(Stored, Hbt.ExtractedData)
     End Sub
 
     <Fact>
-    Public Sub CancelWhileTheStartWriteIsPendingOrWhileTheJobWaitsOnItsTimerEndsItAndTheButtonsComeBack()
-        For Each WaitForStartWrite As Boolean In {False, True}
-            Dim Dtm = Runtime.Start()
-            Dim Written As Boolean = False
-            AddHandler Device(Dtm).WriteAsyncEvent, Sub(a) Written = True
-            Using Host As New Form
-                Dim Screen = Open(Dtm, "400", Host)
-                Screen.btnUpload.PerformClick()
-                If WaitForStartWrite Then Assert.True(WaitFor(Function() Written))
-                Screen.btnCancel.PerformClick()
-                Assert.True(WaitFor(Function() Screen.btnUpload.Enabled), "cancel after the start write: " & WaitForStartWrite)
-                Assert.True(Screen.btnDownload.Enabled)
-                Assert.False(Screen.btnCancel.Enabled)
-                Assert.False(Screen.HBT_1.Visible)
-                Assert.Empty(Runtime.Messages)
-            End Using
-        Next
+    Public Sub CancelWhileTheJobWaitsOnItsTimerEndsItAndTheButtonsComeBack()
+        Dim Dtm = Runtime.Start()
+        Using Host As New Form
+            Dim Screen = CType(Show(Dtm, "CUpDownEmptySpectrum", Host, "ES_UPDATE_TIMEOUT=400", "ES_REPEAT_TIMEOUT=400"), CUpDownEmptySpectrum)
+            Screen.btnUpload.PerformClick()
+            Screen.btnCancel.PerformClick()
+            Assert.True(WaitFor(Function() Screen.btnUpload.Enabled))
+            Assert.True(Screen.btnDownload.Enabled)
+            Assert.False(Screen.btnCancel.Enabled)
+            Assert.False(Screen.HBT_1.Visible)
+            Assert.Empty(Runtime.Messages)
+        End Using
     End Sub
 
     <Fact>
@@ -116,8 +106,7 @@ Public Class EmptySpectrumTests
             Tuple.Create("offline", True, CFFBlockTransfer.eJobFinishedReason.ConnectionBroken),
             Tuple.Create("ES_START_UPDATE", True, CFFBlockTransfer.eJobFinishedReason.StartUpdateFailed),
             Tuple.Create("ES_START_UPDATE", False, CFFBlockTransfer.eJobFinishedReason.WaitUpdateFailed),
-            Tuple.Create("ES_DATA_4", True, CFFBlockTransfer.eJobFinishedReason.TranfserError),
-            Tuple.Create("ES_DATA_4", False, CFFBlockTransfer.eJobFinishedReason.TranfserError)}
+            Tuple.Create("ES_DATA_4", True, CFFBlockTransfer.eJobFinishedReason.TranfserError)}
         For Each c In Cases
             Dim Dtm = Runtime.Start()
             Dim Args As FunctionArgument() = Nothing

@@ -20,12 +20,18 @@ Friend Module Runtime
         Return FdtFrame.Program.CreateDtm()
     End Function
 
-    ''' <summary>Opens a screen as the frame does, in a_host sized to it and shown.</summary>
-    Friend Function Show(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_screen As String, ByVal a_host As Form) As Control
+    ''' <summary>Sets the dataset values ("NAME=value") and opens a screen as the frame does, filling the DTM window in a_host, shown.</summary>
+    Friend Function Show(ByVal a_dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF, ByVal a_screen As String, ByVal a_host As Form,
+                         ByVal ParamArray a_values() As String) As Control
+        FdtFrame.Program.SetValues(a_dtm, a_values)
         Dim l_args As FunctionArgument() = Nothing
         Dim l_screen As Control = a_dtm.RTContext.CreateScreen(a_screen, l_args)
-        a_host.ClientSize = l_screen.Size
-        a_host.Controls.Add(l_screen)
+        Dim l_gui As Control = FdtFrame.Program.CreateGUIControl(a_dtm)
+        l_screen.Dock = DockStyle.Fill
+        l_gui.Controls.Add(l_screen)
+        a_host.ClientSize = l_gui.Size
+        l_gui.Dock = DockStyle.Fill
+        a_host.Controls.Add(l_gui)
         a_host.Show()
         Return l_screen
     End Function
