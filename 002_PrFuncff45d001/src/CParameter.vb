@@ -148,7 +148,7 @@ Friend Class CParameter
         End Get
         Set(ByVal value As Integer)
             m_Label.SetBounds(0, 3, value, ROW_HEIGHT - 3)
-            Dim l_Edit As Control = If(m_ComboBox Is Nothing, CType(m_TextBox, Control), m_ComboBox)
+            Dim l_Edit As Control = IIf(m_ComboBox Is Nothing, m_TextBox, m_ComboBox)
             l_Edit.SetBounds(value, 0, EDIT_WIDTH, ROW_HEIGHT)
             Width = value + EDIT_WIDTH + 8
         End Set
@@ -171,7 +171,11 @@ Friend Class CParameter
 #End Region
 
     Public Sub SetLanguage(ByVal a_args() As IFunctionArgument, ByVal a_lng As String)
-        m_Label.Text = If(String.IsNullOrEmpty(m_NameKey), String.Empty, m_Translator.GetEntry(m_NameKey))
+        If String.IsNullOrEmpty(m_NameKey) Then
+            m_Label.Text = String.Empty
+        Else
+            m_Label.Text = m_Translator.GetEntry(m_NameKey)
+        End If
     End Sub
 
     ''' <summary>
@@ -215,7 +219,6 @@ Friend Class CParameter
     Private Sub TakeText()
         Dim l_Text As String = m_TextBox.Text
         m_Invalid = Not GeneralUse.CUtils.SetDecimalSeparator(l_Text)
-        m_TextBox.BackColor = If(m_Invalid, Color.MistyRose, SystemColors.Window)
         If m_Invalid Then Exit Sub
         Dim l_Number As Double = CDbl(l_Text)
         Dim l_Old As String = m_Value
