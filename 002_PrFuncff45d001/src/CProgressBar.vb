@@ -132,10 +132,12 @@ Friend Class CProgressBar
 
     Private Sub Panel1_Paint(ByVal sender As Object, ByVal e As PaintEventArgs) Handles Panel1.Paint
         Dim Area As Rectangle = Me.Panel1.ClientRectangle
-        Using Back As New SolidBrush(m_PB_BackColor), Fore As New SolidBrush(m_PB_ForeColor)
-            e.Graphics.FillRectangle(Back, Area)
-            e.Graphics.FillRectangle(Fore, New Rectangle(Area.X, Area.Y, CInt(Area.Width * Fraction()), Area.Height))
-        End Using
+        Dim Back As New SolidBrush(m_PB_BackColor)
+        Dim Fore As New SolidBrush(m_PB_ForeColor)
+        e.Graphics.FillRectangle(Back, Area)
+        e.Graphics.FillRectangle(Fore, New Rectangle(Area.X, Area.Y, CInt(Area.Width * Fraction()), Area.Height))
+        Back.Dispose()
+        Fore.Dispose()
     End Sub
 
 End Class

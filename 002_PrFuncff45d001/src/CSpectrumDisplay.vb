@@ -49,8 +49,6 @@ Public Class CSpectrumDisplay
         With Me.C1Chart1.ChartGroups.Group1.ChartData.SeriesList
             .AddNewSeries()
             .AddNewSeries()
-            .Item(0).Label = "Spectrum"
-            .Item(1).Label = "Empty spectrum"
             .Item(1).LineStyle.Color = Color.Blue
             .Item(1).SymbolStyle.Shape = C1.Win.C1Chart.SymbolShapeEnum.None
         End With
@@ -72,9 +70,10 @@ Public Class CSpectrumDisplay
     ''' 2i and 2i+1.
     ''' </summary>
     Public Sub DrawSpectrum(ByVal a_Type As EnSpectrumType, ByVal a_Parms As SSpectData, ByVal a_Sig As SSpectSignals)
-        Dim Values() As Short = If(a_Sig.espCmplx, New Short() {})
+        Dim Values() As Short = a_Sig.espCmplx
+        If Values Is Nothing Then ReDim Values(-1)
         Dim Complex As Boolean = Values.Length >= 2 * a_Parms.nSpcVal
-        Dim Lines As Integer = Math.Min(a_Parms.nSpcVal, If(Complex, Values.Length \ 2, Values.Length))
+        Dim Lines As Integer = Math.Min(a_Parms.nSpcVal, CInt(IIf(Complex, Values.Length \ 2, Values.Length)))
         With Me.C1Chart1.ChartGroups.Group1.ChartData.SeriesList(CInt(a_Type))
             .X.Clear()
             .Y.Clear()
