@@ -23,11 +23,11 @@ Public Class CTrendContainer
     End Structure
 
     Private WithEvents m_BlockTransfer As New CFFBlockTransfer
-    Private m_Records As New List(Of T_RECORD)
+    Private m_Records(-1) As T_RECORD
     ''' <summary>
     ''' The open views. A view leaves the list when it is disposed (OnControlClosed).
     ''' </summary>
-    Private m_Views As New List(Of IDeviceTrendControl)
+    Private m_Views(-1) As IDeviceTrendControl
     Private m_Configuration(0) As CDeviceTrendStructures.SConfiguration
     Private m_Conversion As CDeviceTrendStructures.SConversion
     Private m_EmptySpectrum As CDeviceTrendStructures.SEmptySpectrum
@@ -60,11 +60,12 @@ Public Class CTrendContainer
         For Each l_View As Control In a_Views
             Dim l_Host As New GroupBox
             l_Host.Height = l_View.Height + 20
-            l_Host.Dock = IIf(m_Views.Count = 0, DockStyle.Fill, DockStyle.Bottom)
+            l_Host.Dock = IIf(m_Views.Length = 0, DockStyle.Fill, DockStyle.Bottom)
             l_View.Dock = DockStyle.Fill
             l_Host.Controls.Add(l_View)
             Controls.Add(l_Host)
-            m_Views.Add(l_View)
+            ReDim Preserve m_Views(m_Views.Length)
+            m_Views(m_Views.Length - 1) = l_View
         Next
         m_BlockTransfer.Dock = DockStyle.Top
         Controls.Add(m_BlockTransfer)
@@ -98,9 +99,9 @@ Public Class CTrendContainer
     Public Overrides Function Close() As Boolean
         m_IsReading = False
         m_BlockTransfer.Close()
-        For Each l_View As IDeviceTrendControl In m_Views.ToArray
+        For Each l_View As IDeviceTrendControl In m_Views
             l_View.Close()
-            If m_Views.Contains(l_View) Then CType(l_View, Control).Parent.Dispose()
+            If Array.IndexOf(m_Views, l_View) >= 0 Then CType(l_View, Control).Parent.Dispose()
         Next
         Return MyBase.Close()
     End Function
@@ -133,9 +134,10 @@ Public Class CTrendContainer
         If Not l_Block.GetBlockData(l_Record.NumericalData) Then Exit Sub
         l_Block.GetBlockData(l_Record.AnalogSignal)
         l_Record.TimeStamp = a_TimeStamp
-        m_Records.Add(l_Record)
+        ReDim Preserve m_Records(m_Records.Length)
+        m_Records(m_Records.Length - 1) = l_Record
 
-        For Each l_View As IDeviceTrendControl In m_Views.ToArray
+        For Each l_View As IDeviceTrendControl In m_Views
             l_View.UpdateControl()
         Next
     End Sub
@@ -174,12 +176,19 @@ Public Class CTrendContainer
 
     Public ReadOnly Property Count() As Integer Implements IDeviceTrendContainer.Count
         Get
-            Return m_Records.Count
+            Return m_Records.Length
         End Get
     End Property
 
     Public Sub OnControlClosed(ByVal a_Name As String) Implements IDeviceTrendContainer.OnControlClosed
-        m_Views.RemoveAll(Function(a_View) a_View.ControlName = a_Name)
+        Dim l_Views(-1) As IDeviceTrendControl
+        For Each l_View As IDeviceTrendControl In m_Views
+            If l_View.ControlName <> a_Name Then
+                ReDim Preserve l_Views(l_Views.Length)
+                l_Views(l_Views.Length - 1) = l_View
+            End If
+        Next
+        m_Views = l_Views
     End Sub
 
     Public Property XAxisSettings() As CDeviceTrendStructures.SXAxisConfigData Implements IDeviceTrendContainer.XAxisSettings
@@ -196,7 +205,7 @@ Public Class CTrendContainer
     ''' </summary>
     Public ReadOnly Property CursorPosition() As Integer Implements IDeviceTrendContainer.CursorPosition
         Get
-            Return m_Records.Count - 1
+            Return m_Records.Length - 1
         End Get
     End Property
 
