@@ -50,7 +50,7 @@ Public Class CFFParameterProtection
 
     Private Sub ShowState()
         Dim l_Locked As Boolean = (FunctionArguments(ARG_PROTECTION).IntValue And &H80) <> 0
-        lblState.Text = Translator.GetEntry(If(l_Locked, "msg_WritingIsImpossible", "msg_WritingIsPossible"))
+        lblState.Text = Translator.GetEntry(IIf(l_Locked, "msg_WritingIsImpossible", "msg_WritingIsPossible"))
         btnLock.Enabled = Not l_Locked
         btnUnlock.Enabled = l_Locked
     End Sub
@@ -63,7 +63,7 @@ Public Class CFFParameterProtection
     End Sub
 
     Private Sub btnLock_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnLock.Click, btnUnlock.Click
-        FunctionArguments(ARG_WRITE_LOCK).IntValue = If(sender Is btnLock, 2, 1)
+        FunctionArguments(ARG_WRITE_LOCK).IntValue = IIf(sender Is btnLock, 2, 1)
         WriteToDevice(New IFunctionArgument() {FunctionArguments(ARG_WRITE_LOCK)})
     End Sub
 
