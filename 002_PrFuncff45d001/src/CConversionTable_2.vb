@@ -472,7 +472,7 @@ Friend Class CConversionTable_2
                     ' The table slots of FunctionArguments act as input and output of
                     ' DoUnitConversion: values are written in, converted in place and read back.
                     ' When the initial table has at least 2 points its pass runs last, so those
-                    ' slots end up holding the converted initial values.
+                    ' slots end up holding the converted initial table (as opened or last accepted).
                     FuncArg = FunctionArguments(tableArgIdx + i)
                     FuncArg.DoubleValue = NewTable(i)
                     args(i + 3) = FuncArg
@@ -678,6 +678,7 @@ Friend Class CConversionTable_2
         Next
 
         UpdateDB(True)
+        Call CreateTable(m_InitialTable, FunctionArguments, AppEnvironment)
 
     End Sub
 

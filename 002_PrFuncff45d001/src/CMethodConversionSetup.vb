@@ -1393,6 +1393,9 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                         FunctionArguments(m_ActualStateInfo(l_idx).Prm(l_Parameter).ArgIndex).Value = m_ActualStateInfo(l_idx).Prm(l_Parameter).InitialValue
                     Next
                 Next
+                ' The tables follow the reset units, converted from the Previous units as on a user's change.
+                If FunctionArguments(eConversionTableHeader.PreviousLengthUnit).IntValue <> FunctionArguments(eConversionTableHeader.LengthUnit).IntValue Then UpdateUnits(eConversionTableHeader.LengthUnit)
+                If FunctionArguments(eConversionTableHeader.PreviousVolumeUnit).IntValue <> FunctionArguments(eConversionTableHeader.VolumeUnit).IntValue Then UpdateUnits(eConversionTableHeader.VolumeUnit)
 
                 m_ActualState = STATE_INITIAL
 

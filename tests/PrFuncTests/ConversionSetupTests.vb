@@ -169,4 +169,16 @@ Public Class ConversionSetupTests
         Assert.Equal(1, m_Wizard.State)
     End Sub
 
+    <Fact>
+    Public Sub CancelAfterAUnitChangeLeavesTheStoredTableInTheResetUnit()
+        Open("CT_TABLE_SIZE=30")
+        Press("Next")
+        m_Dtm.RTContext.SetParameter("CONVERSION_UNIT", "1038")
+        Assert.Equal(50000.0, Stored("CT_VOLUME_30"), 6)
+        Press("Cancel")
+        Assert.Equal(1034.0, Stored("CONVERSION_UNIT"))
+        Assert.Equal(1034.0, Stored("CT_PREVIOUS_VOLUME_UNIT"))
+        Assert.Equal(50.0, Stored("CT_VOLUME_30"), 6)
+    End Sub
+
 End Class

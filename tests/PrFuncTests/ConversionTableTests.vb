@@ -164,4 +164,16 @@ Public Class ConversionTableTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AUnitChangeAfterAcceptConvertsTheAcceptedTable()
+        Using e As New Editor()
+            e.Edit(6, 1, "540")
+            e.Screen.btnAccept.PerformClick()
+            e.Dtm.RTContext.SetParameter("LENGTH_UNIT", "1012")
+            Assert.Equal(54.0, Double.Parse(e.Value("CT_LEVEL_6"), Globalization.CultureInfo.InvariantCulture), 6)
+            Assert.True(e.Screen.Close())
+            Assert.Empty(Messages)
+        End Using
+    End Sub
+
 End Class
