@@ -330,12 +330,15 @@ Public Class CExportImport_3
         l_strArray(2) = Me.txtDeviceDescr.Text
 
         'EmptySpectrumHex
+        Dim l_StoredSpectrumHex As String = Me.FunctionArguments(136).Value
         Me.FunctionArguments(136).Value = Me.m_EmptySpectrumHex
 
-        ' Argument 136 has just been set from m_EmptySpectrumHex, which is empty unless a spectrum
-        ' read finished successfully in this run. This method has no exception handling around
-        ' ExportData, and it returns True on every path that reaches the end.
+        ' Argument 136 holds m_EmptySpectrumHex, which is empty unless a spectrum read finished
+        ' successfully in this run, only while the file is written; the stored spectrum is put
+        ' back after. This method has no exception handling around ExportData, and it returns True
+        ' on every path that reaches the end.
         Call l_CRecordsFile.ExportData(a_FileName, l_strArray, Me.txtCommentBlock.Text, Me.FunctionArguments)
+        Me.FunctionArguments(136).Value = l_StoredSpectrumHex
         Return True
 
     End Function

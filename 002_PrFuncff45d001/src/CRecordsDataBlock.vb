@@ -558,7 +558,7 @@ Friend Class CRecordsDataBlock
             ' These are set before the point and size checks, so they keep these values even when
             ' the method later returns False.
             a_es.Source = 0
-            a_es.TypeOfEmptySpectrum = 1
+            a_es.TypeOfEmptySpectrum = 0
 
             GetDataFromArr(a_es.Recording, m_DataPortion, 0)
             GetDataFromArr(a_es.Gain, m_DataPortion, 1)

@@ -64,12 +64,14 @@ Friend Class CRecordsFile
     End Sub
 
     ''' <summary>
-    ''' Reads the header and the blocks. False when the file cannot be opened or its header not read.
+    ''' Reads the header and the blocks. False when the file cannot be opened, its header not read, or
+    ''' a configuration, conversion or empty spectrum block is missing: the structures its caller checks.
     ''' </summary>
     Friend Function OpenRecords(ByVal a_FileName As String, ByVal a_env As IAppEnvironment) As Boolean
         Dim l_Block As CRecordsDataBlock
         Dim l_Comment As CRecordsDataBlock.T_COMMENT_DATA
         Dim l_Offset As Integer
+        Dim l_Found(CRecordsDataBlock.eBlockID.EmptySpectrumData) As Boolean
 
         Try
             m_Stream = New IO.FileStream(a_FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
@@ -92,6 +94,7 @@ Friend Class CRecordsFile
             l_Block.Init(m_Stream, l_Offset)
             If l_Block.IsBlockInvalid Then Exit Do
             l_Block.OffsetInFile = l_Offset
+            If l_Block.BlockId <= CRecordsDataBlock.eBlockID.EmptySpectrumData Then l_Found(l_Block.BlockId) = True
 
             Select Case l_Block.BlockId
                 Case CRecordsDataBlock.eBlockID.ConfigurationData
@@ -107,6 +110,10 @@ Friend Class CRecordsFile
             l_Offset += l_Block.BlockLength
         Loop
 
+        If Not (l_Found(0) And l_Found(1) And l_Found(2)) Then
+            Me.Close()
+            Return False
+        End If
         Return True
     End Function
 
