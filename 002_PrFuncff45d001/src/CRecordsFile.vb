@@ -28,29 +28,29 @@ Friend Class CRecordsFile
     ''' The device id comes from a_args 0 to 3.
     ''' </summary>
     Friend Sub ExportData(ByVal a_FileName As String, ByVal a_Header() As String, ByVal a_Comment As String, ByVal a_args() As IFunctionArgument)
-        Dim l_Blocks As New List(Of CRecordsDataBlock)
+        Dim l_Blocks(3) As CRecordsDataBlock
         Dim l_Block As CRecordsDataBlock
         Dim l_Data() As Byte = Nothing
+        Dim l_fs As IO.FileStream
+        Dim l_Writer As IO.BinaryWriter
+        Dim l_i As Integer
 
-        l_Block = New CRecordsDataBlock
-        l_Block.Init(CRecordsDataBlock.eBlockID.ConfigurationData, Date.Now, a_args, CFG_PRMS_OFFSET)
-        l_Blocks.Add(l_Block)
-        l_Block = New CRecordsDataBlock
-        l_Block.Init(CRecordsDataBlock.eBlockID.ConversionData, Date.Now, a_args, CONVERSION_PRMS_OFFSET)
-        l_Blocks.Add(l_Block)
-        l_Block = New CRecordsDataBlock
-        l_Block.Init(CRecordsDataBlock.eBlockID.EmptySpectrumData, Date.Now, a_args, ES_HEX_OFFSET)
-        l_Blocks.Add(l_Block)
-        l_Block = New CRecordsDataBlock
-        l_Block.Init(CRecordsDataBlock.eBlockID.CommentData, a_Comment)
-        l_Blocks.Add(l_Block)
+        l_Blocks(0) = New CRecordsDataBlock
+        l_Blocks(0).Init(CRecordsDataBlock.eBlockID.ConfigurationData, Date.Now, a_args, CFG_PRMS_OFFSET)
+        l_Blocks(1) = New CRecordsDataBlock
+        l_Blocks(1).Init(CRecordsDataBlock.eBlockID.ConversionData, Date.Now, a_args, CONVERSION_PRMS_OFFSET)
+        l_Blocks(2) = New CRecordsDataBlock
+        l_Blocks(2).Init(CRecordsDataBlock.eBlockID.EmptySpectrumData, Date.Now, a_args, ES_HEX_OFFSET)
+        l_Blocks(3) = New CRecordsDataBlock
+        l_Blocks(3).Init(CRecordsDataBlock.eBlockID.CommentData, a_Comment)
 
-        Using l_fs As New IO.FileStream(a_FileName, IO.FileMode.Create, IO.FileAccess.Write)
-            Dim l_Writer As New IO.BinaryWriter(l_fs)
+        l_fs = New IO.FileStream(a_FileName, IO.FileMode.Create, IO.FileAccess.Write)
+        Try
+            l_Writer = New IO.BinaryWriter(l_fs)
             l_Writer.Write(a_Header(0))
             l_Writer.Write(a_Header(1))
             l_Writer.Write(a_Header(2))
-            For l_i As Integer = 0 To 3
+            For l_i = 0 To 3
                 l_Writer.Write(a_args(l_i).Value)
             Next
             ' A block its builder rejected is left out.
@@ -60,7 +60,9 @@ Friend Class CRecordsFile
                 End If
             Next
             l_Writer.Flush()
-        End Using
+        Finally
+            l_fs.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -72,10 +74,11 @@ Friend Class CRecordsFile
         Dim l_Comment As CRecordsDataBlock.T_COMMENT_DATA
         Dim l_Offset As Integer
         Dim l_Found(CRecordsDataBlock.eBlockID.EmptySpectrumData) As Boolean
+        Dim l_Reader As IO.BinaryReader
 
         Try
             m_Stream = New IO.FileStream(a_FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-            Dim l_Reader As New IO.BinaryReader(m_Stream, System.Text.Encoding.UTF8, True)
+            l_Reader = New IO.BinaryReader(m_Stream, System.Text.Encoding.UTF8, True)
             m_FileId = l_Reader.ReadString()
             m_FileComment = l_Reader.ReadString()
             m_DeviceDescription = l_Reader.ReadString()
