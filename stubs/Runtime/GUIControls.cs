@@ -62,6 +62,18 @@ namespace JALDETO.GUI.Controls
 
         /// <summary>Dictionary key of the text; the screen's SetLanguage sets Text from it ("" = no translation).</summary>
         public string TranslatorKey { get; set; } = "";
+
+        /// <summary>
+        /// Draws face, frame and caption itself: Mono lays a button's caption out with a line limit in a box 4 px in from
+        /// each side, where one line of Arial 9 may not fit at the designers' 21 px, and then draws no caption.
+        /// </summary>
+        protected override void OnPaint(PaintEventArgs e)
+        {
+            using (var face = new SolidBrush(BackColor)) e.Graphics.FillRectangle(face, ClientRectangle);
+            ControlPaint.DrawBorder(e.Graphics, ClientRectangle, FlatAppearance.BorderColor, ButtonBorderStyle.Solid);
+            TextRenderer.DrawText(e.Graphics, Text, Font, ClientRectangle, Enabled ? ForeColor : SystemColors.GrayText,
+                TextFormatFlags.HorizontalCenter | TextFormatFlags.VerticalCenter | TextFormatFlags.SingleLine);
+        }
     }
 
     /// <summary>
