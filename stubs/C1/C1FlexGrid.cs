@@ -45,7 +45,12 @@ namespace C1.Win.C1FlexGrid
     {
         internal readonly DataGridViewColumn View;
         internal Column(DataGridViewColumn view) { View = view; AllowEditing = true; }
-        public string Caption { get { return View.HeaderText; } set { View.HeaderText = value; } }
+        /// <summary>The caption row's text; shown at once (Mono's grid does not repaint the header for it).</summary>
+        public string Caption
+        {
+            get { return View.HeaderText; }
+            set { View.HeaderText = value; View.DataGridView?.InvalidateColumn(View.Index); }
+        }
         /// <summary>Values put in the column's cells (set or typed) are converted to this type.</summary>
         public Type DataType { get { return View.ValueType; } set { View.ValueType = value; } }
         public bool AllowEditing { get; set; }
@@ -380,6 +385,14 @@ namespace C1.Win.C1FlexGrid
                 }
                 if (!m_Grid.m_Editing && (keyData == Keys.Enter || keyData == Keys.F2) && m_Grid.StartEditing(m_Grid.Row, m_Grid.Col)) return true;
                 return base.ProcessDialogKey(keyData);
+            }
+            /// <summary>Moves the cursor to the clicked cell before MouseDown is raised, as the grid does (a screen's
+            /// MouseDown handler checks the cursor); Mono's DataGridView raises MouseDown first.</summary>
+            protected override void OnMouseDown(MouseEventArgs e)
+            {
+                HitTestInfo hit = HitTest(e.X, e.Y);
+                if (hit.Type == DataGridViewHitTestType.Cell) m_Grid.Select(hit.RowIndex + m_Grid.Rows.Fixed, hit.ColumnIndex);
+                base.OnMouseDown(e);
             }
             protected override bool ProcessDataGridViewKey(KeyEventArgs e)
             {
