@@ -29,9 +29,12 @@ namespace FdtFrame
                     break;
                 case "register":
                 case "unregister":
-                    RunRegistration(dtm.GetType().Assembly, command == "register");
-                    foreach (var e in CRTRegisterServices.Table.Values) Console.WriteLine(e);
-                    Console.WriteLine(CRTRegisterServices.Table.Count + " registered");
+                    var asm = dtm.GetType().Assembly;
+                    var before = CRTRegisterServices.Table(asm).Count;
+                    RunRegistration(asm, command == "register");
+                    var table = CRTRegisterServices.Table(asm);
+                    foreach (var e in table.Values) Console.WriteLine(e);
+                    Console.WriteLine("registered: " + before + " -> " + table.Count);
                     break;
                 case "call":
                     SetValues(dtm, args.Skip(2));

@@ -1,21 +1,24 @@
 // Stand-in for the maker's DTM base classes and registration services (JALDETO.DtmMainPrototypes,
 // IKS.DTM.DeviceDTM.Presentation, IKS.DTM.FDT.Runtime) and anchor types of IKS.DeviceClasses.Ff and
-// IKS.FieldCommProtocol. No COM here: registration is recorded in a table.
+// IKS.FieldCommProtocol. No COM here: registration is recorded in a table kept in a file beside the DTM assembly.
 using System;
 using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
 using System.Runtime.InteropServices;
 using IKS.DTM.Runtime;
 
 namespace IKS.DeviceClasses.Ff
 {
     /// <summary>Anchor of the FF device class namespace.</summary>
-    public static class FfDeviceClass { public const string Protocol = "FF"; }
+    public static class FfDeviceClass { }
 }
 
 namespace IKS.FieldCommProtocol
 {
     /// <summary>Anchor of the field communication protocol namespace.</summary>
-    public static class FieldCommProtocolInfo { public const string Name = "Foundation Fieldbus H1"; }
+    public static class FieldCommProtocolInfo { }
 }
 
 namespace JALDETO.DtmMainPrototypes
@@ -53,10 +56,13 @@ namespace IKS.DTM.DeviceDTM.Presentation
 
 namespace IKS.DTM.FDT.Runtime
 {
-    /// <summary>Records registrations in a table instead of the registry.</summary>
+    /// <summary>Records registrations in a table instead of the registry. The table lasts between runs in a file beside
+    /// the registered assembly (one tab-separated entry a line; no file while the table is empty).</summary>
     public static class CRTRegisterServices
     {
-        public enum RTCommProtocolId { FF, HART, PROFIBUS }
+        private const string TABLE_FILE = "registrations.txt";
+
+        public enum RTCommProtocolId { FF }
 
         public class Entry
         {
@@ -65,22 +71,51 @@ namespace IKS.DTM.FDT.Runtime
             public override string ToString() { return ProgId + " {" + ClassId + "} " + TypeName + " protocol=" + Protocol; }
         }
 
-        public static readonly Dictionary<string, Entry> Table = new Dictionary<string, Entry>();
+        /// <summary>The registrations recorded for the assembly's folder, by type name.</summary>
+        public static Dictionary<string, Entry> Table(Assembly a_asm)
+        {
+            var table = new Dictionary<string, Entry>();
+            var path = TablePath(a_asm);
+            if (File.Exists(path))
+                foreach (var f in File.ReadAllLines(path).Select(l => l.Split('\t')))
+                    table[f[0]] = new Entry
+                    {
+                        ProgId = f[1], ClassId = f[2], TypeName = f[3],
+                        Protocol = (RTCommProtocolId)Enum.Parse(typeof(RTCommProtocolId), f[4])
+                    };
+            return table;
+        }
+
+        private static string TablePath(Assembly a_asm)
+        {
+            return Path.Combine(Path.GetDirectoryName(a_asm.Location), TABLE_FILE);
+        }
+
+        private static void Save(Assembly a_asm, Dictionary<string, Entry> a_table)
+        {
+            if (a_table.Count == 0) { File.Delete(TablePath(a_asm)); return; }
+            File.WriteAllLines(TablePath(a_asm), a_table.Select(kv => string.Join("\t", kv.Key, kv.Value.ProgId,
+                kv.Value.ClassId, kv.Value.TypeName, kv.Value.Protocol.ToString())));
+        }
 
         public static void Register(Type t, RTCommProtocolId protocol)
         {
             var progId = (ProgIdAttribute)Attribute.GetCustomAttribute(t, typeof(ProgIdAttribute));
             var guid = (GuidAttribute)Attribute.GetCustomAttribute(t, typeof(GuidAttribute));
-            Table[t.FullName] = new Entry
+            var table = Table(t.Assembly);
+            table[t.FullName] = new Entry
             {
                 ProgId = progId != null ? progId.Value : t.FullName, ClassId = guid != null ? guid.Value : "",
                 TypeName = t.AssemblyQualifiedName, Protocol = protocol
             };
+            Save(t.Assembly, table);
         }
 
         public static void Unregister(Type t)
         {
-            Table.Remove(t.FullName);
+            var table = Table(t.Assembly);
+            table.Remove(t.FullName);
+            Save(t.Assembly, table);
         }
     }
 }

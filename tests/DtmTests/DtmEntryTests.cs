@@ -43,12 +43,12 @@ namespace DtmTests
         {
             var asm = typeof(CDtmMain).Assembly;
             FdtFrame.Program.RunRegistration(asm, true);
-            var entry = CRTRegisterServices.Table.Values.Single();
+            var entry = CRTRegisterServices.Table(asm).Values.Single();
             Assert.Equal("ff45d001_1_00.CDtmGUIControl", entry.ProgId);
             Assert.Equal(CDtmGUIControl.ClassId, entry.ClassId);
             Assert.Equal(CRTRegisterServices.RTCommProtocolId.FF, entry.Protocol);
             FdtFrame.Program.RunRegistration(asm, false);
-            Assert.Empty(CRTRegisterServices.Table);
+            Assert.Empty(CRTRegisterServices.Table(asm));
         }
     }
 }
