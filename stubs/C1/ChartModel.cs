@@ -7,13 +7,13 @@ using System.Drawing.Drawing2D;
 
 namespace C1.Win.C1Chart
 {
-    public enum SymbolShapeEnum { None, Box, Dot, Tri, Diamond, Cross }
-    public enum AlarmZoneShapeEnum { Rectangle, Ellipse }
-    public enum BorderStyleEnum { None, Solid, Dashed, Dotted }
-    public enum AttachMethodEnum { Coordinate, DataCoordinate, DataIndex, DataIndexY }
-    public enum LabelCompassEnum { North, South, East, West }
-    public enum ChartRegionEnum { Outside, ChartArea, PlotArea, Header }
-    public enum CoordinateFocusEnum { PlotArea, XCoord, YCoord }
+    public enum SymbolShapeEnum { None, Box, Dot, Tri }
+    public enum AlarmZoneShapeEnum { Rectangle }
+    public enum BorderStyleEnum { None, Solid }
+    public enum AttachMethodEnum { Coordinate, DataIndexY }
+    public enum LabelCompassEnum { North, East }
+    public enum ChartRegionEnum { Outside, PlotArea }
+    public enum CoordinateFocusEnum { PlotArea }
     public enum Chart2DTypeEnum { XYPlot, Bar }
 
     /// <summary>Base of the model parts: a change redraws the chart that owns the part.</summary>
@@ -176,7 +176,7 @@ namespace C1.Win.C1Chart
             return Owner.PlotContains(new PointF(px, py));
         }
 
-        /// <summary>The point nearest to the pixel (by the focus given): its series, index and distance in pixels.</summary>
+        /// <summary>The point nearest to the pixel: its series, index and distance in pixels.</summary>
         public bool CoordToDataIndex(int px, int py, CoordinateFocusEnum focus, ref int series, ref int point, ref int distance)
         {
             double best = double.MaxValue;
@@ -188,8 +188,7 @@ namespace C1.Win.C1Chart
                     PointF p = Owner.DataToPixel(this, ser.X.Values[i], Owner.StackedY(this, s, i));
                     if (double.IsNaN(p.X) || double.IsNaN(p.Y)) continue;
                     double dx = p.X - px, dy = p.Y - py;
-                    double d = focus == CoordinateFocusEnum.XCoord ? Math.Abs(dx)
-                             : focus == CoordinateFocusEnum.YCoord ? Math.Abs(dy) : Math.Sqrt(dx * dx + dy * dy);
+                    double d = Math.Sqrt(dx * dx + dy * dy);
                     if (d < best) { best = d; series = s; point = i; }
                 }
             }
@@ -249,9 +248,7 @@ namespace C1.Win.C1Chart
     public partial class AxisGrid : ChartPart
     {
         private bool m_Visible;
-        private double m_Spacing;
         public bool Visible { get { return m_Visible; } set { Set(ref m_Visible, value); } }
-        public double Spacing { get { return m_Spacing; } set { Set(ref m_Spacing, value); } }
     }
 
     public partial class Axis : ChartPart
@@ -424,7 +421,7 @@ namespace C1.Win.C1Chart
     {
         private string m_Text = "";
         private AttachMethodEnum m_AttachMethod;
-        private bool m_Visible = true, m_Connected;
+        private bool m_Visible = true;
         private int m_Offset;
         private LabelCompassEnum m_Compass = LabelCompassEnum.East;
         internal Rectangle Bounds;
@@ -441,8 +438,8 @@ namespace C1.Win.C1Chart
         public AttachMethodEnum AttachMethod { get { return m_AttachMethod; } set { Set(ref m_AttachMethod, value); } }
         public AttachMethodData AttachMethodData { get; private set; }
         public bool Visible { get { return m_Visible; } set { Set(ref m_Visible, value); } }
-        /// <summary>Draws a line from the attach point to the label.</summary>
-        public bool Connected { get { return m_Connected; } set { Set(ref m_Connected, value); } }
+        /// <summary>A line from the attach point to the label; no screen draws one.</summary>
+        public bool Connected { get; set; }
         /// <summary>Distance in pixels between the attach point and the label.</summary>
         public int Offset { get { return m_Offset; } set { Set(ref m_Offset, value); } }
         /// <summary>Side of the attach point the label sits on.</summary>
