@@ -3,7 +3,7 @@ Imports PrFunc_ff45d001
 Imports PrFunc_ff45d001.FunctionsDefinition
 
 ''' <summary>
-''' The conversion setup wizard (job S2), opened by the runtime as the frame opens it, in a shown window, and driven
+''' The conversion setup wizard, opened by the runtime as the frame opens it, in a shown window, and driven
 ''' through its step bar, its combos, its value boxes and its grid. The stored table starts empty unless a test says.
 ''' </summary>
 Public Class ConversionSetupTests

@@ -2,7 +2,7 @@ Imports System.Linq
 Imports PrFunc_ff45d001
 
 ''' <summary>
-''' S1: the conversion table editor CConversionTable_2, opened by the runtime on the stored table (30 points,
+''' The conversion table editor CConversionTable_2, opened by the runtime on the stored table (30 points,
 ''' levels 0..2900 mm, tank height 10000 mm).
 ''' </summary>
 Public Class ConversionTableTests
@@ -63,7 +63,7 @@ Public Class ConversionTableTests
     End Class
 
     <Fact>
-    Public Sub S1_AnEditedPointIsStoredOnAccept()
+    Public Sub AnEditedPointIsStoredOnAccept()
         Using e As New Editor()
             Assert.Equal(2900.0, e.Cell(30, 1))
             Assert.Equal(50.0, e.Cell(30, 2))

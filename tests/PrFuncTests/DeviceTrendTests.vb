@@ -2,7 +2,7 @@ Imports IKS.DTM.Runtime
 Imports PrFunc_ff45d001
 
 ''' <summary>
-''' S5/S6: the device trend and the measured-values screen on the device's analysis records.
+''' The device trend and the measured-values screen on the device's analysis records.
 ''' </summary>
 Public Class DeviceTrendTests
 

@@ -2,7 +2,7 @@ Imports IKS.DTM.Runtime
 Imports PrFunc_ff45d001
 
 ''' <summary>
-''' S4: the empty spectrum screen and the block transfer it runs against the device stand-in.
+''' The empty spectrum screen and the block transfer it runs against the device stand-in.
 ''' </summary>
 Public Class EmptySpectrumTests
     Private Const ES_OFFSET As Integer = 14

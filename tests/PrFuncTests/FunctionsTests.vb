@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports IKS.DTM.Runtime
 
 ''' <summary>
-''' The private functions (jobs F1-F11), called by name through the runtime as the frame calls them.
+''' The private functions, called by name through the runtime as the frame calls them.
 ''' </summary>
 Public Class FunctionsTests
     Private ReadOnly m_Dtm As JALDETO.DtmMainPrototypes.CDtmMainPrototypeFF = Runtime.Start()
@@ -30,7 +30,7 @@ Public Class FunctionsTests
     End Function
 
     <Fact>
-    Public Sub F1_WriteLockSetsAndClearsBit80AndGuardsWriting()
+    Public Sub WriteLockSetsAndClearsBit80AndGuardsWriting()
         Assert.True(CallFn("PostWrite_WriteLock", "WRITE_LOCK=2", "PROTECTION_STATUS=69"))
         Assert.Equal(&HC5, P("PROTECTION_STATUS").IntValue)
         Assert.False(CallFn("PreWrite_CheckProtection"))
@@ -51,7 +51,7 @@ Public Class FunctionsTests
     <InlineData("DEV_TYPE=70", "The connected device is another device type.")>
     <InlineData("DEV_REV=2", "The connected device has another device revision.")>
     <InlineData("DD_REV=2", "The connected device has another DD revision.")>
-    Public Sub F2_DeviceValidationReportsOnlyTheFirstMismatch(ByVal a_value As String, ByVal a_message As String)
+    Public Sub DeviceValidationReportsOnlyTheFirstMismatch(ByVal a_value As String, ByVal a_message As String)
         ' A wrong DD revision as well: only the first mismatch in the order of the arguments is shown.
         Dim ok As Boolean = CallFn("DeviceValidation", If(a_value = "", {}, {"DD_REV=3", a_value}))
         Assert.Equal(a_message = "", ok)
@@ -59,7 +59,7 @@ Public Class FunctionsTests
     End Sub
 
     <Fact>
-    Public Sub F3_GlobalValidateShowsTheItemsOfEachGroupByItsModeOnlyWhenNothingRuns()
+    Public Sub GlobalValidateShowsTheItemsOfEachGroupByItsModeOnlyWhenNothingRuns()
         CallFn("GlobalValidate", "CurrentAction=ae_DOWNLOADING", "TB.MODE_BLK.ACTUAL=16")
         Assert.Equal(TTreeItemFlags.ftf_NONE, P("TB.TANK_HEIGHT").TreeItemFlags)
         CallFn("GlobalValidate", "CurrentAction=ae_OPENDEVICEFILE")
@@ -69,7 +69,7 @@ Public Class FunctionsTests
     End Sub
 
     <Fact>
-    Public Sub F3_EndStructClosesGroupsAndLeavesArgumentsAfterTheLastMarker()
+    Public Sub EndStructClosesGroupsAndLeavesArgumentsAfterTheLastMarker()
         Dim a As FunctionArgument() = Args("0", "16", "0", "0", "1", "a", "b", "ENDSTRUCT", "128", "0", "0", "0", "c", "ENDSTRUCT", "ENDSTRUCT", "d")
         Assert.True(m_Rt.CallFunction("GlobalValidate", a))
         Assert.Equal({TTreeItemFlags.ftf_READ_ONLY_ITEM, TTreeItemFlags.ftf_HIDDEN_ITEM, TTreeItemFlags.ftf_READ_ONLY_ITEM, TTreeItemFlags.ftf_NONE},
@@ -83,7 +83,7 @@ Public Class FunctionsTests
     <InlineData(0, &H10, 0, "HHHH")>
     <InlineData(0, &H48, 3, "HHHH")>
     <InlineData(1, &H80, 0, "BBBB")>
-    Public Sub F3_PostReadBlockModeShowsItemsByModeBits(ByVal a_base As Integer, ByVal a_mode As Integer, ByVal a_count As Integer, ByVal a_flags As String)
+    Public Sub PostReadBlockModeShowsItemsByModeBits(ByVal a_base As Integer, ByVal a_mode As Integer, ByVal a_count As Integer, ByVal a_flags As String)
         Dim a As FunctionArgument() = Args(a_base.ToString, a_mode.ToString, "0", "0", a_count.ToString, "", "", "", "")
         For i As Integer = 5 To 8
             a(i).TreeItemFlags = TTreeItemFlags.ftf_HIDDEN_ITEM Or TTreeItemFlags.ftf_READ_ONLY_ITEM Or TTreeItemFlags.IsEnabled
@@ -96,7 +96,7 @@ Public Class FunctionsTests
     End Sub
 
     <Fact>
-    Public Sub F3_PostEditBlockModeReportsAnInconsistencyOnceUntilItIsMended()
+    Public Sub PostEditBlockModeReportsAnInconsistencyOnceUntilItIsMended()
         m_Rt.CallFunction("PostEdit_BlockMode", Args("1", "8", "152", "8", "0"))
         CallFn("PostEdit_BlockMode", "TB.MODE_BLK.TARGET=64")
         Assert.Equal({"Parameters inconsistent: The target mode is not a permitted mode." & vbNewLine & "Please correct the block mode."}, Messages)
@@ -120,12 +120,12 @@ Public Class FunctionsTests
     <InlineData("5", "64", False)>
     <InlineData("0", "64", True)>
     <InlineData("0", "8", False)>
-    Public Sub F3_BlockModeDependentParameterIsWrittenOnlyInOSOrIManWithoutValue(ByVal a_value As String, ByVal a_mode As String, ByVal a_ok As Boolean)
+    Public Sub BlockModeDependentParameterIsWrittenOnlyInOSOrIManWithoutValue(ByVal a_value As String, ByVal a_mode As String, ByVal a_ok As Boolean)
         Assert.Equal(a_ok, CallFn("PreWrite_BlockModeDependentParameter", "TB.SENSOR_OFFSET=" & a_value, "TB.MODE_BLK.ACTUAL=" & a_mode))
     End Sub
 
     <Fact>
-    Public Sub F4_VerifyConversionTableChecksSizeAndLevelRange()
+    Public Sub VerifyConversionTableChecksSizeAndLevelRange()
         Assert.True(CallFn("VerifyConversionTable", "CT_LEVEL_1=-5", "CT_LEVEL_30=10000"))
         Assert.False(CallFn("VerifyConversionTable", "CT_LEVEL_3=10000.5"))
         Assert.False(CallFn("VerifyConversionTable", "CT_LEVEL_3=200", "TB.LIN_TABLE_SIZE=5", "CT_TABLE_SIZE=4"))
@@ -138,7 +138,7 @@ Public Class FunctionsTests
     End Sub
 
     <Fact>
-    Public Sub F5_ConvertFFDateShowsTheRawDateAndTakesItBack()
+    Public Sub ConvertFFDateShowsTheRawDateAndTakesItBack()
         Assert.Equal(Dt("31/12/07 23:59:59.999"), CallFn("ConvertFFDate"))
         Assert.Equal("162E0403010208", CallFn("ConvertFFDate_ToFF", "ENTERED_TEXT=" & Dt("01/02/08 03:04:05.678")))
         Assert.Equal(Dt("01/02/08 03:04:05.678"), CallFn("ConvertFFDate", "TB.CALIBRATION_DATE=162E0403010208"))
@@ -148,7 +148,7 @@ Public Class FunctionsTests
     <InlineData("ConvertFFTimeOfDay", "TB.SYSTEM_TIME", "0036EE800001", "02/01/1984 01:00:00.000")>
     <InlineData("ConvertFFTimeDifference", "TB.OPERATING_TIME", "0000003C0002", "2#60")>
     <InlineData("ConvertFFTimeValue", "BLOCK_ALM.TIME_STAMP", "FFFFFFFFFFFFFFFF", "-1")>
-    Public Sub F5_TimeFormatsRoundTrip(ByVal a_function As String, ByVal a_param As String, ByVal a_raw As String, ByVal a_text As String)
+    Public Sub TimeFormatsRoundTrip(ByVal a_function As String, ByVal a_param As String, ByVal a_raw As String, ByVal a_text As String)
         Assert.Equal(Dt(a_text), CallFn(a_function, a_param & "=" & a_raw))
         Assert.Equal(a_raw, CallFn(a_function & "_ToFF", a_param & "=old", "ENTERED_TEXT=" & Dt(a_text)))
     End Sub
@@ -166,13 +166,13 @@ Public Class FunctionsTests
     <InlineData("ConvertFFTimeDifference_ToFF", "-1#0")>
     <InlineData("ConvertFFTimeDifference_ToFF", "60")>
     <InlineData("ConvertFFTimeValue_ToFF", "1.5")>
-    Public Sub F5_TextsOutOfRangeKeepTheOldRawValue(ByVal a_function As String, ByVal a_text As String)
+    Public Sub TextsOutOfRangeKeepTheOldRawValue(ByVal a_function As String, ByVal a_text As String)
         Dim param As String = m_Rt.DataModel.Tables("Function").Select("Name = '" & a_function & "'")(0)("Args").ToString.Split(";"c)(2)
         Assert.Equal("old", CallFn(a_function, param & "=old", "ENTERED_TEXT=" & Dt(a_text)))
     End Sub
 
     <Fact>
-    Public Sub F5_TimeStampAndUnitTexts()
+    Public Sub TimeStampAndUnitTexts()
         Assert.Equal(Dt("01/01/1972 00:00:00.001"), CallFn("ConvertTimeValueToTimeStamp"))
         ' Milliseconds from &H80000000 up (they overflowed to 0 before).
         Assert.Equal("0#4294967295", CallFn("ConvertFFTimeDifference", "TB.OPERATING_TIME=FFFFFFFF0000"))
@@ -185,17 +185,17 @@ Public Class FunctionsTests
     <InlineData("1", "3e2", "4", "old")>
     <InlineData("1", "300", "49", "old")>
     <InlineData("0", "300", "4", "old")>
-    Public Sub F6_UnsignedShownAsHex(ByVal a_direction As String, ByVal a_raw As String, ByVal a_digits As String, ByVal a_text As String)
+    Public Sub UnsignedShownAsHex(ByVal a_direction As String, ByVal a_raw As String, ByVal a_digits As String, ByVal a_text As String)
         Assert.Equal(a_text, m_Rt.CallFunction("ConvertUnsigned_ToHex", Args(a_direction, a_raw, "old", "0x", a_digits)))
     End Sub
 
     <Fact>
-    Public Sub F6_DiagnosisStatusShownAsHex()
+    Public Sub DiagnosisStatusShownAsHex()
         Assert.Equal("0x012C", CallFn("ConvertUnsigned_ToHex"))
     End Sub
 
     <Fact>
-    Public Sub F7_ConvertToOtherUnitsFillsEachTargetAndKeepsTheSourceUnit()
+    Public Sub ConvertToOtherUnitsFillsEachTargetAndKeepsTheSourceUnit()
         Assert.True(CallFn("ConvertToOtherUnits", "TB.TANK_HEIGHT=1000"))
         Assert.Equal(39.37, P("TB.TANK_HEIGHT_INCH").DoubleValue, 2)
         Assert.Equal(3.28, P("TB.TANK_HEIGHT_FEET").DoubleValue, 2)
@@ -203,7 +203,7 @@ Public Class FunctionsTests
     End Sub
 
     <Fact>
-    Public Sub F7_UnconvertibleUnitsAndAnUnpairedTargetAreReported()
+    Public Sub UnconvertibleUnitsAndAnUnpairedTargetAreReported()
         Assert.False(CallFn("ConvertToOtherUnits", "LENGTH_UNIT=1034"))
         Assert.Single(Messages)
         Messages.Clear()
@@ -214,7 +214,7 @@ Public Class FunctionsTests
     End Sub
 
     <Fact>
-    Public Sub F8_DeactivateParametersFollowsTheControlParameter()
+    Public Sub DeactivateParametersFollowsTheControlParameter()
         CallFn("DeactivateParameters", "TB.TANK_TYPE=3")
         Assert.Equal(TParameterFlags.pf_NORMALMODE_READONLY, P("PIPE_DIAMETER").ParameterFlags)
         CallFn("DeactivateParameters", "TB.TANK_TYPE=7")
@@ -229,18 +229,18 @@ Public Class FunctionsTests
     <Theory>
     <InlineData("GetRangePlusMinusPercent", "50.5", "-10", "20", "-12..60.6")>
     <InlineData("GetRangeForDeviation", "5", "2", "0", "-3..0")>
-    Public Sub F9_RangeTexts(ByVal a_function As String, ByVal a_0 As String, ByVal a_1 As String, ByVal a_2 As String, ByVal a_text As String)
+    Public Sub RangeTexts(ByVal a_function As String, ByVal a_0 As String, ByVal a_1 As String, ByVal a_2 As String, ByVal a_text As String)
         Assert.Equal(a_text, m_Rt.CallFunction(a_function, Args(a_0, a_1, a_2)))
     End Sub
 
     <Fact>
-    Public Sub F9_RangeOfTheOutputScale()
+    Public Sub RangeOfTheOutputScale()
         Assert.Equal("8..60", CallFn("GetRangePlusMinusPercent", "AI.OUT_SCALE.EU_0=10", "AI.OUT_SCALE.EU_100=50", "RANGE_MARGIN_PERCENT=20"))
         Assert.Equal("0..40", CallFn("GetRangeForDeviation"))
     End Sub
 
     <Fact>
-    Public Sub F10_F11_FrameMessageSwitchAndReturnTrue()
+    Public Sub FrameMessageSwitchAndReturnTrue()
         Assert.True(CallFn("SetResetSupressFrameMessages"))
         Assert.Equal("1", P("SUPPRESS_FRAME_MESSAGES").Value)
         Assert.True(CallFn("ReturnTrue"))

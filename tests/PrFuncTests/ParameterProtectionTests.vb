@@ -2,7 +2,7 @@ Imports IKS.DTM.Runtime
 Imports JALDETO.GUI.Controls
 
 ''' <summary>
-''' S7: the parameter protection screen, opened by the runtime, against the device stand-in.
+''' The parameter protection screen, opened by the runtime, against the device stand-in.
 ''' </summary>
 Public Class ParameterProtectionTests
     Private Shared Function Texts(ByVal a_screen As Control) As String
@@ -10,7 +10,7 @@ Public Class ParameterProtectionTests
     End Function
 
     <Fact>
-    Public Sub S7_LockAndUnlockWriteTheCommandAndKeepTheOtherBitsOfTheProtectionWord()
+    Public Sub LockAndUnlockWriteTheCommandAndKeepTheOtherBitsOfTheProtectionWord()
         Dim l_Rt As CRTContext = Runtime.Start().RTContext
         Dim l_Device As CDevice = CType(l_Rt.Environment.Communication, CDevice)
         l_Device.Items("PROTECTION_STATUS") = CStr(&H45)
@@ -35,7 +35,7 @@ Public Class ParameterProtectionTests
     End Sub
 
     <Fact>
-    Public Sub S7_WithoutDeviceItemsTheScreenSaysTheDeviceIsNotConnected()
+    Public Sub WithoutDeviceItemsTheScreenSaysTheDeviceIsNotConnected()
         Dim l_Rt As CRTContext = Runtime.Start().RTContext
         Dim l_Screen As Control = l_Rt.CallFunction("ParameterProtection", {New FunctionArgument("", "1"), New FunctionArgument("", "0")})
         Assert.Equal({"Parameter protection: The device is not connected."}, Messages)
