@@ -709,6 +709,7 @@ Friend Class CConversionTable_2
         Dim ImportFile As String = ""
         Dim MaxLen As Integer
         Dim Fr As System.IO.FileStream = Nothing
+        Dim sr As System.IO.StreamReader = Nothing
         Dim Rows As Integer = 0
         Try
 
@@ -724,7 +725,7 @@ Friend Class CConversionTable_2
                     Fr = System.IO.File.OpenRead(ImportFile)
                     MaxLen = CInt(Fr.Length)
                     If MaxLen > 0 Then
-                        Dim sr As New System.IO.StreamReader(ImportFile)
+                        sr = New System.IO.StreamReader(ImportFile)
                         Dim line As String
                         Dim separator() As String
                         ' The first line is read and dropped as a header; at most 30 data lines
@@ -804,7 +805,11 @@ Friend Class CConversionTable_2
                 Fr.Close()
             End If
         Catch ex As Exception
-
+            AppEnvironment.ShowMessage(Translator.GetEntry("ExpImp_ImportError"), Translator.GetEntry("Ctrl_ExportImport"), MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+        Finally
+            ' Also after a line that ends the import early.
+            If sr IsNot Nothing Then sr.Close()
+            If Fr IsNot Nothing Then Fr.Close()
         End Try
     End Sub
 

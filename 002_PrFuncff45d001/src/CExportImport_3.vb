@@ -86,6 +86,8 @@ Public Class CExportImport_3
 
     Private Const C_FILE_IDENTIFICATION As String = "OW5200 DATA 1.00"
 
+    Private Const SERVICE_CODE_ROUNDS As Integer = 10000
+
 
     Private m_ActualState As eState
     Private m_HeaderDeviceID As CDeviceTrendStructures.SDeviceID
@@ -335,10 +337,14 @@ Public Class CExportImport_3
 
         ' Argument 136 holds m_EmptySpectrumHex, which is empty unless a spectrum read finished
         ' successfully in this run, only while the file is written; the stored spectrum is put
-        ' back after. This method has no exception handling around ExportData, and it returns True
-        ' on every path that reaches the end.
-        Call l_CRecordsFile.ExportData(a_FileName, l_strArray, Me.txtCommentBlock.Text, Me.FunctionArguments)
-        Me.FunctionArguments(136).Value = l_StoredSpectrumHex
+        ' back after. A file that cannot be written returns False.
+        Try
+            Call l_CRecordsFile.ExportData(a_FileName, l_strArray, Me.txtCommentBlock.Text, Me.FunctionArguments)
+        Catch ex As Exception
+            Return False
+        Finally
+            Me.FunctionArguments(136).Value = l_StoredSpectrumHex
+        End Try
         Return True
 
     End Function
@@ -474,9 +480,9 @@ Public Class CExportImport_3
                 Me.FunctionArguments(47).IntValue = Convert.ToInt32(a_Conv.LengthUnit)
                 Me.FunctionArguments(48).IntValue = Convert.ToInt32(a_Conv.VolumeUnit)
 
-                ' With exactly one point neither branch runs. The count and units are written, but
-                ' the 60 table slots keep their previous values.
-                If a_Conv.PointsNum >= 2 Then
+                ' The points are copied and the slots after the last filled on from it; a table
+                ' without points zeroes the 60 slots.
+                If a_Conv.PointsNum >= 1 Then
                     'copy of exist values
                     For l_CntrConv1 = 0 To a_Conv.PointsNum - 1
                         Me.FunctionArguments(49 + l_CntrConv1).DoubleValue = CType(a_Conv.Level(l_CntrConv1), Double)
@@ -703,7 +709,8 @@ Public Class CExportImport_3
                                 Else
                                     ' The spectrum read is asynchronous. Back and Next stay
                                     ' disabled, and JobFinished decides whether the wizard moves
-                                    ' to Step2 or returns to Step0.
+                                    ' to Step2 or returns to Step0. A read that does not start
+                                    ' stays in Step0.
                                     If Me.cbxExportES.Checked = True Then
                                         Me.CJaldetoProgressBar1.BackButtonEnabled = False
                                         Me.CJaldetoProgressBar1.NextButtonEnabled = False
@@ -711,7 +718,10 @@ Public Class CExportImport_3
                                         'rozsir
                                         Me.HBT_1.Init(Me.FunctionArguments, Me.AppEnvironment)
 
-                                        Me.HBT_1.ReadEmptySpectrum(ES_OFFSET)
+                                        If Me.HBT_1.ReadEmptySpectrum(ES_OFFSET) = False Then
+                                            a_NewState = 0
+                                            Me.State = a_NewState
+                                        End If
 
                                     Else
                                         ' Export without the spectrum has nothing to read in
@@ -823,16 +833,17 @@ Public Class CExportImport_3
     End Sub
 
     Private Sub txtEnterPassword_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtEnterPassword.TextChanged
-        ' Checked only at exactly 6 characters, which is also MaxLength. Two entries are accepted.
+        ' Checked only at exactly 6 characters, which is also MaxLength. Two entries are accepted: the
+        ' data model's two service codes.
         ' A wrong entry is left in the box, so it must be deleted before another try.
         If Me.txtEnterPassword.Text.Length = 6 Then
-            If Me.txtEnterPassword.Text = "121314" Then
+            If Me.IsServiceCode(Me.txtEnterPassword.Text, 0) Then
                 Me.m_ServicePasswordEntered = True
                 Me.AppEnvironment.ShowMessage(Me.Translator.GetEntry("ExpImp_PasswordAccepted"), Me.Translator.GetEntry("ExpImp_Header"), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                 ' Clearing the box fires TextChanged again with length 0, which does nothing.
                 Me.txtEnterPassword.Text = ""
                 Me.UpdateGUI()
-            ElseIf Me.txtEnterPassword.Text = "434241" Then
+            ElseIf Me.IsServiceCode(Me.txtEnterPassword.Text, 1) Then
                 Me.m_ServicePasswordEntered = True
                 Me.AppEnvironment.ShowMessage(Me.Translator.GetEntry("ExpImp_PasswordAccepted"), Me.Translator.GetEntry("ExpImp_Header"), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                 Me.txtEnterPassword.Text = ""
@@ -842,6 +853,18 @@ Public Class CExportImport_3
             End If
         End If
     End Sub
+
+    ''' <summary>
+    ''' True when a_Text is the service code of row a_Row of the data model's ServiceCode table, which holds a
+    ''' salted hash of each code, not the code.
+    ''' </summary>
+    Private Function IsServiceCode(ByVal a_Text As String, ByVal a_Row As Integer) As Boolean
+        Dim l_Codes As TurboDataSet.CTurboDataTable = CUtils.GetTable("DTMDataModel.xml", "ServiceCode", Me.AppEnvironment)
+        If l_Codes Is Nothing OrElse a_Row >= l_Codes.getRowCount Then Return False
+        Dim l_Hash As New Security.Cryptography.Rfc2898DeriveBytes(a_Text, Convert.FromBase64String(l_Codes.getItem("Salt", a_Row)), _
+                                                                    SERVICE_CODE_ROUNDS, Security.Cryptography.HashAlgorithmName.SHA256)
+        Return Convert.ToBase64String(l_Hash.GetBytes(32)) = l_Codes.getItem("Hash", a_Row)
+    End Function
 
     Private Sub rbActionImport_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles rbActionImport.CheckedChanged
         Me.UpdateGUI()

@@ -195,8 +195,7 @@ Friend Class CFBT_2
 #End Region ' Source of Data
 
     ''' <summary>
-    ''' Exceptions are shown to the user and swallowed. The job keeps its current state and no
-    ''' JobFinished is raised for that failure.
+    ''' Exceptions are shown to the user and end the job as ConnectionBroken.
     ''' </summary>
     Private Sub ReadParameter(ByVal aArgIndex As Integer)
         Try
@@ -206,6 +205,7 @@ Friend Class CFBT_2
             m_Comm.readAsync(m_FunArgs(aArgIndex).CommunicationItem)
         Catch e As Exception
             m_AppEnv.ShowMessage("Error reading parameter" & vbCrLf & e.Message, "Read Request", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            CancelJob(eJobFinishedReason.ConnectionBroken)
         End Try
     End Sub
 
@@ -219,6 +219,7 @@ Friend Class CFBT_2
             m_Comm.readAsyncGroup(aCommItems)
         Catch e As Exception
             m_AppEnv.ShowMessage("Error reading parameters" & vbCrLf & e.Message, "Read Request", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            CancelJob(eJobFinishedReason.ConnectionBroken)
         End Try
     End Sub
 
@@ -229,6 +230,7 @@ Friend Class CFBT_2
             m_Comm.writeAsync(m_FunArgs(aArgIndex).CommunicationItem, aArgValue)
         Catch e As Exception
             m_AppEnv.ShowMessage("Error writing parameter" & vbCrLf & e.Message, "Write Request", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            CancelJob(eJobFinishedReason.ConnectionBroken)
         End Try
     End Sub
 
@@ -240,6 +242,7 @@ Friend Class CFBT_2
             m_Comm.writeAsyncGroup(aCommItems, aArgValues)
         Catch e As Exception
             m_AppEnv.ShowMessage("Error writing parameters" & vbCrLf & e.Message, "Write Request", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            CancelJob(eJobFinishedReason.ConnectionBroken)
         End Try
     End Sub
 
@@ -297,11 +300,15 @@ Friend Class CFBT_2
             End If
             Select Case m_JobCtrl.State
                 Case eStates.CompleteUpload
-                    ' A failed item is not counted down and doesn't cancel the upload. Success
-                    ' is raised here only when the counter is already zero.
+                    ' A failed item is counted down as a read one and doesn't cancel the upload,
+                    ' but marks it failed: the last reply ends it with TranfserError.
+                    For Each IFA As IKS.DTM.PrivateFunctions.IFunctionArgument In m_FunArgs
+                        If IFA.CommunicationItem = a_args.Item Then m_ParameterCounter -= 1
+                    Next
+                    m_JobCtrl.TaskFailed = True
                     If m_ParameterCounter <> 0 Then Exit Sub
                     m_JobCtrl.State = eStates.NoAction
-                    RaiseEvent JobFinished(eJobFinishedReason.Success)
+                    RaiseEvent JobFinished(eJobFinishedReason.TranfserError)
                 Case eStates.RaiseJobFinishEvent
                     CancelJob(eJobFinishedReason.TranfserError)
                     Exit Sub
@@ -334,7 +341,7 @@ Friend Class CFBT_2
                 Next
                 If m_ParameterCounter <> 0 Then Exit Sub
                 m_JobCtrl.State = eStates.NoAction
-                RaiseEvent JobFinished(eJobFinishedReason.Success)
+                RaiseEvent JobFinished(IIf(m_JobCtrl.TaskFailed, eJobFinishedReason.TranfserError, eJobFinishedReason.Success))
             Case eStates.RaiseJobFinishEvent
                 m_JobCtrl.State = eStates.NoAction
                 RaiseEvent JobFinished(m_JobCtrl.FinishReason)
@@ -430,10 +437,11 @@ Friend Class CFBT_2
 
     ''' <summary>
     ''' Layout from the offset: +0 update parameter, +3..+12 data, +14 update timeout, +15
-    ''' repeat timeout. Always returns True; the outcome arrives through JobFinished.
+    ''' repeat timeout. False when InitJob refuses the job or its first request fails; else the
+    ''' outcome arrives through JobFinished.
     ''' </summary>
     Public Function ReadEmptySpectrum(ByVal aEmptySpectrumOffset As Integer) As Boolean
-        InitJob(aEmptySpectrumOffset + 0)
+        If Not InitJob(aEmptySpectrumOffset + 0) Then Return False
         m_JobCtrl.UpdateParam = aEmptySpectrumOffset + 0
         m_JobCtrl.DataBeginParam = aEmptySpectrumOffset + 3
         m_JobCtrl.DataEndParam = aEmptySpectrumOffset + 12
@@ -441,7 +449,7 @@ Friend Class CFBT_2
         m_JobCtrl.RepeatTimeout = m_FunArgs(aEmptySpectrumOffset + 15).DoubleValue
         m_JobCtrl.State = eStates.EmptySpectrumStartUpdateRead
         WriteParameter(m_JobCtrl.UpdateParam, (1).ToString)
-        Return True
+        Return Not m_JobCtrl.TaskFailed
     End Function
 
     ''' <summary>
@@ -449,7 +457,7 @@ Friend Class CFBT_2
     ''' the update parameter instead of writing it. aESData must not be Nothing.
     ''' </summary>
     Public Function WriteEmptySpectrum(ByVal aEmptySpectrumOffset As Integer, ByVal aESData As String) As Boolean
-        InitJob(aEmptySpectrumOffset + 0)
+        If Not InitJob(aEmptySpectrumOffset + 0) Then Return False
         m_JobCtrl.UpdateParam = aEmptySpectrumOffset + 0
         m_JobCtrl.DataBeginParam = aEmptySpectrumOffset + 3
         m_JobCtrl.DataEndParam = aEmptySpectrumOffset + 12
@@ -477,7 +485,7 @@ Friend Class CFBT_2
 
         m_JobCtrl.State = eStates.EmptySpectrumActionInProgress
         ReadParameter(m_JobCtrl.UpdateParam)
-        Return True
+        Return Not m_JobCtrl.TaskFailed
     End Function
 
     ''' <summary>
@@ -485,7 +493,7 @@ Friend Class CFBT_2
     ''' repeat timeout.
     ''' </summary>
     Public Function ReadAnalysisData(ByVal aAnalysisDataOffset As Integer) As Boolean
-        InitJob(aAnalysisDataOffset + 0)
+        If Not InitJob(aAnalysisDataOffset + 0) Then Return False
         m_JobCtrl.UpdateParam = aAnalysisDataOffset + 0
         m_JobCtrl.DataBeginParam = aAnalysisDataOffset + 1
         m_JobCtrl.DataEndParam = aAnalysisDataOffset + 11
@@ -493,7 +501,7 @@ Friend Class CFBT_2
         m_JobCtrl.RepeatTimeout = m_FunArgs(aAnalysisDataOffset + 13).DoubleValue
         m_JobCtrl.State = eStates.AnalysisStartUpdate
         WriteParameter(m_JobCtrl.UpdateParam, (1).ToString)
-        Return True
+        Return Not m_JobCtrl.TaskFailed
     End Function
 
     Public Function GetAD(ByRef a_ArrB() As Byte, ByVal a_Src As String, ByVal a_AnalysisDataSize As Integer) As Boolean
@@ -626,11 +634,10 @@ Friend Class CFBT_2
     ''' <summary>
     ''' aDataParamCount is used as the inclusive last index, and aDataStartParam is also the
     ''' argument InitJob checks. Items without a communication item are skipped. If none remain,
-    ''' CommItems stays Nothing: ReadParameters then shows an error and the job stays in
-    ''' CompleteUpload with no JobFinished.
+    ''' CommItems stays Nothing: ReadParameters then shows an error and ends the job.
     ''' </summary>
     Public Sub UploadConfigData(ByVal aDataStartParam As Integer, ByVal aDataParamCount As Integer)
-        InitJob(aDataStartParam)
+        If Not InitJob(aDataStartParam) Then Exit Sub
         m_JobCtrl.DataBeginParam = aDataStartParam
         m_JobCtrl.DataEndParam = aDataParamCount
         Dim CommItems() As String = Nothing

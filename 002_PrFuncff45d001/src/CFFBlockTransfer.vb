@@ -191,7 +191,7 @@ Friend Class CFFBlockTransfer
     Public Function ReadEmptySpectrum(ByVal aEmptySpectrumOffset As Integer) As Boolean
         ' Argument layout from the offset: +0 is the update parameter, +3 to +12 are ten data
         ' parameters, +14 is the first wait and +15 the repeat wait, in milliseconds.
-        InitJob(aEmptySpectrumOffset + 0)
+        If Not InitJob(aEmptySpectrumOffset + 0) Then Return False
         m_JobCtrl.UpdateParam = aEmptySpectrumOffset + 0
         m_JobCtrl.DataBeginParam = aEmptySpectrumOffset + 3
         m_JobCtrl.DataEndParam = aEmptySpectrumOffset + 12
@@ -200,15 +200,15 @@ Friend Class CFFBlockTransfer
 
         m_JobCtrl.State = eStates.EmptySpectrumStartUpdateRead
         ' Writing 1 to the update parameter starts the job, and its write confirmation starts the
-        ' first wait.
+        ' first wait. A request that fails at once has ended the job already.
         WriteParameter(m_JobCtrl.UpdateParam, 1.ToString)
-        Return True
+        Return IsInProgress
     End Function
     Public Function WriteEmptySpectrum(ByVal aEmptySpectrumOffset As Integer, ByVal aESData As String) As Boolean
         Dim lTempString As String
         Dim lIndex As Integer
 
-        InitJob(aEmptySpectrumOffset + 0)
+        If Not InitJob(aEmptySpectrumOffset + 0) Then Return False
         m_JobCtrl.UpdateParam = aEmptySpectrumOffset + 0
         m_JobCtrl.DataBeginParam = aEmptySpectrumOffset + 3
         m_JobCtrl.DataEndParam = aEmptySpectrumOffset + 12
@@ -235,7 +235,7 @@ Friend Class CFFBlockTransfer
         ' Writing starts only after polling UpdateParam reads 0. Any other value waits
         ' RepeatTimeout and polls again.
         ReadParameter(m_JobCtrl.UpdateParam)
-        Return True
+        Return IsInProgress
     End Function
 #End Region
     '************************************************************************
@@ -244,7 +244,7 @@ Friend Class CFFBlockTransfer
 
         ' Argument layout from the offset: +0 is the update parameter, +1 to +11 are eleven data
         ' parameters, +12 is the first wait and +13 the repeat wait.
-        InitJob(aAnalysisDataOffset + 0)
+        If Not InitJob(aAnalysisDataOffset + 0) Then Return False
         m_JobCtrl.UpdateParam = aAnalysisDataOffset + 0
         m_JobCtrl.DataBeginParam = aAnalysisDataOffset + 1
         m_JobCtrl.DataEndParam = aAnalysisDataOffset + 11
@@ -254,7 +254,7 @@ Friend Class CFFBlockTransfer
         m_JobCtrl.State = eStates.AnalysisStartUpdate
         WriteParameter(m_JobCtrl.UpdateParam, 1.ToString)
 
-        Return True
+        Return IsInProgress
 
     End Function
 #End Region
@@ -338,7 +338,7 @@ Friend Class CFFBlockTransfer
 
         ' The size check keeps the four swaps (i_ind to i_ind + 7) inside the array. If it fails
         ' they are left unswapped and True is still returned.
-        If i_ind <> 65535 AndAlso size > i_ind + 8 Then
+        If i_ind <> 65535 AndAlso size >= i_ind + 8 Then
             For i = 0 To 3
                 Array.Reverse(a_ArrB, i_ind + 2 * i, 2)
             Next i
@@ -465,6 +465,7 @@ Friend Class CFFBlockTransfer
             m_Comm.readAsync(m_FunArgs(aArgIndex).CommunicationItem)
         Catch lEx As Exception
             m_AppEnv.ShowMessage(("Error reading parameter" + ControlChars.CrLf + lEx.Message), "Read Request", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            CancelJob(eJobFinishedReason.ConnectionBroken)
         End Try
     End Sub
 
@@ -479,6 +480,7 @@ Friend Class CFFBlockTransfer
             m_Comm.readAsyncGroup(aCommItems)
         Catch lEx As Exception
             m_AppEnv.ShowMessage(("Error reading parameters" + ControlChars.CrLf + lEx.Message), "Read Request", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            CancelJob(eJobFinishedReason.ConnectionBroken)
         End Try
     End Sub
 
@@ -490,6 +492,7 @@ Friend Class CFFBlockTransfer
             m_Comm.writeAsync(m_FunArgs(aArgIndex).CommunicationItem, aArgValue)
         Catch lEx As Exception
             m_AppEnv.ShowMessage(("Error writing parameter" + ControlChars.CrLf + lEx.Message), "Write Request", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            CancelJob(eJobFinishedReason.ConnectionBroken)
         End Try
     End Sub
 
@@ -504,6 +507,7 @@ Friend Class CFFBlockTransfer
             m_Comm.writeAsyncGroup(aCommItems, aArgValues)
         Catch lEx As Exception
             m_AppEnv.ShowMessage(("Error writing parameters" + ControlChars.CrLf + lEx.Message), "Write Request", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            CancelJob(eJobFinishedReason.ConnectionBroken)
         End Try
     End Sub
 #End Region
@@ -735,10 +739,11 @@ Friend Class CFFBlockTransfer
     End Sub
 
     ''' <summary>
-    ''' Elapsed is raised on the control's thread (SynchronizingObject, set in Init).
+    ''' Elapsed is raised on the control's thread (SynchronizingObject, set in Init); one queued
+    ''' before Close may arrive after it has dropped m_Timer.
     ''' </summary>
     Private Sub TimeElapsed(ByVal a_Obj As Object, ByVal a_EventArgs As System.Timers.ElapsedEventArgs) Handles m_Timer.Elapsed
-        m_Timer.Enabled = False
+        CType(a_Obj, System.Timers.Timer).Enabled = False
         If (m_JobCtrl.CancelJob) Then
             CancelJob(eJobFinishedReason.UserRequest)
             Exit Sub

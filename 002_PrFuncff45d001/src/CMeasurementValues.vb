@@ -138,9 +138,9 @@ Public Class CMeasurementValues
             Case CDeviceTrendStructures.VolumeFormat.v_t
                 _result = (a_value * 0.001).ToString("0.###;0.###;0.###") + " Ton"
             Case CDeviceTrendStructures.VolumeFormat.v_sht
-                _result = (a_value * 0.0009842065361352905).ToString("0.###;0.###;0.###") + " L Ton"
-            Case CDeviceTrendStructures.VolumeFormat.v_lt
                 _result = (a_value * 0.0011023170704821535).ToString("0.###;0.###;0.###") + " S Ton"
+            Case CDeviceTrendStructures.VolumeFormat.v_lt
+                _result = (a_value * 0.0009842065361352905).ToString("0.###;0.###;0.###") + " L Ton"
             Case CDeviceTrendStructures.VolumeFormat.v_m
                 _result = (a_value * 0.001).ToString("0.###;0.###;0.###") + " m"
             Case CDeviceTrendStructures.VolumeFormat.v_cm

@@ -565,6 +565,9 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
 
                 ' Einheitenwechsel durchführen
                 CUnitConversion.DoUnitConversion(l_argArray, AppEnvironment)
+                ' The conversion has set the Previous argument to the new unit; the tables below
+                ' are converted from the old one too.
+                FunctionArguments(idx_OldUnit).IntValue = l_OldUnit
             End If
 
             If (a_unit = eConversionTableHeader.LengthUnit) Then
@@ -3426,6 +3429,8 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
             End If
 
         Catch ex As Exception
+            AppEnvironment.ShowMessage(Translator.GetEntry("ExpImp_ExportError"), Translator.GetEntry("Ctrl_ConversionTable"), _
+                                MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
         End Try
     End Sub
 

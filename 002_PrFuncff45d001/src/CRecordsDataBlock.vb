@@ -217,14 +217,14 @@ Friend Class CRecordsDataBlock
         Try
             Dim l_bHeader(BLOCK_HEADER_LENGTH - 1) As Byte, l_int16 As Int16
             fs.Position = a_Off
-            fs.Read(l_bHeader, 0, BLOCK_HEADER_LENGTH)
+            If fs.Read(l_bHeader, 0, BLOCK_HEADER_LENGTH) < BLOCK_HEADER_LENGTH Then Throw New IO.EndOfStreamException
             l_int16 = BitConverter.ToInt16(l_bHeader, eHeader_BLOCK.DataLength)
             ' Preserve keeps the 16 header bytes already read, and the payload is appended after
             ' them. A short file, a negative length or a failed read ends in the catch, which
             ' leaves the block invalid.
             ReDim Preserve l_bHeader(BLOCK_HEADER_LENGTH + l_int16 - 1)
             fs.Position = a_Off + BLOCK_HEADER_LENGTH
-            fs.Read(l_bHeader, BLOCK_HEADER_LENGTH, l_int16)
+            If fs.Read(l_bHeader, BLOCK_HEADER_LENGTH, l_int16) < l_int16 Then Throw New IO.EndOfStreamException
             CreateBlock(l_bHeader, 0)
         Catch ex As Exception
             CreateBlock(Nothing, 0)
@@ -416,7 +416,6 @@ Friend Class CRecordsDataBlock
                 End Select
 
                 CreateBlock(l_bFinalArray, 0)
-                m_BlockInvalid = False
             End If
         Catch ex
             m_BlockInvalid = True
@@ -595,8 +594,8 @@ Friend Class CRecordsDataBlock
         ' An upper bound of 138 gives 139 bytes. The fields start after the first 6 payload bytes,
         ' so the payload needs at least 145 bytes.
         Dim l_bData(SIZE_OF_NUMERIC_AND_ANALOG_DATA) As Byte
-        If m_DataPortion.Length < (6 + l_bData.Length) Then Return False
         If m_BlockInvalid = True Then Return False
+        If m_DataPortion.Length < (6 + l_bData.Length) Then Return False
         If m_BlockHeader.BlockIdentification <> eBlockID.AnalisisData Then Return False
 
         Array.Copy(m_DataPortion, 6, l_bData, 0, l_bData.Length)
@@ -735,13 +734,13 @@ Friend Class CRecordsDataBlock
                 Exit Sub
             End If
 
-            ' Header fields are read at fixed offsets 0 to 15 of the array.
+            ' Header fields are read at offsets 0 to 15 from a_Off.
             If (a_Off + BLOCK_HEADER_LENGTH) <= a_arr.Length Then
-                m_BlockHeader.BlockIdentification = BitConverter.ToInt16(a_arr, eHeader_BLOCK.BlockIdentification)
-                m_BlockHeader.TimeStamp_ms = BitConverter.ToInt32(a_arr, eHeader_BLOCK.TimeStamp_ms)
-                m_BlockHeader.TimeStamp_days = BitConverter.ToInt32(a_arr, eHeader_BLOCK.TimeStamp_Date)
-                m_BlockHeader.DataLength = BitConverter.ToInt16(a_arr, eHeader_BLOCK.DataLength)
-                m_BlockHeader.Unused = BitConverter.ToInt32(a_arr, eHeader_BLOCK.Unused)
+                m_BlockHeader.BlockIdentification = BitConverter.ToInt16(a_arr, a_Off + eHeader_BLOCK.BlockIdentification)
+                m_BlockHeader.TimeStamp_ms = BitConverter.ToInt32(a_arr, a_Off + eHeader_BLOCK.TimeStamp_ms)
+                m_BlockHeader.TimeStamp_days = BitConverter.ToInt32(a_arr, a_Off + eHeader_BLOCK.TimeStamp_Date)
+                m_BlockHeader.DataLength = BitConverter.ToInt16(a_arr, a_Off + eHeader_BLOCK.DataLength)
+                m_BlockHeader.Unused = BitConverter.ToInt32(a_arr, a_Off + eHeader_BLOCK.Unused)
             Else
                 m_BlockInvalid = True
                 Exit Sub
@@ -771,7 +770,7 @@ Friend Class CRecordsDataBlock
                         Exit Sub
                     End If
 
-                    l_nPointsNum = BitConverter.ToInt16(a_arr, BLOCK_HEADER_LENGTH)
+                    l_nPointsNum = BitConverter.ToInt16(a_arr, a_Off + BLOCK_HEADER_LENGTH)
                     ' Point count must be 0 to 30, and DataLength exactly 4 + 8 × count. Example:
                     ' 30 points need 244 bytes.
                     If (l_nPointsNum > MAXI_POINT_NUMBER_IN_CONVERSION_TABLE) Or (l_nPointsNum < 0) Then
@@ -788,7 +787,7 @@ Friend Class CRecordsDataBlock
                         Exit Sub
                     End If
                 Case eBlockID.AnalisisData
-                    l_nPointsNum = BitConverter.ToInt16(a_arr, BLOCK_HEADER_LENGTH)
+                    l_nPointsNum = BitConverter.ToInt16(a_arr, a_Off + BLOCK_HEADER_LENGTH)
                     ' The first Int16 of an analysis payload must be at least DataLength.
                     If l_nPointsNum < m_BlockHeader.DataLength Then
                         m_BlockInvalid = True
@@ -979,10 +978,9 @@ Friend Class CRecordsDataBlock
             Case 1092
                 retVal = 62
             Case 1096
-                retVal = 64
+                retVal = 65
             Case 1095
-                ' 1095 and 1096 both map to 64, and the reverse table maps 64 to 1096 only, so
-                ' 1095 comes back as 1096. Codes not listed become 0.
+                ' Short ton is HART 64, long ton 65. Codes not listed become 0.
                 retVal = 64
         End Select
 
@@ -1025,6 +1023,8 @@ Friend Class CRecordsDataBlock
             Case 62
                 retVal = 1092
             Case 64
+                retVal = 1095
+            Case 65
                 retVal = 1096
         End Select
 

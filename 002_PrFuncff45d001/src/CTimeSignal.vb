@@ -591,7 +591,7 @@ Public Class CTimeSignal
         Select Case Convert.ToInt32(a_FFPAUnitCode)
             Case 1010 'meter
                 l_Result = a_Value * 1000.0R
-            Case 1012 'decimeter
+            Case 1012 'centimeter
                 l_Result = a_Value * 10.0R
             Case 1013 'millimeter
                 l_Result = a_Value
@@ -631,7 +631,7 @@ Public Class CTimeSignal
                 l_result = a_value * 1000
             Case 1019 ' inch
                 l_result = a_value * 25.4
-            Case 1012 'decimeter
+            Case 1012 'centimeter
                 l_result = a_value * 10
             Case 1013 ' millimeter
                 l_result = a_value * 1
@@ -667,7 +667,7 @@ Public Class CTimeSignal
                 l_result = a_value * 1000
             Case 1019 ' inch
                 l_result = a_value * 25.4
-            Case 1012 'decimeter
+            Case 1012 'centimeter
                 l_result = a_value * 10
             Case 1013 ' millimeter
                 l_result = a_value * 1

@@ -350,8 +350,8 @@ Public Class CUpDownEmptySpectrum
         End If
     End Sub
     Private Sub DataToExternalControlUpdated() Handles MyBase.UpdateDataToExternalControlFinished
-        SetButtonsState()
         m_ES_DTMRawData = FunctionArguments(27).Value
+        SetButtonsState()
     End Sub
     Private Sub DataFromExternalControlUpdated() Handles MyBase.UpdateDataFromExternalControlFinished
         SetButtonsState()

@@ -173,12 +173,16 @@ Public Class ConversionSetupTests
     Public Sub CancelAfterAUnitChangeLeavesTheStoredTableInTheResetUnit()
         Open("CT_TABLE_SIZE=30")
         Press("Next")
+        ' A length unit change converts the dimensions first, then the table from the same previous unit.
+        m_Dtm.RTContext.SetParameter("LENGTH_UNIT", "1010")
+        Assert.Equal(2.9, Stored("CT_LEVEL_30"), 6)
         m_Dtm.RTContext.SetParameter("CONVERSION_UNIT", "1038")
         Assert.Equal(50000.0, Stored("CT_VOLUME_30"), 6)
         Press("Cancel")
         Assert.Equal(1034.0, Stored("CONVERSION_UNIT"))
         Assert.Equal(1034.0, Stored("CT_PREVIOUS_VOLUME_UNIT"))
         Assert.Equal(50.0, Stored("CT_VOLUME_30"), 6)
+        Assert.Equal(2900.0, Stored("CT_LEVEL_30"), 6)
     End Sub
 
 End Class

@@ -177,7 +177,7 @@ Public Class DeviceTrendTests
             Assert.Equal({"Level [" & Lengths(Format) & "]", "Distance [" & Lengths(Format) & "]"}, Labels(View(Of CMeasurementValues)(Trend)).Take(2))
         Next
         Dim Volumes = {Tuple.Create(0, "12.5 m3"), Tuple.Create(1, "12500 l"), Tuple.Create(2, "3302.151 US Gal"),
-                       Tuple.Create(4, "441.43 ft3"), Tuple.Create(15, "12.5 m3/h")}
+                       Tuple.Create(4, "441.43 ft3"), Tuple.Create(8, "13.779 S Ton"), Tuple.Create(15, "12.5 m3/h")}
         For Each c In Volumes
             Dim Trend = Offline("DISPLAY_VOLUME_UNIT=" & c.Item1)
             Trend.AddRecord(Date.Now, Record(0, 0, 12500, 12500, 0))

@@ -101,6 +101,40 @@ Public Class EmptySpectrumTests
     End Sub
 
     <Fact>
+    Public Sub DownloadFollowsTheStoredSpectrumTheRuntimeHandsIn()
+        Dim Dtm = Runtime.Start()
+        Using Host As New Form
+            Dim Screen = CType(Show(Dtm, "CUpDownEmptySpectrum", Host, "ES_COMPLETEDATA="), CUpDownEmptySpectrum)
+            Assert.False(Screen.btnDownload.Enabled)
+            Dtm.RTContext.SetParameter("ES_COMPLETEDATA", Device(Dtm).Blocks(0).Data)
+            Assert.True(Screen.btnDownload.Enabled)
+            Dtm.RTContext.SetParameter("ES_COMPLETEDATA", "")
+            Assert.False(Screen.btnDownload.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AJobWithoutTheDevicesItemOrConnectionDoesNotStart()
+        Dim Dtm = Runtime.Start()
+        Dim Args As FunctionArgument() = Nothing
+        Dim Reasons As New List(Of CFFBlockTransfer.eJobFinishedReason)
+        Dim Hbt = Transfer(Dtm, "20", Args, Reasons)
+        ' No item for the update parameter: nothing is sent, nothing runs.
+        Args(ES_OFFSET) = New FunctionArgument(Args(ES_OFFSET).Name, Args(ES_OFFSET).Value)
+        Assert.False(Hbt.ReadEmptySpectrum(ES_OFFSET))
+        Assert.False(Hbt.IsInProgress)
+        Assert.False(WaitFor(Function() Reasons.Count > 0, 0.5))
+
+        ' No connection: the request fails at once and the job ends.
+        Hbt = New CFFBlockTransfer
+        Dim Handle As IntPtr = Hbt.Handle
+        AddHandler Hbt.JobFinished, Sub(r) Reasons.Add(r)
+        Hbt.Init(Dtm.RTContext.BuildArguments("CUpDownEmptySpectrum"), New CAppEnvironment(Dtm.RTContext.DtmFolder, Nothing))
+        Assert.False(Hbt.ReadEmptySpectrum(ES_OFFSET))
+        Assert.Equal({CFFBlockTransfer.eJobFinishedReason.ConnectionBroken}, Reasons.ToArray())
+    End Sub
+
+    <Fact>
     Public Sub FailuresEndTheJobWithTheReasonOfTheStepThatFailed()
         Dim Cases = {
             Tuple.Create("offline", True, CFFBlockTransfer.eJobFinishedReason.ConnectionBroken),

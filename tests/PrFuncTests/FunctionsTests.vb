@@ -237,6 +237,14 @@ Public Class FunctionsTests
     Public Sub RangeOfTheOutputScale()
         Assert.Equal("8..60", CallFn("GetRangePlusMinusPercent", "AI.OUT_SCALE.EU_0=10", "AI.OUT_SCALE.EU_100=50", "RANGE_MARGIN_PERCENT=20"))
         Assert.Equal("0..40", CallFn("GetRangeForDeviation"))
+        ' With a decimal comma in the culture both range texts keep the point.
+        Dim Culture As CultureInfo = CultureInfo.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            Assert.Equal("0..3.5", CallFn("GetRangeForDeviation", "AI.OUT_SCALE.EU_100=5.5", "AI.OUT_SCALE.EU_0=2"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
     End Sub
 
     <Fact>

@@ -589,10 +589,11 @@ Namespace GeneralUse
                 Dim l_difference As Single
                 l_difference = Math.Abs(l_setpoint - l_actvalue)
 
+                ' A point is the decimal sign in any culture, as in GetRangePlusMinusPercent.
                 If (a_args(2).IntValue = 0) Then
-                    l_returntxt = -l_difference & "..0"
+                    l_returntxt = (-l_difference).ToString.Replace(",", ".") & "..0"
                 Else
-                    l_returntxt = "0.." & l_difference
+                    l_returntxt = "0.." & l_difference.ToString.Replace(",", ".")
                 End If
             Catch ex As System.Exception
                 If (a_args(2).IntValue = 0) Then

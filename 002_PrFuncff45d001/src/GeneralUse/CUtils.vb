@@ -395,7 +395,7 @@ Out:
                 For i As Integer = 0 To l_dt.getRowCount - 1
                     l_ValueList = l_ValueList & l_dt.getItem(a_Name1, i) & ":" & l_dt.getItem(a_Name2, i) & ";"
                 Next
-                l_ValueList = l_ValueList.Remove(l_ValueList.Length - 1, 1)
+                If l_ValueList <> String.Empty Then l_ValueList = l_ValueList.Remove(l_ValueList.Length - 1, 1)
             End If
             Return l_ValueList
         Catch ex As Exception
