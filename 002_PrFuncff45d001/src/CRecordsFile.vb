@@ -43,6 +43,11 @@ Friend Class CRecordsFile
         l_Blocks(2).Init(CRecordsDataBlock.eBlockID.EmptySpectrumData, Date.Now, a_args, ES_HEX_OFFSET)
         l_Blocks(3) = New CRecordsDataBlock
         l_Blocks(3).Init(CRecordsDataBlock.eBlockID.CommentData, a_Comment)
+        ' A block its builder rejected fails the export before the file is touched: the file
+        ' could not be read back without it.
+        For Each l_Block In l_Blocks
+            If l_Block.IsBlockInvalid Then Throw New IO.InvalidDataException("A block of the export is invalid.")
+        Next
 
         l_fs = New IO.FileStream(a_FileName, IO.FileMode.Create, IO.FileAccess.Write)
         Try
@@ -53,7 +58,6 @@ Friend Class CRecordsFile
             For l_i = 0 To 3
                 l_Writer.Write(a_args(l_i).Value)
             Next
-            ' A block its builder rejected is left out.
             For Each l_Block In l_Blocks
                 If l_Block.GetBlockData(l_Data) Then
                     l_Writer.Write(l_Data)
