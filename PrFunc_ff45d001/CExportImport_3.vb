@@ -496,10 +496,10 @@ Public Class CExportImport_3
                     'add others
                     For l_CntrConv2 = a_Conv.PointsNum To 29
                         l_ConversionPoint += 1
-                        Me.FunctionArguments(49 + l_CntrConv2).DoubleValue = CType(l_ConversionPoint, Double)
+                        Me.FunctionArguments(49 + l_CntrConv2).DoubleValue = l_ConversionPoint
 
                         l_ConversionVolume += 1
-                        Me.FunctionArguments(79 + l_CntrConv2).DoubleValue = CType(l_ConversionVolume, Double)
+                        Me.FunctionArguments(79 + l_CntrConv2).DoubleValue = l_ConversionVolume
                     Next
 
                 ElseIf a_Conv.PointsNum = 0 Then
@@ -695,7 +695,7 @@ Public Class CExportImport_3
 
                                 ' An empty name keeps the wizard in Step0.
                                 If Me.m_FileName = "" Then
-                                    a_NewState = 0
+                                    a_NewState = eState.Step0
                                     Me.State = a_NewState
                                 ElseIf Me.rbActionImport.Checked = True Then
                                     ' Cleared first, so a failed load shows no stale device
@@ -703,7 +703,7 @@ Public Class CExportImport_3
                                     Me.txtDeviceDescr.Text = ""
                                     If Me.UploadDataFromFile(Me.m_FileName) = False Then
                                         Me.AppEnvironment.ShowMessage(Me.Translator.GetEntry("ExpImp_FileIsCorrupted"), Me.Translator.GetEntry("ExpImp_Header"), MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
-                                        a_NewState = 0
+                                        a_NewState = eState.Step0
                                         Me.State = a_NewState
                                     End If
                                 Else
@@ -719,20 +719,20 @@ Public Class CExportImport_3
                                         Me.HBT_1.Init(Me.FunctionArguments, Me.AppEnvironment)
 
                                         If Me.HBT_1.ReadEmptySpectrum(ES_OFFSET) = False Then
-                                            a_NewState = 0
+                                            a_NewState = eState.Step0
                                             Me.State = a_NewState
                                         End If
 
                                     Else
                                         ' Export without the spectrum has nothing to read in
                                         ' Step1, so it goes straight to Step2.
-                                        a_NewState = 2
+                                        a_NewState = eState.Step2
                                         Me.State = a_NewState
                                     End If
                                 End If
                             Else
                                 Me.AppEnvironment.ShowMessage(Me.Translator.GetEntry("msg_PrivateDialogDisabled"), Me.Translator.GetEntry("ExpImp_Header"), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
-                                a_NewState = 0
+                                a_NewState = eState.Step0
                                 Me.State = a_NewState
                             End If
                         End If
@@ -752,8 +752,8 @@ Public Class CExportImport_3
                                                 MessageBoxButtons.OK, _
                                                 Windows.Forms.MessageBoxIcon.Warning, _
                                                 MessageBoxDefaultButton.Button1)
-                                a_NewState = 1
-                                Me.State = 1
+                                a_NewState = eState.Step1
+                                Me.State = eState.Step1
 
                             End If
                         End If
@@ -890,13 +890,11 @@ Public Class CExportImport_3
     ''' result stays in Step0 without a message.
     ''' </summary>
     Private Sub JobFinished(ByVal a_Reason As CFFBlockTransfer.eJobFinishedReason) Handles HBT_1.JobFinished
-        Dim l_UnknownStr As String = Me.Translator.GetEntry("ExpImp_Header")
-        Dim l_UnknownText As String = Me.Translator.GetEntry("msg_ES_UploadFailed")
-        Dim l_CFFBlockTransfer_TefSpectrum As CFFBlockTransfer.T_EmptySpectrum
+        Dim l_EmptySpectrum As CFFBlockTransfer.T_EmptySpectrum
 
         Me.HBT_1.Visible = False 'hide gui
         Me.m_ActualState = eState.Step0
-        Me.State = 0
+        Me.State = eState.Step0
 
         Me.m_EmptySpectrumHex = ""
 
@@ -905,13 +903,13 @@ Public Class CExportImport_3
 
                 Dim l_bytedata As String = Me.HBT_1.ExtractedData
 
-                Select Case Me.HBT_1.GetES(l_CFFBlockTransfer_TefSpectrum, l_bytedata)
+                Select Case Me.HBT_1.GetES(l_EmptySpectrum, l_bytedata)
 
                     Case CFFBlockTransfer.eESDataTest.ES_NotExist, CFFBlockTransfer.eESDataTest.ES_Correct
                         Me.m_EmptySpectrumHex = l_bytedata
 
                         Me.m_ActualState = eState.Step2
-                        Me.State = 2
+                        Me.State = eState.Step2
 
                 End Select
 

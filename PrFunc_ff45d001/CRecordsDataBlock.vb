@@ -348,66 +348,66 @@ Friend Class CRecordsDataBlock
                         ReDim Preserve l_bFinalArray(BLOCK_HEADER_LENGTH + CONFIG_BLOCK_LENGTH - 1)
 
                         ' The tag takes 10 bytes, truncated or space-padded.
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 0, a_args(a_off + 0).Value, 10)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 0, a_args(a_off + eCfgData.Tag).Value, 10)
                         ' Units are stored as one-byte codes. Codes the table does not know are
                         ' written as 0.
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 10, ConvertFFPAUnitToHART(Convert.ToUInt16(a_args(a_off + 1).IntValue)))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 11, ConvertFFPAUnitToHART(Convert.ToUInt16(a_args(a_off + 2).IntValue)))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 12, CType(a_args(a_off + 3).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 13, CType(a_args(a_off + 4).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 14, CType(a_args(a_off + 5).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 15, CType(a_args(a_off + 6).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 16, CType(a_args(a_off + 7).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 17, CType(a_args(a_off + 8).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 18, CType(a_args(a_off + 9).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 19, CType(a_args(a_off + 10).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 20, CType(a_args(a_off + 11).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 21, CType(a_args(a_off + 12).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 22, CType(a_args(a_off + 13).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 23, CType(a_args(a_off + 14).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 24, CType(a_args(a_off + 15).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 25, CType(a_args(a_off + 16).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 26, CType(a_args(a_off + 17).IntValue, Byte))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 27, CType(a_args(a_off + 18).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 10, ConvertFFPAUnitToHART(Convert.ToUInt16(a_args(a_off + eCfgData.LengthUnit).IntValue)))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 11, ConvertFFPAUnitToHART(Convert.ToUInt16(a_args(a_off + eCfgData.ConversionUnit).IntValue)))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 12, CType(a_args(a_off + eCfgData.DisplayLanguage).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 13, CType(a_args(a_off + eCfgData.DisplayLengthUnit).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 14, CType(a_args(a_off + eCfgData.DisplayVolumeUnit).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 15, CType(a_args(a_off + eCfgData.OutputFct).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 16, CType(a_args(a_off + eCfgData.OutputRange).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 17, CType(a_args(a_off + eCfgData.OutputErrorDelay).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 18, CType(a_args(a_off + eCfgData.MeasuringMode).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 19, CType(a_args(a_off + eCfgData.TankType).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 20, CType(a_args(a_off + eCfgData.AntennaType).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 21, CType(a_args(a_off + eCfgData.PipeEnable).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 22, CType(a_args(a_off + eCfgData.OverfillDetectionEnable).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 23, CType(a_args(a_off + eCfgData.MultipleReflectionEnable).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 24, CType(a_args(a_off + eCfgData.EmptySpectrumEnable).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 25, CType(a_args(a_off + eCfgData.PeakLostAlarm).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 26, CType(a_args(a_off + eCfgData.TemperatureAlarm).IntValue, Byte))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 27, CType(a_args(a_off + eCfgData.OverfillAlarm).IntValue, Byte))
                         ' The reader takes two bytes each at 28 and 30. The writes run in
                         ' ascending offset order, so anything written wider than its slot here is
                         ' overwritten by the field that follows.
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 28, a_args(a_off + 19).IntValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 30, a_args(a_off + 20).IntValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 32, a_args(a_off + 21).IntValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 34, a_args(a_off + 22).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 38, a_args(a_off + 23).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 42, a_args(a_off + 24).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 46, a_args(a_off + 25).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 50, a_args(a_off + 26).IntValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 52, a_args(a_off + 27).IntValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 54, a_args(a_off + 28).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 58, a_args(a_off + 29).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 62, a_args(a_off + 30).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 66, a_args(a_off + 31).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 70, a_args(a_off + 32).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 74, a_args(a_off + 33).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 78, a_args(a_off + 34).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 82, a_args(a_off + 35).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 86, a_args(a_off + 36).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 90, a_args(a_off + 37).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 94, a_args(a_off + 38).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 98, a_args(a_off + 39).DoubleValue)
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 102, a_args(a_off + 40).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 28, a_args(a_off + eCfgData.MiniAmplitudeRequired).IntValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 30, a_args(a_off + eCfgData.MaxiAmplitudeRequired).IntValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 32, a_args(a_off + eCfgData.MiniPeakRequired).IntValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 34, a_args(a_off + eCfgData.TankHeight).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 38, a_args(a_off + eCfgData.TimeConstant).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 42, a_args(a_off + eCfgData.CurrentScale_Min).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 46, a_args(a_off + eCfgData.CurrentScale_Max).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 50, a_args(a_off + eCfgData.AntennaExtension).IntValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 52, a_args(a_off + eCfgData.DistancePiece).IntValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 54, a_args(a_off + eCfgData.BlockingDistance).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 58, a_args(a_off + eCfgData.PipeDiameter).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 62, a_args(a_off + eCfgData.PipeHeight).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 66, a_args(a_off + eCfgData.TracingVelocity).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 70, a_args(a_off + eCfgData.EpsilonRProduct).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 74, a_args(a_off + eCfgData.CorrectionOffset).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 78, a_args(a_off + eCfgData.CorrectionFactor).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 82, a_args(a_off + eCfgData.OverfillDetectionThreshold).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 86, a_args(a_off + eCfgData.MiniPlausibleWindow).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 90, a_args(a_off + eCfgData.MiniSweepFrequency).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 94, a_args(a_off + eCfgData.MaxiSweepFrequency).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 98, a_args(a_off + eCfgData.MaxiTankHeight).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 102, a_args(a_off + eCfgData.MiniStillwell).DoubleValue)
                         ' The last float occupies 106 to 109, which fills exactly the 110
                         ' configuration bytes.
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 106, a_args(a_off + 41).DoubleValue)
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 106, a_args(a_off + eCfgData.MaxiStillwell).DoubleValue)
                     Case eBlockID.ConversionData
-                        l_numOfPoints = a_args(a_off + 0).IntValue
+                        l_numOfPoints = a_args(a_off + eConversionData.Points).IntValue
                         ' Payload is a 2-byte count, two unit bytes, then a level/volume float
                         ' pair per point. Example: 3 points give DataLength 28, with levels at
                         ' payload 4, 12, 20 and volumes at 8, 16, 24.
                         SetDataToArray(l_bFinalArray, eHeader_BLOCK.DataLength, CShort(4 + l_numOfPoints * 8))
                         ReDim Preserve l_bFinalArray(BLOCK_HEADER_LENGTH + 4 + l_numOfPoints * 8 - 1)
 
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 0, l_RC.IntToUInt16(a_args(a_off + 0).IntValue))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 2, ConvertFFPAUnitToHART(Convert.ToUInt16(a_args(a_off + 1).IntValue)))
-                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 3, ConvertFFPAUnitToHART(Convert.ToUInt16(a_args(a_off + 2).IntValue)))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 0, l_RC.IntToUInt16(a_args(a_off + eConversionData.Points).IntValue))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 2, ConvertFFPAUnitToHART(Convert.ToUInt16(a_args(a_off + eConversionData.LevelUnit).IntValue)))
+                        SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 3, ConvertFFPAUnitToHART(Convert.ToUInt16(a_args(a_off + eConversionData.VolumeUnit).IntValue)))
 
                         For l_i = 0 To l_numOfPoints - 1
                             SetDataToArray(l_bFinalArray, BLOCK_HEADER_LENGTH + 4 + 8 * l_i, a_args(a_off + eConversionData.LevelValues + l_i).DoubleValue)
@@ -431,15 +431,15 @@ Friend Class CRecordsDataBlock
         If m_BlockInvalid = False Then
             ReDim a_arr(BLOCK_HEADER_LENGTH + m_DataPortion.Length - 1)
             l_bOneVar = BitConverter.GetBytes(m_BlockHeader.BlockIdentification)
-            Array.Copy(l_bOneVar, 0, a_arr, 0, 2)
+            Array.Copy(l_bOneVar, 0, a_arr, eHeader_BLOCK.BlockIdentification, 2)
             l_bOneVar = BitConverter.GetBytes(m_BlockHeader.TimeStamp_ms)
-            Array.Copy(l_bOneVar, 0, a_arr, 2, 4)
+            Array.Copy(l_bOneVar, 0, a_arr, eHeader_BLOCK.TimeStamp_ms, 4)
             l_bOneVar = BitConverter.GetBytes(m_BlockHeader.TimeStamp_days)
-            Array.Copy(l_bOneVar, 0, a_arr, 6, 4)
+            Array.Copy(l_bOneVar, 0, a_arr, eHeader_BLOCK.TimeStamp_Date, 4)
             l_bOneVar = BitConverter.GetBytes(m_BlockHeader.DataLength)
-            Array.Copy(l_bOneVar, 0, a_arr, 10, 2)
+            Array.Copy(l_bOneVar, 0, a_arr, eHeader_BLOCK.DataLength, 2)
             l_bOneVar = BitConverter.GetBytes(m_BlockHeader.Unused)
-            Array.Copy(l_bOneVar, 0, a_arr, 12, 4)
+            Array.Copy(l_bOneVar, 0, a_arr, eHeader_BLOCK.Unused, 4)
             Array.Copy(m_DataPortion, 0, a_arr, BLOCK_HEADER_LENGTH, m_DataPortion.Length)
 
             Return True
@@ -453,7 +453,7 @@ Friend Class CRecordsDataBlock
         Dim l_uint16 As UInt16
         If m_BlockInvalid = True Then Return False
         ' The configuration block ID is 0.
-        If m_BlockHeader.BlockIdentification <> 0 Then Return False
+        If m_BlockHeader.BlockIdentification <> eBlockID.ConfigurationData Then Return False
         If m_DataPortion.Length <> CONFIG_BLOCK_LENGTH Then Return False
 
         GetDataFromArr(a_cfg.Tag, m_DataPortion, 0, 10)
@@ -508,7 +508,7 @@ Friend Class CRecordsDataBlock
     End Function
 
     Friend Function GetBlockData(ByRef a_con As CDeviceTrendStructures.SConversion) As Boolean
-        Dim l_int8 As Byte, l_int16 As Short, l_count As Integer
+        Dim l_uint8 As Byte, l_int16 As Short, l_count As Integer
         Dim l_i As Integer
 
         If m_BlockInvalid = True Then Return False
@@ -518,10 +518,10 @@ Friend Class CRecordsDataBlock
         GetDataFromArr(l_int16, m_DataPortion, 0)
         ' Only the low byte of the stored 16-bit count is kept.
         a_con.PointsNum = CByte(l_int16 Mod 256)
-        GetDataFromArr(l_int8, m_DataPortion, 2)
-        a_con.LengthUnit = ConvertHARTUnitToFFPA(l_int8)
-        GetDataFromArr(l_int8, m_DataPortion, 3)
-        a_con.VolumeUnit = ConvertHARTUnitToFFPA(l_int8)
+        GetDataFromArr(l_uint8, m_DataPortion, 2)
+        a_con.LengthUnit = ConvertHARTUnitToFFPA(l_uint8)
+        GetDataFromArr(l_uint8, m_DataPortion, 3)
+        a_con.VolumeUnit = ConvertHARTUnitToFFPA(l_uint8)
         l_count = Integer.Parse(a_con.PointsNum.ToString)
         If l_count = 0 Then Return True
         ' A one-point table passes CreateBlock but is rejected here. A zero-point table returns
@@ -582,7 +582,7 @@ Friend Class CRecordsDataBlock
             Array.Copy(m_DataPortion, 20, a_es.EmptySpectrumData, 0, a_es.EmptySpectrumData.Length)
             ' Only the low 16 bits of size plus 24 are kept. Example: 1000 gives 1024, and 65520
             ' gives 8.
-            a_es.TotalSize = BitConverter.ToUInt16(BitConverter.GetBytes(CInt(lSizeCount + 24)), 0)
+            a_es.TotalSize = BitConverter.ToUInt16(BitConverter.GetBytes(lSizeCount + 24), 0)
         Catch ex As Exception
             Return False
         End Try
@@ -757,15 +757,11 @@ Friend Class CRecordsDataBlock
                 Case eBlockID.ConfigurationData
                     ' A configuration payload must be exactly CONFIG_BLOCK_LENGTH (110) bytes.
                     If m_BlockHeader.DataLength <> CONFIG_BLOCK_LENGTH Then
-                        Dim l_err As Short
-                        l_err = m_BlockHeader.DataLength
                         m_BlockInvalid = True
                         Exit Sub
                     End If
                 Case eBlockID.ConversionData
                     If m_BlockHeader.DataLength < 4 Then
-                        Dim l_err As Short
-                        l_err = m_BlockHeader.DataLength
                         m_BlockInvalid = True
                         Exit Sub
                     End If

@@ -117,7 +117,7 @@ Friend Class CRecordsFile
             l_Offset += l_Block.BlockLength
         Loop
 
-        If Not (l_Found(0) And l_Found(1) And l_Found(2)) Then
+        If Not (l_Found(CRecordsDataBlock.eBlockID.ConfigurationData) And l_Found(CRecordsDataBlock.eBlockID.ConversionData) And l_Found(CRecordsDataBlock.eBlockID.EmptySpectrumData)) Then
             Me.Close()
             Return False
         End If
