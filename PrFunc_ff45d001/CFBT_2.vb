@@ -464,9 +464,7 @@ Friend Class CFBT_2
         m_JobCtrl.UpdateTimeout = m_FunArgs(aEmptySpectrumOffset + 14).DoubleValue
         m_JobCtrl.RepeatTimeout = m_FunArgs(aEmptySpectrumOffset + 15).DoubleValue
 
-        Dim idx As Integer
         Dim substr As String
-        idx = 0
         Dim i As Integer
         For i = m_JobCtrl.DataBeginParam To m_JobCtrl.DataEndParam
             ' Splits into 10 chunks of up to 222 characters. E.g. 1500 characters give six
@@ -480,7 +478,6 @@ Friend Class CFBT_2
                 aESData = String.Empty
             End If
             m_FunArgs(i).Value = substr
-            idx += 1
         Next
 
         m_JobCtrl.State = eStates.EmptySpectrumActionInProgress
@@ -555,17 +552,17 @@ Friend Class CFBT_2
             Return eESDataTest.ES_WrongPointsNum
         End If
         'Type 0 => Uint, Type 1 => Int
-        Dim BytesForOneValue As Integer
+        Dim ExpectedSize As Integer
         Select Case ES.Header.Type
             Case 0
-                BytesForOneValue = ES.Header.PointsNum * 2
+                ExpectedSize = ES.Header.PointsNum * 2
             Case 1
-                BytesForOneValue = ES.Header.PointsNum * 4
+                ExpectedSize = ES.Header.PointsNum * 4
             Case Else
                 Return eESDataTest.ES_WrongSpectrumType
         End Select
 
-        If BytesForOneValue <> ES.Header.SpectrumSize Then
+        If ExpectedSize <> ES.Header.SpectrumSize Then
             Return eESDataTest.ES_WrongSpectrumSize
         End If
         ' Data bytes actually present after the header.
@@ -632,14 +629,14 @@ Friend Class CFBT_2
     End Structure
 
     ''' <summary>
-    ''' aDataParamCount is used as the inclusive last index, and aDataStartParam is also the
+    ''' aDataEndParam is used as the inclusive last index, and aDataStartParam is also the
     ''' argument InitJob checks. Items without a communication item are skipped. If none remain,
     ''' CommItems stays Nothing: ReadParameters then shows an error and ends the job.
     ''' </summary>
-    Public Sub UploadConfigData(ByVal aDataStartParam As Integer, ByVal aDataParamCount As Integer)
+    Public Sub UploadConfigData(ByVal aDataStartParam As Integer, ByVal aDataEndParam As Integer)
         If Not InitJob(aDataStartParam) Then Exit Sub
         m_JobCtrl.DataBeginParam = aDataStartParam
-        m_JobCtrl.DataEndParam = aDataParamCount
+        m_JobCtrl.DataEndParam = aDataEndParam
         Dim CommItems() As String = Nothing
         Dim idx As Integer
         idx = 0

@@ -206,7 +206,6 @@ Friend Class CFFBlockTransfer
     End Function
     Public Function WriteEmptySpectrum(ByVal aEmptySpectrumOffset As Integer, ByVal aESData As String) As Boolean
         Dim lTempString As String
-        Dim lIndex As Integer
 
         If Not InitJob(aEmptySpectrumOffset + 0) Then Return False
         m_JobCtrl.UpdateParam = aEmptySpectrumOffset + 0
@@ -215,7 +214,6 @@ Friend Class CFFBlockTransfer
         m_JobCtrl.UpdateTimeout = m_FunArgs(aEmptySpectrumOffset + 14).DoubleValue
         m_JobCtrl.RepeatTimeout = m_FunArgs(aEmptySpectrumOffset + 15).DoubleValue
 
-        lIndex = 0
         For n As Integer = m_JobCtrl.DataBeginParam To m_JobCtrl.DataEndParam
             ' The data is split into 222-char pieces, one per data parameter, in order. A string
             ' shorter than 10 * 222 leaves the later parameters empty, and text past 2220 chars is
@@ -228,7 +226,6 @@ Friend Class CFFBlockTransfer
                 aESData = String.Empty
             End If
             Me.m_FunArgs(n).Value = lTempString
-            lIndex = lIndex + 1
         Next
 
         m_JobCtrl.State = eStates.EmptySpectrumActionInProgress
@@ -659,11 +656,11 @@ Friend Class CFFBlockTransfer
                     Exit Sub
                 End If
 
-                Dim m_FunArg As IFunctionArgument
-                For Each m_FunArg In m_FunArgs
+                Dim lFunArg As IFunctionArgument
+                For Each lFunArg In m_FunArgs
                     ' Every argument whose item matches the reply counts. Two arguments sharing an
                     ' item both append the value and both decrement the counter.
-                    If m_FunArg.CommunicationItem = a_args.Item Then
+                    If lFunArg.CommunicationItem = a_args.Item Then
                         m_JobCtrl.DataString += a_args.Value
                         m_ParameterCounter -= 1
                         Me.ProgBar.SetValue(Me.ProgBar.Value + 1.0#)
@@ -715,18 +712,18 @@ Friend Class CFFBlockTransfer
                     Exit Sub
                 End If
 
-                Dim m_FunArg As IFunctionArgument
-                For Each m_FunArg In m_FunArgs
-                    If m_FunArg.CommunicationItem = a_args.Item Then
+                Dim lFunArg As IFunctionArgument
+                For Each lFunArg In m_FunArgs
+                    If lFunArg.CommunicationItem = a_args.Item Then
                         m_ParameterCounter -= 1
                         Me.ProgBar.SetValue(Me.ProgBar.Value + 1.0#)
                     End If
                 Next
 
                 If (m_ParameterCounter > 0) Then
-                    Dim la As Integer
-                    la = m_JobCtrl.DataEndParam - m_ParameterCounter + 1
-                    WriteParameter(la, m_FunArgs(la).Value)
+                    Dim lArgIndex As Integer
+                    lArgIndex = m_JobCtrl.DataEndParam - m_ParameterCounter + 1
+                    WriteParameter(lArgIndex, m_FunArgs(lArgIndex).Value)
                     Exit Sub
                 End If
 

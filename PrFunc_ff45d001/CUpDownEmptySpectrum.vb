@@ -295,8 +295,7 @@ Public Class CUpDownEmptySpectrum
                     s = HBT_1.ExtractedData
                     ' The extracted data is validated first. Only ES_Correct data is offered for
                     ' storing.
-                    Dim b As CFFBlockTransfer.eESDataTest = HBT_1.GetES(TrendStruct, s)
-                    If b = CFFBlockTransfer.eESDataTest.ES_Correct Then
+                    If HBT_1.GetES(TrendStruct, s) = CFFBlockTransfer.eESDataTest.ES_Correct Then
                         MsgText = Translator.GetEntry("msg_ES_Uploaded")
                         ' If the user answers No, the previous stored spectrum is kept and the
                         ' chart stays hidden from the upload click.
@@ -307,12 +306,10 @@ Public Class CUpDownEmptySpectrum
                                                 MessageBoxIcon.Question, _
                                                 MessageBoxDefaultButton.Button2 _
                                                 ) = DialogResult.Yes Then
-                            Dim ESCreationDate As MIDETRA.DTM.PrivateFunctions.IFunctionArgument
                             ' This is the same argument slot the constructor reads. The value is
                             ' set before RaiseUpdateDataEvent so that the event publishes the new
                             ' spectrum.
-                            ESCreationDate = FunctionArguments(27)
-                            ESCreationDate.Value = s
+                            FunctionArguments(27).Value = s
                             RaiseUpdateDataEvent()
                             m_ES_DTMRawData = s
                             If m_ES_DTMRawData <> "" Then
