@@ -20,7 +20,7 @@ Public Class CFFParameterProtection
 
     Public Sub New(ByVal a_args() As IFunctionArgument, ByVal a_env As IAppEnvironment)
         MyBase.New(a_args, a_env)
-        Translator.AddDictionaryFile("PrFunc_ff45d001")
+        Translator.AddDictionaryFile(CLibTypes.PRIVATE_DICTIONARY_FILE_NAME)
         lblHeader.SetBounds(8, 8, 480, 24)
         lblHeader.Font = New Font(Font, FontStyle.Bold)
         lblState.SetBounds(8, 48, 480, 40)

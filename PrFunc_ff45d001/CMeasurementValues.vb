@@ -345,12 +345,12 @@ Public Class CMeasurementValues
 
         Dim _level As Double = 0.0
         Dim _FullmeasureDistance As Double = 0.0
-        Dim _levelMaxMeter As Double = 10.0
+        Dim _levelMaxMillimeter As Double = 10.0
         Dim _displayLevelLengthFormat As Integer = 0
 
         Dim _distance As Double = 0.0
-        Dim _DistanceMaxMeter As Double = 10.0
-        Dim _DistanceMinMeter As Double = 0.0
+        Dim _DistanceMaxMillimeter As Double = 10.0
+        Dim _DistanceMinMillimeter As Double = 0.0
         Dim _displayDistanceLengthFormat As Integer = 0
 
         Dim _volume As Double = 00.0
@@ -388,12 +388,11 @@ Public Class CMeasurementValues
             ' The level is measured from the tank bottom, so the lower bound is 0.
             _FullmeasureDistance = 0.0
 
-            ' This holds millimetres, the same scale as the level reading.
-            _levelMaxMeter = GetLengthValueInMillimeters(_Config.TankHeight, _Config.LengthUnit)
+            _levelMaxMillimeter = GetLengthValueInMillimeters(_Config.TankHeight, _Config.LengthUnit)
             _displayLevelLengthFormat = _Config.DisplayLengthUnit
             _distance = _NumData.valDistance
-            _DistanceMinMeter = GetLengthValueInMillimeters(_Config.BlockingDistance, _Config.LengthUnit)
-            _DistanceMaxMeter = GetLengthValueInMillimeters(_Config.TankHeight, _Config.LengthUnit)
+            _DistanceMinMillimeter = GetLengthValueInMillimeters(_Config.BlockingDistance, _Config.LengthUnit)
+            _DistanceMaxMillimeter = GetLengthValueInMillimeters(_Config.TankHeight, _Config.LengthUnit)
             _displayDistanceLengthFormat = _Config.DisplayLengthUnit
             _volume = _NumData.valVolume
             _MinTankVolumeLiter = 0.0
@@ -415,7 +414,7 @@ Public Class CMeasurementValues
         ' Level and tank height are both in millimetres, so the bar is level over tank height in
         ' percent. For example, 2500 mm in a 10000 mm tank gives 25. A zero height gives NaN or
         ' Infinity rather than an exception.
-        _percentValue = (_level - _FullmeasureDistance) * 100 / (_levelMaxMeter - _FullmeasureDistance)
+        _percentValue = (_level - _FullmeasureDistance) * 100 / (_levelMaxMillimeter - _FullmeasureDistance)
         ' Every bar is drawn at least MIN_VALUE so a zero reading still shows a sliver. NaN fails
         ' this comparison and is drawn as MIN_VALUE.
         If _percentValue >= MIN_VALUE Then
@@ -429,7 +428,7 @@ Public Class CMeasurementValues
 
         ' Distance is scaled between blocking distance and tank height. For example, 2400 mm with
         ' a 500 mm blocking distance and a 10000 mm height gives 1900 * 100 / 9500 = 20.
-        _percentValue = (_distance - _DistanceMinMeter) * 100 / (_DistanceMaxMeter - _DistanceMinMeter)
+        _percentValue = (_distance - _DistanceMinMillimeter) * 100 / (_DistanceMaxMillimeter - _DistanceMinMillimeter)
         If _percentValue >= MIN_VALUE Then
             Me.C1Chart1.ChartGroups.Group0.ChartData.SeriesList(0).Y(1) = _percentValue
         Else

@@ -333,9 +333,7 @@ Namespace GeneralUse
                                                 ByVal a_env As IKS.DTM.PrivateFunctions.IAppEnvironment) As String
             If a_args(0).IntValue <> 0 Then
                 Try
-                    Dim l_guiStr As String = CUtils.GetGUI_DateTime(a_args(1).Value)
-
-                    Return l_guiStr
+                    Return CUtils.GetGUI_DateTime(a_args(1).Value)
                 Catch ex As Exception
                     Dim l_time As New DateTime
                     ' AddYears(0) leaves the default DateTime, 1 January of year 1, so a failed
@@ -365,9 +363,7 @@ Namespace GeneralUse
                                                         ByVal a_env As IKS.DTM.PrivateFunctions.IAppEnvironment) As String
             If a_args(0).IntValue <> 0 Then
                 Try
-                    Dim l_guiStr As String = CUtils.GetGUI_TimeOfDay(a_args(1).Value)
-
-                    Return l_guiStr
+                    Return CUtils.GetGUI_TimeOfDay(a_args(1).Value)
                 Catch ex As Exception
                     Dim l_time As New DateTime
                     ' The fallback is midnight, 1 January 1984, formatted as a time of day.
@@ -395,8 +391,7 @@ Namespace GeneralUse
             If a_args(0).IntValue <> 0 Then
                 ' into user friendly time
                 Try
-                    Dim l_guiStr As String = CUtils.GetGUI_TimeDifference(a_args(1).Value)
-                    Return l_guiStr
+                    Return CUtils.GetGUI_TimeDifference(a_args(1).Value)
                 Catch ex As Exception
                     ' This uses the same '#' separated shape as the unit text from
                     ' GetFFTimeDifferenceUnit.
@@ -422,8 +417,7 @@ Namespace GeneralUse
             If a_args(0).IntValue <> 0 Then
                 ' into user friendly time
                 Try
-                    Dim l_guiStr As String = CUtils.GetGUI_TimeValue(a_args(1).Value)
-                    Return l_guiStr
+                    Return CUtils.GetGUI_TimeValue(a_args(1).Value)
                 Catch ex As Exception
                     Return "0"
                 End Try
@@ -446,8 +440,7 @@ Namespace GeneralUse
                         ByVal a_env As IKS.DTM.PrivateFunctions.IAppEnvironment) As String
             If a_args(0).IntValue <> 0 Then
                 Try
-                    Dim l_guiStr As String = CUtils.GetGUI_TimeStamp(a_args(1).Value)
-                    Return l_guiStr
+                    Return CUtils.GetGUI_TimeStamp(a_args(1).Value)
                 Catch ex As Exception
                     Dim l_time As New DateTime
                     ' The fallback is midnight, 1 January 1972, shown with the time-of-day format.
@@ -615,9 +608,6 @@ Namespace GeneralUse
             Dim l_upper As Single
             Dim l_lower As Single
 
-            'string and function output
-            Dim l_returntxt As String
-
             If a_args(0).DoubleValue > a_args(1).DoubleValue Then
                 l_upper = CUtils.AdjustDoubleToSingle(a_args(0).DoubleValue)
                 l_lower = CUtils.AdjustDoubleToSingle(a_args(1).DoubleValue)
@@ -642,12 +632,9 @@ Namespace GeneralUse
                 l_upper = Single.MaxValue
             End Try
 
-            'function call return value
-            l_returntxt = l_lower.ToString.Replace(",", ".") & ".." & l_upper.ToString.Replace(",", ".")
-
-            ' Commas were replaced with '.' above, so the range text uses a point as the decimal
-            ' sign in any culture.
-            Return l_returntxt
+            ' Commas are replaced with '.', so the range text uses a point as the decimal sign in any
+            ' culture.
+            Return l_lower.ToString.Replace(",", ".") & ".." & l_upper.ToString.Replace(",", ".")
         End Function
         '-----------------------------------------------------------------------------------------------
         Public Shared Function ParameterProtection( _

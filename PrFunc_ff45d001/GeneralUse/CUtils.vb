@@ -50,8 +50,7 @@ Friend Class CUtils
             a_Caption = translate.GetEntry(a_Caption.Remove(0, 1))
         End If
 
-        Dim s As DialogResult = a_env.ShowMessage(a_Message, a_Caption, a_Btns, a_Icon, a_defaultBtn)
-        Return s
+        Return a_env.ShowMessage(a_Message, a_Caption, a_Btns, a_Icon, a_defaultBtn)
     End Function
 
     ''' <summary>
@@ -64,15 +63,12 @@ Friend Class CUtils
         ElseIf a_Dbl < Single.MinValue Then
             a_Dbl = Single.MinValue
         End If
-        Dim ResSgl As Single = CType(a_Dbl, Single)
-        Return ResSgl
+        Return CType(a_Dbl, Single)
     End Function
 
     Public Shared Function ReturnTrue(ByVal a_args() As IFunctionArgument, _
                                       ByVal a_env As IAppEnvironment) As Boolean
-        Dim retval As Boolean
-        retval = True
-        Return retval
+        Return True
     End Function
 
     'Tranlates PROFILUX Event and Date data to the US kind of date string
@@ -329,10 +325,10 @@ Out:
         Dim ResDate As Date
         Dim AdvanceTS As TimeSpan
         Try
-            Dim Secs As Double
-            Secs = GetLongFromHex(a_TimeValue, True)
-            Secs /= CDbl(2 ^ 5)  'PROFILUX internal setting
-            AdvanceTS = TimeSpan.FromMilliseconds(Secs)
+            Dim Millisecs As Double
+            Millisecs = GetLongFromHex(a_TimeValue, True)
+            Millisecs /= 2 ^ 5  'PROFILUX internal setting
+            AdvanceTS = TimeSpan.FromMilliseconds(Millisecs)
             StartDate = StartDate.AddYears(1971)
             ResDate = StartDate.Add(AdvanceTS)
             GetGUI_TimeStamp = ResDate.ToString(GetFFTimeOfDayFormat)
@@ -358,8 +354,7 @@ Out:
             Return Nothing
         End If
 
-        Dim dt As CTurboDataTable = l_Dataset.getTable(a_TableName)
-        Return dt
+        Return l_Dataset.getTable(a_TableName)
 
     End Function
 
@@ -500,10 +495,10 @@ Out:
         ' Big-endian over eight characters: "00010000" gives "65536"; fewer than eight give "0".
         If a_StartPos < 0 Or a_StartPos > (a_HexStr.Length - 8) Then Return "0"
         Try
-            Return CType(((CLng(HexToByte(a_HexStr, a_StartPos)) * 16777216) + _
+            Return ((CLng(HexToByte(a_HexStr, a_StartPos)) * 16777216) + _
                       (HexToByte(a_HexStr, a_StartPos + 2) * 65536) + _
                       (HexToByte(a_HexStr, a_StartPos + 4) * 256) + _
-                      HexToByte(a_HexStr, a_StartPos + 6)), Long).ToString
+                      HexToByte(a_HexStr, a_StartPos + 6)).ToString
         Catch ex As Exception
             Return "0"
         End Try
@@ -522,11 +517,11 @@ Out:
     End Function
 
     ''' <summary>
-    ''' With a_MSB_Filst False the bytes are reversed first, so "0100" reads as 1. Long.Parse throws
+    ''' With a_MSB_First False the bytes are reversed first, so "0100" reads as 1. Long.Parse throws
     ''' on empty or non-hex input.
     ''' </summary>
-    Friend Shared Function GetLongFromHex(ByVal a_Hex As String, ByVal a_MSB_Filst As Boolean) As Long
-        If Not a_MSB_Filst Then a_Hex = RotateHexString(a_Hex)
+    Friend Shared Function GetLongFromHex(ByVal a_Hex As String, ByVal a_MSB_First As Boolean) As Long
+        If Not a_MSB_First Then a_Hex = RotateHexString(a_Hex)
         Const NumStyle As Globalization.NumberStyles = Globalization.NumberStyles.AllowLeadingWhite Or _
                                     Globalization.NumberStyles.AllowHexSpecifier Or Globalization.NumberStyles.AllowTrailingWhite
         Return Long.Parse(a_Hex, NumStyle)
@@ -534,10 +529,10 @@ Out:
 
     ''' <summary>
     ''' Formats as 16 two's-complement hex digits and keeps the last a_StrLen, so (300, 2) gives
-    ''' "2C" and (-1, 4) gives "FFFF"; longer lengths are zero-padded, up to 48. With a_MSB_Filst
+    ''' "2C" and (-1, 4) gives "FFFF"; longer lengths are zero-padded, up to 48. With a_MSB_First
     ''' False, (258, 4) gives "0201".
     ''' </summary>
-    Friend Shared Function GetHexFromLong(ByVal a_Long As Long, ByVal a_StrLen As Integer, ByVal a_MSB_Filst As Boolean) As String
+    Friend Shared Function GetHexFromLong(ByVal a_Long As Long, ByVal a_StrLen As Integer, ByVal a_MSB_First As Boolean) As String
         Dim Result As String = String.Format("{0:X16}", a_Long)
         If Result.Length >= a_StrLen Then
             Result = Result.Remove(0, Result.Length - a_StrLen)
@@ -545,7 +540,7 @@ Out:
             Dim LeadZeros As String = ("00000000000000000000000000000000").Substring(0, a_StrLen - Result.Length)
             Result = LeadZeros & Result
         End If
-        If Not a_MSB_Filst Then Result = RotateHexString(Result)
+        If Not a_MSB_First Then Result = RotateHexString(Result)
         Return Result
     End Function
 
