@@ -362,8 +362,8 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
         ' Rows 1 to TableSize show the table. Each value is formatted with the display format and
         ' parsed back, so the grid holds rounded values while m_ActualTable keeps full precision.
         ' NaN points appear as empty cells.
-        fgTable.Cols(1).Caption = m_LevelText + "    [" + m_ActualStateInfo(STATE_CONVERSION_TABLE).Prm(PRM_LEN_UNIT_IDX).ValueAsText + "]"
-        fgTable.Cols(2).Caption = m_VolumeText + "    [" + GetVolumeUnitText() + "]"
+        fgTable.Cols(LEVEL_COLUMN_IDX).Caption = m_LevelText + "    [" + m_ActualStateInfo(STATE_CONVERSION_TABLE).Prm(PRM_LEN_UNIT_IDX).ValueAsText + "]"
+        fgTable.Cols(VOLUME_COLUMN_IDX).Caption = m_VolumeText + "    [" + GetVolumeUnitText() + "]"
 
         Dim i As Integer
         For i = 0 To m_ActualTable.TableSize - 1
@@ -433,7 +433,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
         Dim D() As Double
 
         l_Common = m_ActualTable.TableSize
-        ReDim D(CType((l_Common - 1), Integer))
+        ReDim D(l_Common - 1)
 
         With C1Chart1.ChartGroups(0).ChartData.SeriesList(0)
             For l_Common = 0 To m_ActualTable.TableSize - 1
@@ -659,13 +659,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
 
     ' Text der Volumeneinheit für Tabellen- und Achsenbeschriftung
     Private Function GetVolumeUnitText() As String
-        Dim l_VolumeUnitText As String
-        l_VolumeUnitText = m_ActualStateInfo(STATE_CONVERSION_TABLE).Prm(PRM_VOL_UNIT_IDX).ValueAsText
-        Try
-
-        Catch ex As Exception
-        End Try
-        Return l_VolumeUnitText
+        Return m_ActualStateInfo(STATE_CONVERSION_TABLE).Prm(PRM_VOL_UNIT_IDX).ValueAsText
     End Function
 
 #End Region
@@ -1621,13 +1615,13 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                 Dim Ho As Double
                 ' Prm(1) is Hu and Prm(0) is Ho. The rounded text is written back, so the control
                 ' shows the value actually used.
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(1).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(1).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Text = ParamString
                 Hu = Convert.ToDouble(ParamString)
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(0).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(0).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Text = ParamString
                 Ho = Convert.ToDouble(ParamString)
 
                 Hu = GetNewUnitValue(Hu, Convert.ToInt16(m_ActualStateInfo(STATE_UNIT_SELECTION).Prm(PRM_LEN_UNIT_IDX).Value))
@@ -1755,14 +1749,14 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
 
                 ' The angle is rounded to two decimals and is not unit-converted. It enters the
                 ' flow as tan(alpha/2), with alpha in degrees.
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(2).Value, "%3.2lf")
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(2).Value, "%3.2lf")
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(2).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(2).Text = ParamString
                 alpha = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(0).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(0).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Text = ParamString
                 hc = Convert.ToDouble(ParamString)
 
                 hc = GetNewUnitValue(hc, Convert.ToInt16(m_ActualStateInfo(STATE_UNIT_SELECTION).Prm(PRM_LEN_UNIT_IDX).Value)) 'hc here in m
@@ -1813,24 +1807,24 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                 Dim ratio As Double
                 Dim Ke As Double
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(1).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(1).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Text = ParamString
                 Ae = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(4).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(4).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(4).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(4).Text = ParamString
                 ac = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(3).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(3).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(3).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(3).Text = ParamString
                 L = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(0).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(0).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Text = ParamString
                 hc = Convert.ToDouble(ParamString)
 
                 hc = GetNewUnitValue(hc, Convert.ToInt16(m_ActualStateInfo(STATE_UNIT_SELECTION).Prm(PRM_LEN_UNIT_IDX).Value))
@@ -1913,29 +1907,29 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                 Dim Ho As Double
                 Dim Vo As Double
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(1).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(1).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Text = ParamString
                 b = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(4).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(4).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(4).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(4).Text = ParamString
                 ac = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(3).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(3).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(3).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(3).Text = ParamString
                 hc = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(0).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(0).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Text = ParamString
                 Ho = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(5).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(5).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(5).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(5).Text = ParamString
                 Vo = Convert.ToDouble(ParamString)
 
                 Ho = GetNewUnitValue(Ho, Convert.ToInt16(m_ActualStateInfo(STATE_UNIT_SELECTION).Prm(PRM_LEN_UNIT_IDX).Value))
@@ -1968,7 +1962,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                             ' 1.1.
                             If X * b * Ar / bu < 0.93 Then
                                 Dim iter As Boolean = True
-                                Dim result As Double = 0.0
+                                Dim it As Double = 0.0
                                 While iter = True
                                     Dim z1 As Double
                                     Dim z2 As Double
@@ -1986,8 +1980,8 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                                         iter = True
                                         pl = pl + 0.000001
                                     End If
-                                    result += 1
-                                    If result > 100000.0 Then iter = False
+                                    it += 1
+                                    If it > 100000.0 Then iter = False
                                 End While
                             End If
                         Catch ex As Exception
@@ -2025,41 +2019,41 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                 Dim phi As Double
                 Dim Ke As Double
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(1).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(1).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Text = ParamString
                 b = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(4).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(4).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(4).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(4).Text = ParamString
                 bo = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(3).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(3).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(3).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(3).Text = ParamString
                 hc = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(0).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(0).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Text = ParamString
                 Ho = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(5).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(5).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(5).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(5).Text = ParamString
                 Vo = Convert.ToDouble(ParamString)
 
                 ' m_ and mo are rounded to three decimals and, unlike the lengths, are not
                 ' unit-converted.
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(6).Value, "%3.3lf")
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(6).Value, "%3.3lf")
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(6).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(6).Text = ParamString
                 m_ = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(7).Value, "%3.3lf")
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(7).Value, "%3.3lf")
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(7).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(7).Text = ParamString
                 mo = Convert.ToDouble(ParamString)
 
                 Ho = GetNewUnitValue(Ho, Convert.ToInt16(m_ActualStateInfo(STATE_UNIT_SELECTION).Prm(PRM_LEN_UNIT_IDX).Value))
@@ -2161,29 +2155,29 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                 Dim Vo As Double
                 Dim Kc As Double
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(1).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(1).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(1).Text = ParamString
                 b = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(4).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(4).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(4).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(4).Text = ParamString
                 D = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(3).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(3).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(3).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(3).Text = ParamString
                 hc = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(0).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(0).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(0).Text = ParamString
                 Ho = Convert.ToDouble(ParamString)
 
-                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(3).Prm(5).Value, m_DisplayLevelFormat)
+                ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(5).Value, m_DisplayLevelFormat)
                 CUtils.SetDecimalSeparator(ParamString)
-                m_ActualStateInfo(3).Prm(5).Text = ParamString
+                m_ActualStateInfo(STATE_FLOW_FUNCTION).Prm(5).Text = ParamString
                 Vo = Convert.ToDouble(ParamString)
 
                 Ho = GetNewUnitValue(Ho, Convert.ToInt16(m_ActualStateInfo(STATE_UNIT_SELECTION).Prm(PRM_LEN_UNIT_IDX).Value))
@@ -2316,44 +2310,44 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
         Dim ParamString As String
 
         ' Tank-page positions: 0 H, 1 W, 2 L, 3 ht, 4 m_a, 5 m_h, 6 m_b, 7 m_m.
-        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(2).Prm(0).Value, m_DisplayLevelFormat)
+        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(0).Value, m_DisplayLevelFormat)
         CUtils.SetDecimalSeparator(ParamString)
-        m_ActualStateInfo(2).Prm(0).Text = ParamString
+        m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(0).Text = ParamString
         H = Convert.ToDouble(ParamString)
 
-        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(2).Prm(1).Value, m_DisplayLevelFormat)
+        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(1).Value, m_DisplayLevelFormat)
         CUtils.SetDecimalSeparator(ParamString)
-        m_ActualStateInfo(2).Prm(1).Text = ParamString
+        m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(1).Text = ParamString
         W = Convert.ToDouble(ParamString)
 
-        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(2).Prm(2).Value, m_DisplayLevelFormat)
+        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(2).Value, m_DisplayLevelFormat)
         CUtils.SetDecimalSeparator(ParamString)
-        m_ActualStateInfo(2).Prm(2).Text = ParamString
+        m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(2).Text = ParamString
         L = Convert.ToDouble(ParamString)
 
-        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(2).Prm(3).Value, m_DisplayLevelFormat)
+        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(3).Value, m_DisplayLevelFormat)
         CUtils.SetDecimalSeparator(ParamString)
-        m_ActualStateInfo(2).Prm(3).Text = ParamString
+        m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(3).Text = ParamString
         ht = Convert.ToDouble(ParamString)
 
-        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(2).Prm(4).Value, m_DisplayLevelFormat)
+        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(4).Value, m_DisplayLevelFormat)
         CUtils.SetDecimalSeparator(ParamString)
-        m_ActualStateInfo(2).Prm(4).Text = ParamString
+        m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(4).Text = ParamString
         m_a = Convert.ToDouble(ParamString)
 
-        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(2).Prm(5).Value, m_DisplayLevelFormat)
+        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(5).Value, m_DisplayLevelFormat)
         CUtils.SetDecimalSeparator(ParamString)
-        m_ActualStateInfo(2).Prm(5).Text = ParamString
+        m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(5).Text = ParamString
         m_h = Convert.ToDouble(ParamString)
 
-        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(2).Prm(6).Value, m_DisplayLevelFormat)
+        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(6).Value, m_DisplayLevelFormat)
         CUtils.SetDecimalSeparator(ParamString)
-        m_ActualStateInfo(2).Prm(6).Text = ParamString
+        m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(6).Text = ParamString
         m_b = Convert.ToDouble(ParamString)
 
-        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(2).Prm(7).Value, m_DisplayLevelFormat)
+        ParamString = CUtils.GetFormattedValue(m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(7).Value, m_DisplayLevelFormat)
         CUtils.SetDecimalSeparator(ParamString)
-        m_ActualStateInfo(2).Prm(7).Text = ParamString
+        m_ActualStateInfo(STATE_VOLUME_FUNCTION).Prm(7).Text = ParamString
         m_m = Convert.ToDouble(ParamString)
 
 
@@ -2714,18 +2708,18 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
         ' format. The table grows by one only when the edited row is the first row after it and
         ' both of its cells are filled. At exactly two points the direction is recomputed.
         Dim Col As Integer = e.Col
-        Dim fortmatString As String = Nothing
+        Dim formatString As String = Nothing
         ' Eingabe der Tabellenwerte in die Tabelle
         If Not IsNothing(fgTable(Row, Col)) Then
             If Col = LEVEL_COLUMN_IDX Then ' 1.Col 
                 m_ActualTable.X(Row - 1) = CType(fgTable(Row, Col), Double)    ' X-Achse
-                fortmatString = CUtils.GetFormattedValue(CStr(m_ActualTable.X(Row - 1)), m_DisplayLevelFormat)
+                formatString = CUtils.GetFormattedValue(CStr(m_ActualTable.X(Row - 1)), m_DisplayLevelFormat)
             ElseIf Col = VOLUME_COLUMN_IDX Then
                 m_ActualTable.Y(Row - 1) = CType(fgTable(Row, Col), Double)    ' Y-Achse
-                fortmatString = CUtils.GetFormattedValue(CStr(m_ActualTable.Y(Row - 1)), m_DisplayVolumeFormat)
+                formatString = CUtils.GetFormattedValue(CStr(m_ActualTable.Y(Row - 1)), m_DisplayVolumeFormat)
             End If
-            CUtils.SetDecimalSeparator(fortmatString)
-            fgTable(Row, Col) = CType(fortmatString, Double)
+            CUtils.SetDecimalSeparator(formatString)
+            fgTable(Row, Col) = CType(formatString, Double)
         End If
         If e.Row = m_ActualTable.TableSize + 1 Then
             If Not IsNothing(fgTable(e.Row, LEVEL_COLUMN_IDX)) And Not IsNothing(fgTable(e.Row, VOLUME_COLUMN_IDX)) Then
@@ -2756,11 +2750,11 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
 
         For i = 1 To m_ActualTable.TableSize
             If IsNothing(fgTable(i, LEVEL_COLUMN_IDX)) Then
-                flag = 1
+                flag = LEVEL_COLUMN_IDX
                 Exit For
             End If
             If IsNothing(fgTable(i, VOLUME_COLUMN_IDX)) Then
-                flag = 2
+                flag = VOLUME_COLUMN_IDX
                 Exit For
             End If
         Next
@@ -3087,7 +3081,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
         Dim de_ As Double
         Dim ds_ As Double
         Dim integRadius As Double
-        Dim integArea As Double
+        Dim sliceHeight As Double
         Dim ofix As Double
 
         Dim isteps As Integer = endCapIntegrationSteps
@@ -3123,12 +3117,12 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
 
                     integRadius = Math.Sqrt(H * depth) * R_
                     rnew = disp + ax
-                    integArea = y - g_sa * rnew
+                    sliceHeight = y - g_sa * rnew
 
                     ' At 90 degrees g_ca is about 6e-17, so this division pushes the height far
                     ' beyond plus or minus the radius. Each slice then counts as either full or
                     ' empty.
-                    integral += circleAreaMinusSegment(integRadius, integArea / g_ca)
+                    integral += circleAreaMinusSegment(integRadius, sliceHeight / g_ca)
                 Next
 
             Case CONICMODE
@@ -3149,9 +3143,9 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                         integRadius = depth * R_
                     End If
                     rnew = disp + ax
-                    integArea = y - g_sa * rnew
+                    sliceHeight = y - g_sa * rnew
 
-                    integral += circleAreaMinusSegment(integRadius, integArea / g_ca)
+                    integral += circleAreaMinusSegment(integRadius, sliceHeight / g_ca)
                 Next
 
             Case SPHEREMODE
@@ -3171,8 +3165,8 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
                     depth = disp + ofix
                     integRadius = Math.Sqrt(r2 - depth * depth)
                     rnew = disp + ax
-                    integArea = y - g_sa * rnew
-                    integral += circleAreaMinusSegment(integRadius, integArea / g_ca)
+                    sliceHeight = y - g_sa * rnew
+                    integral += circleAreaMinusSegment(integRadius, sliceHeight / g_ca)
                 Next
         End Select
 
@@ -3186,7 +3180,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
         ' A standing cylinder (90 degrees) uses the exact pi·R²·(y - ax) with y clamped to the
         ' cylinder. A lying cylinder (0 degrees) needs only one slice, because its cross-section
         ' does not change along the axis. Other angles use 100 slices.
-        Dim multiply_result As Double
+        Dim sliceHeight As Double
         Dim result As Double = 0
         Dim integ As Double = 1.0
 
@@ -3236,8 +3230,8 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
             Dim i As Integer
             For i = 0 To isteps - 1
                 rnew = de_ + (i * ds_)
-                multiply_result = y - g_sa * (rnew + ax)
-                result += circleAreaMinusSegment(g_R, multiply_result / g_ca)
+                sliceHeight = y - g_sa * (rnew + ax)
+                result += circleAreaMinusSegment(g_R, sliceHeight / g_ca)
             Next
             result *= ds_ * integ
 
@@ -3278,15 +3272,11 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
     Private Function performFullIntegral(ByVal y As Double, ByVal leftEndCapMode As Integer, ByVal rightEndCapMode As Integer) As Double
         ' The parameters leftEndCapMode and rightEndCapMode hide the fields of the same name, so
         ' the ends are integrated with the modes the caller passes.
-        Dim tank_ath As Double
-        Dim result As Double
-        tank_ath = y
         ' Subtracting leftTankHeight moves the level from the tank bottom to the tank centre,
         ' which is where the integrals place their origin. Example: a standing cylinder with H = 2
         ' and no ends has leftTankHeight = 1, so a level of 0.5 becomes y = -0.5 and
         ' cylinderIntegral returns pi·R²·0.5.
-        result = performIntegral(LEFTELLIPSE Or CYLINDER Or RIGHTELLIPSE, tank_ath - leftTankHeight, leftEndCapMode, rightEndCapMode)
-        Return result
+        Return performIntegral(LEFTELLIPSE Or CYLINDER Or RIGHTELLIPSE, y - leftTankHeight, leftEndCapMode, rightEndCapMode)
     End Function
 
     ' Halbe Tankhöhe in Abhängigkeit von Lage und Bodenform
@@ -3358,11 +3348,7 @@ Friend Class CMethodConversionSetup : Inherits CJaldetoAuxGUIMethod
 
     '  Calculation of the volume for a given level.
     Private Function tankVolumeForHeight(ByVal y As Double) As Double
-        Dim result As Double
-
-        result = performFullIntegral(y, leftEndCapMode, rightEndCapMode)
-
-        Return result
+        Return performFullIntegral(y, leftEndCapMode, rightEndCapMode)
     End Function
 
     Private Function volumeForHeightCore(ByVal y As Double) As Double
