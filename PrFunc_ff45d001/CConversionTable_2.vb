@@ -101,13 +101,13 @@ Friend Class CConversionTable_2
 
         ' Slot 0 is bound to argument 0 (length unit) and slot 1 to argument 4 (volume unit); both
         ' stay hidden and disabled.
-        Call AddParameter(0, 0, LibTypesPublic.eParameterType.ComboBox)
-        Call AddParameter(1, 4, LibTypesPublic.eParameterType.ComboBox)
+        Call AddParameter(PRM_LEN_UNIT_IDX, eConversionTableHeader.LengthUnit, LibTypesPublic.eParameterType.ComboBox)
+        Call AddParameter(PRM_VOL_UNIT_IDX, eConversionTableHeader.VolumeUnit, LibTypesPublic.eParameterType.ComboBox)
         Call CreateTable(m_InitialTable, a_args, a_env)
         Call CreateTable(m_ActualTable, a_args, a_env)
         ' The earlier SetLanguage runs before AddParameter, so it stops with a swallowed exception
-        ' at m_Prms(1).Value and leaves the column captions and buttons unset. This call, made
-        ' after the parameters exist, sets them.
+        ' at m_Prms(PRM_VOL_UNIT_IDX).Value and leaves the column captions and buttons unset. This
+        ' call, made after the parameters exist, sets them.
         Call SetLanguage(a_env.Language)
         Call UpdateGUI()
 
@@ -156,7 +156,7 @@ Friend Class CConversionTable_2
                 m_LevelText = .GetEntry("ConversionTable_Level")
                 m_VolumeText = .GetEntry("ConversionTable_Volume")
                 '
-                Dim s As String = m_Prms(1).Value
+                Dim s As String = m_Prms(PRM_VOL_UNIT_IDX).Value
                 ' For the listed values of the volume-unit argument, the second column is titled
                 ' as level, mass or flow; any other value keeps the volume title.
                 Select Case s
@@ -180,8 +180,8 @@ Friend Class CConversionTable_2
                 End Select
 
                 fgTable.Cols(0).Caption = .GetEntry("ConversionTable_Num")
-                fgTable.Cols(1).Caption = m_LevelText & "    [" & m_Prms(0).ValueAsText & "]"
-                fgTable.Cols(2).Caption = m_VolumeText & "    [" & m_Prms(1).ValueAsText & "]"
+                fgTable.Cols(LEVEL_COLUMN_IDX).Caption = m_LevelText & "    [" & m_Prms(PRM_LEN_UNIT_IDX).ValueAsText & "]"
+                fgTable.Cols(VOLUME_COLUMN_IDX).Caption = m_VolumeText & "    [" & m_Prms(PRM_VOL_UNIT_IDX).ValueAsText & "]"
                 '
                 btnInsert.Text = .GetEntry("btn_Insert")
                 btnDelete.Text = .GetEntry("btn_Delete")
@@ -314,16 +314,15 @@ Friend Class CConversionTable_2
             prm.UpdateParameter(FunctionArguments, AppEnvironment, True)
         Next
 
-        ' Arguments 3 and 7 are DisplayLengthFormat and DisplayVolumeFormat.
-        m_DisplayLevelFormat = FunctionArguments(3).Value
-        m_DisplayVolumeFormat = FunctionArguments(7).Value
+        m_DisplayLevelFormat = FunctionArguments(eConversionTableHeader.DisplayLengthFormat).Value
+        m_DisplayVolumeFormat = FunctionArguments(eConversionTableHeader.DisplayVolumeFormat).Value
         Call UpdateFlexGrid()
         Call UpdateChart()
 
     End Sub
 
     Private Function GetVolumeUnitText() As String
-        Dim unit As String = m_Prms(1).ValueAsText
+        Dim unit As String = m_Prms(PRM_VOL_UNIT_IDX).ValueAsText
         Try
         Catch ex As Exception
         End Try
@@ -332,8 +331,8 @@ Friend Class CConversionTable_2
 
     Private Sub UpdateFlexGrid()
 
-        fgTable.Cols(1).Caption = m_LevelText & "    [" & m_Prms(0).ValueAsText & "]"
-        fgTable.Cols(2).Caption = m_VolumeText & "    [" & GetVolumeUnitText() & "]"
+        fgTable.Cols(LEVEL_COLUMN_IDX).Caption = m_LevelText & "    [" & m_Prms(PRM_LEN_UNIT_IDX).ValueAsText & "]"
+        fgTable.Cols(VOLUME_COLUMN_IDX).Caption = m_VolumeText & "    [" & GetVolumeUnitText() & "]"
 
         Dim row As Integer
         Dim s As String
@@ -345,19 +344,19 @@ Friend Class CConversionTable_2
 
             fgTable.Item(row + 1, 0) = row + 1
             If Double.IsNaN(m_ActualTable.X(row)) Then
-                fgTable.Item(row + 1, 1) = Nothing
+                fgTable.Item(row + 1, LEVEL_COLUMN_IDX) = Nothing
             Else
                 s = Functions.CUtils.GetFormattedValue(CStr(m_ActualTable.X(row)), m_DisplayLevelFormat)
                 Functions.CUtils.SetDecimalSeparator(s)
-                fgTable.Item(row + 1, 1) = CDbl(s)
+                fgTable.Item(row + 1, LEVEL_COLUMN_IDX) = CDbl(s)
             End If
 
             If Double.IsNaN(m_ActualTable.Y(row)) Then
-                fgTable.Item(row + 1, 2) = Nothing
+                fgTable.Item(row + 1, VOLUME_COLUMN_IDX) = Nothing
             Else
                 s = Functions.CUtils.GetFormattedValue(CStr(m_ActualTable.Y(row)), m_DisplayVolumeFormat)
                 Functions.CUtils.SetDecimalSeparator(s)
-                fgTable.Item(row + 1, 2) = CDbl(s)
+                fgTable.Item(row + 1, VOLUME_COLUMN_IDX) = CDbl(s)
             End If
         Next
 
@@ -365,8 +364,8 @@ Friend Class CConversionTable_2
         ' table is where a new point is typed.
         For row = m_ActualTable.TableSize + 1 To fgTable.Rows.Count - 1
             fgTable.Item(row, 0) = row
-            fgTable.Item(row, 1) = Nothing
-            fgTable.Item(row, 2) = Nothing
+            fgTable.Item(row, LEVEL_COLUMN_IDX) = Nothing
+            fgTable.Item(row, VOLUME_COLUMN_IDX) = Nothing
         Next
 
     End Sub
@@ -383,7 +382,7 @@ Friend Class CConversionTable_2
                     .Visible = False
                     Exit Sub
                 End If
-                .ChartArea.AxisX.Text = m_LevelText & "    [" & m_Prms(0).ValueAsText & "]"
+                .ChartArea.AxisX.Text = m_LevelText & "    [" & m_Prms(PRM_LEN_UNIT_IDX).ValueAsText & "]"
                 .ChartArea.AxisY.Text = m_VolumeText & "    [" & GetVolumeUnitText() & "]"
                 UploadTableToChart()
                 .Visible = True
@@ -405,8 +404,8 @@ Friend Class CConversionTable_2
         Dim i As Integer
         For i = 0 To datasize - 1
             ' Reads from the grid, not from m_ActualTable; empty cells become NaN.
-            If Not IsNothing(fgTable.Item(i + 1, 1)) Then
-                dataArray(i) = CDbl(fgTable.Item(i + 1, 1))
+            If Not IsNothing(fgTable.Item(i + 1, LEVEL_COLUMN_IDX)) Then
+                dataArray(i) = CDbl(fgTable.Item(i + 1, LEVEL_COLUMN_IDX))
             Else
                 dataArray(i) = Double.NaN
             End If
@@ -414,8 +413,8 @@ Friend Class CConversionTable_2
         series.X.CopyDataIn(dataArray)
 
         For i = 0 To datasize - 1
-            If Not IsNothing(fgTable.Item(i + 1, 2)) Then
-                dataArray(i) = CDbl(fgTable.Item(i + 1, 2))
+            If Not IsNothing(fgTable.Item(i + 1, VOLUME_COLUMN_IDX)) Then
+                dataArray(i) = CDbl(fgTable.Item(i + 1, VOLUME_COLUMN_IDX))
             Else
                 dataArray(i) = Double.NaN
             End If
@@ -430,7 +429,7 @@ Friend Class CConversionTable_2
     ''' </summary>
     Private Sub UpdateUnits(ByVal a_unit As eConversionTableHeader)
 
-        Dim argIdx, puArgIdx, precision As Integer
+        Dim argIdx, puArgIdx, previousUnit As Integer
         Dim NewTable() As Double
         Dim OldTable() As Double
         Dim headerArgIdx As Integer
@@ -441,9 +440,9 @@ Friend Class CConversionTable_2
 
         Try
             If a_unit = eConversionTableHeader.LengthUnit Then
-                headerArgIdx = 1
-                argIdx = 0
-                puArgIdx = 2
+                headerArgIdx = eConversionTableHeader.LengthUnitTable
+                argIdx = eConversionTableHeader.LengthUnit
+                puArgIdx = eConversionTableHeader.PreviousLengthUnit
                 tableArgIdx = TABLE_HEADER_SIZE
                 ' NewTable and OldTable refer to the same arrays as the two tables, not copies, so
                 ' writing NewTable(i) and OldTable(i) changes m_ActualTable and m_InitialTable
@@ -451,16 +450,15 @@ Friend Class CConversionTable_2
                 NewTable = m_ActualTable.X
                 OldTable = m_InitialTable.X
             Else
-                headerArgIdx = 5
-                argIdx = 4
-                puArgIdx = 6
-                ' 42 is TABLE_HEADER_SIZE + MAX_TABLE_SIZE, the first Y slot. Indices 1, 0 and 2
-                ' (or 5, 4 and 6) follow eConversionTableHeader.
+                headerArgIdx = eConversionTableHeader.VolumeUnitTable
+                argIdx = eConversionTableHeader.VolumeUnit
+                puArgIdx = eConversionTableHeader.PreviousVolumeUnit
+                ' 42 is TABLE_HEADER_SIZE + MAX_TABLE_SIZE, the first Y slot.
                 tableArgIdx = 42
                 NewTable = m_ActualTable.Y
                 OldTable = m_InitialTable.Y
             End If
-            precision = FunctionArguments(puArgIdx).IntValue
+            previousUnit = FunctionArguments(puArgIdx).IntValue
 
             'Convert the actual table
             If m_ActualTable.TableSize > 0 Then
@@ -492,7 +490,7 @@ Friend Class CConversionTable_2
                 args(2) = FunctionArguments(puArgIdx)
                 ' Resets the third argument to the value read before the first pass, so both
                 ' passes start from the same value even if the first pass changed it.
-                args(2).IntValue = precision
+                args(2).IntValue = previousUnit
                 For i = 0 To m_InitialTable.TableSize - 1
                     FuncArg = FunctionArguments(tableArgIdx + i)
                     FuncArg.DoubleValue = OldTable(i)
@@ -602,12 +600,12 @@ Friend Class CConversionTable_2
         If rowIdx < 1 Or rowIdx > m_ActualTable.TableSize Then Exit Sub
         InsertRowToTable(m_ActualTable, rowIdx - 1)
         Call UpdateGUI()
-        fgTable.Select(rowIdx, 1)
+        fgTable.Select(rowIdx, LEVEL_COLUMN_IDX)
         ' Marks the new blank row, so fgTable_AfterRowColChange keeps the user there until both
         ' cells are filled.
         m_InsertedRow.ActiveState = True
         m_InsertedRow.Row = rowIdx
-        m_InsertedRow.ActiveColumn = 1
+        m_InsertedRow.ActiveColumn = LEVEL_COLUMN_IDX
 
     End Sub
 
@@ -727,7 +725,7 @@ Friend Class CConversionTable_2
                     If MaxLen > 0 Then
                         sr = New System.IO.StreamReader(ImportFile)
                         Dim line As String
-                        Dim separator() As String
+                        Dim fields() As String
                         ' The first line is read and dropped as a header; at most 30 data lines
                         ' follow.
                         line = sr.ReadLine
@@ -737,32 +735,32 @@ Friend Class CConversionTable_2
 
                             Rows = Rows + 1
 
-                            separator = line.Split(";"c)
+                            fields = line.Split(";"c)
                             ' Both '.' and ',' become the culture's decimal separator, so a file
                             ' may use either as its decimal mark. A value such as 1,000.5 ends up
                             ' with two separators and does not parse.
-                            separator(0) = separator(0).Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
-                            separator(0) = separator(0).Replace(",", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
-                            separator(1) = separator(1).Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
-                            separator(1) = separator(1).Replace(",", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
+                            fields(0) = fields(0).Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
+                            fields(0) = fields(0).Replace(",", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
+                            fields(1) = fields(1).Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
+                            fields(1) = fields(1).Replace(",", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
 
                             With Me.fgTable
                                 Dim RowIndex As Integer
                                 RowIndex = Rows
-                                If Not IsNothing(separator(0)) Then
+                                If Not IsNothing(fields(0)) Then
                                     ' File line n overwrites table point n - 1 from the top.
                                     ' TableSize only grows (see below), so points past the
                                     ' imported lines are kept.
-                                    m_ActualTable.X(RowIndex - 1) = CDbl(separator(0))
+                                    m_ActualTable.X(RowIndex - 1) = CDbl(fields(0))
                                     strFormattedValue = Functions.CUtils.GetFormattedValue(CStr(m_ActualTable.X(RowIndex - 1)), m_DisplayLevelFormat)
                                     Functions.CUtils.SetDecimalSeparator(strFormattedValue)
-                                    .Item(RowIndex, 1) = CDbl(strFormattedValue)
+                                    .Item(RowIndex, LEVEL_COLUMN_IDX) = CDbl(strFormattedValue)
                                 End If
-                                If Not IsNothing(separator(1)) Then
-                                    m_ActualTable.Y(RowIndex - 1) = CDbl(separator(1))
+                                If Not IsNothing(fields(1)) Then
+                                    m_ActualTable.Y(RowIndex - 1) = CDbl(fields(1))
                                     strFormattedValue = Functions.CUtils.GetFormattedValue(CStr(m_ActualTable.Y(RowIndex - 1)), m_DisplayVolumeFormat)
                                     Functions.CUtils.SetDecimalSeparator(strFormattedValue)
-                                    .Item(RowIndex, 2) = CDbl(strFormattedValue)
+                                    .Item(RowIndex, VOLUME_COLUMN_IDX) = CDbl(strFormattedValue)
                                 End If
 
                                 ' Neither column may decrease or go negative. The first line that
@@ -770,23 +768,23 @@ Friend Class CConversionTable_2
                                 ' the lines before it; its values are already in m_ActualTable but
                                 ' lie outside TableSize.
                                 If (Rows > 1 AndAlso m_ActualTable.Y(RowIndex - 1) < m_ActualTable.Y(RowIndex - 2)) Or (m_ActualTable.Y(RowIndex - 1) < 0) Then
-                                    .Item(Rows, 2) = Nothing
-                                    .Item(Rows, 1) = Nothing
+                                    .Item(Rows, VOLUME_COLUMN_IDX) = Nothing
+                                    .Item(Rows, LEVEL_COLUMN_IDX) = Nothing
                                     Exit Sub
                                 ElseIf (Rows > 1 AndAlso m_ActualTable.X(RowIndex - 1) < m_ActualTable.X(RowIndex - 2)) Or (m_ActualTable.X(RowIndex - 1) < 0) Then
-                                    .Item(Rows, 1) = Nothing
-                                    .Item(Rows, 2) = Nothing
+                                    .Item(Rows, LEVEL_COLUMN_IDX) = Nothing
+                                    .Item(Rows, VOLUME_COLUMN_IDX) = Nothing
                                     Exit Sub
                                 End If
 
                                 ' Same growth rule as fgTable_AfterEdit: a line extends the table
                                 ' only when it is the next row and both cells are filled.
-                                If Rows = m_ActualTable.TableSize + 1 AndAlso (Not IsNothing(.Item(Rows, 1)) And Not IsNothing(.Item(Rows, 2))) Then
+                                If Rows = m_ActualTable.TableSize + 1 AndAlso (Not IsNothing(.Item(Rows, LEVEL_COLUMN_IDX)) And Not IsNothing(.Item(Rows, VOLUME_COLUMN_IDX))) Then
                                     m_ActualTable.TableSize = Rows
                                 End If
 
                                 If m_ActualTable.TableSize = 2 Then
-                                    If CDbl(fgTable.Item(1, 2)) < CDbl(fgTable.Item(2, 2)) Then
+                                    If CDbl(fgTable.Item(1, VOLUME_COLUMN_IDX)) < CDbl(fgTable.Item(2, VOLUME_COLUMN_IDX)) Then
                                         m_ActualTable.IncreasingType = True
                                     Else
                                         m_ActualTable.IncreasingType = False
@@ -799,10 +797,8 @@ Friend Class CConversionTable_2
                             End With
 
                         End While
-                        sr.Close()
                     End If
                 End If
-                Fr.Close()
             End If
         Catch ex As Exception
             AppEnvironment.ShowMessage(Translator.GetEntry("ExpImp_ImportError"), Translator.GetEntry("Ctrl_ExportImport"), MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
@@ -824,7 +820,7 @@ Friend Class CConversionTable_2
             Dim vl As Single = Single.Parse(fgTable.Editor.Text)
             ' Negative volumes are rejected here; the level column gets its lower bound of 0
             ' below.
-            If vl < 0 And e.Col = 2 Then
+            If vl < 0 And e.Col = VOLUME_COLUMN_IDX Then
                 m_Message = Translator.GetEntry("ConversionTable_ValueLessZero")
                 AppEnvironment.ShowMessage(m_Message, "Conversion Table", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                 fgTable.Editor.Text = CType(fgTable.Item(e.Row, e.Col), String)
@@ -917,12 +913,12 @@ Friend Class CConversionTable_2
         Dim Col As Integer = e.Col
         Dim RowVal As String = Nothing
         If Not IsNothing(fgTable.Item(Row, Col)) Then
-            If Col = 1 Then
+            If Col = LEVEL_COLUMN_IDX Then
                 ' The typed value goes into m_ActualTable as entered; the cell is then rewritten
                 ' with the value parsed from its display-formatted text.
                 m_ActualTable.X(Row - 1) = CType(fgTable.Item(Row, Col), Double)
                 RowVal = Functions.CUtils.GetFormattedValue(CStr(m_ActualTable.X(Row - 1)), m_DisplayLevelFormat)
-            ElseIf Col = 2 Then
+            ElseIf Col = VOLUME_COLUMN_IDX Then
                 m_ActualTable.Y(Row - 1) = CType(fgTable.Item(Row, Col), Double)
                 RowVal = Functions.CUtils.GetFormattedValue(CStr(m_ActualTable.Y(Row - 1)), m_DisplayVolumeFormat)
             End If
@@ -931,13 +927,13 @@ Friend Class CConversionTable_2
         End If
         ' Filling both cells of the row right after the table is the only way a point is appended
         ' by hand.
-        If e.Row = m_ActualTable.TableSize + 1 AndAlso (Not IsNothing(fgTable.Item(e.Row, 1)) And Not IsNothing(fgTable.Item(e.Row, 2))) Then
+        If e.Row = m_ActualTable.TableSize + 1 AndAlso (Not IsNothing(fgTable.Item(e.Row, LEVEL_COLUMN_IDX)) And Not IsNothing(fgTable.Item(e.Row, VOLUME_COLUMN_IDX))) Then
             m_ActualTable.TableSize = e.Row
         End If
         ' IncreasingType is re-evaluated from the first two grid volumes whenever the table has
         ' exactly 2 points.
         If m_ActualTable.TableSize = 2 Then
-            If CDbl(fgTable.Item(1, 2)) < CDbl(fgTable.Item(2, 2)) Then
+            If CDbl(fgTable.Item(1, VOLUME_COLUMN_IDX)) < CDbl(fgTable.Item(2, VOLUME_COLUMN_IDX)) Then
                 m_ActualTable.IncreasingType = True
             Else
                 m_ActualTable.IncreasingType = False
@@ -955,11 +951,11 @@ Friend Class CConversionTable_2
         ' ErrorType doubles as the grid column of the first empty cell (1 level, 2 volume), and
         ' the level cell is checked first.
         For ErrorRow = 1 To m_ActualTable.TableSize
-            If IsNothing(fgTable.Item(ErrorRow, 1)) Then
-                ErrorType = 1
+            If IsNothing(fgTable.Item(ErrorRow, LEVEL_COLUMN_IDX)) Then
+                ErrorType = LEVEL_COLUMN_IDX
                 Exit For
-            ElseIf IsNothing(fgTable.Item(ErrorRow, 2)) Then
-                ErrorType = 2
+            ElseIf IsNothing(fgTable.Item(ErrorRow, VOLUME_COLUMN_IDX)) Then
+                ErrorType = VOLUME_COLUMN_IDX
                 Exit For
             End If
         Next
@@ -993,9 +989,9 @@ Friend Class CConversionTable_2
         If m_InsertedRow.ActiveState = True Then
             If Not m_InsertedRow.Row = fgTable.Row Then
                 ':: ig.insertédett sora nem töltötte még ki a felhasználó és máshová kattint.
-                If IsNothing(fgTable.Item(m_InsertedRow.Row, 1)) Or IsNothing(fgTable.Item(m_InsertedRow.Row, 2)) Then
+                If IsNothing(fgTable.Item(m_InsertedRow.Row, LEVEL_COLUMN_IDX)) Or IsNothing(fgTable.Item(m_InsertedRow.Row, VOLUME_COLUMN_IDX)) Then
                     AppEnvironment.ShowMessage(Translator.GetEntry("ConversionTable_PleaseFillCells"), "Conversion Table", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
-                    fgTable.Select(m_InsertedRow.Row, 1)
+                    fgTable.Select(m_InsertedRow.Row, LEVEL_COLUMN_IDX)
                 Else
                     ':: Ha más sorra kattintott, akkor kikapcsoljuk az aktív kijelölés sort.
                     m_InsertedRow.ActiveState = False

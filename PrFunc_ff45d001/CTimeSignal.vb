@@ -310,8 +310,7 @@ Public Class CTimeSignal
 
             Me.C1Chart1.ChartGroups.Group0.ChartData.SeriesList(0).Label = "Corrected Spectrum"
 
-            Dim l_tit As C1.Win.C1Chart.Title = Me.C1Chart1.Header
-            l_tit.Text = Convert.ToString(m_TrendContainer.GetTimeStamp(m_TrendContainer.Count - 1))
+            Me.C1Chart1.Header.Text = Convert.ToString(m_TrendContainer.GetTimeStamp(m_TrendContainer.Count - 1))
 
             Dim l_Amplitude As Integer
 
@@ -390,7 +389,7 @@ Public Class CTimeSignal
 
                 If m_TrendContainer.Count > 0 Then
 
-                    Dim l_CantControl As Boolean
+                    Dim l_IsConverted As Boolean
 
                     Dim x As Single
                     Dim y As Single
@@ -515,8 +514,8 @@ Public Class CTimeSignal
 
 
                     'Peak Index
-                    l_CantControl = Me.C1Chart1.ChartGroups.Group0.DataCoordToCoord(m_PeakIndex, 0, x, y)
-                    If l_CantControl Then
+                    l_IsConverted = Me.C1Chart1.ChartGroups.Group0.DataCoordToCoord(m_PeakIndex, 0, x, y)
+                    If l_IsConverted Then
                         l_Lab = Me.C1Chart1.ChartLabels.LabelsCollection.AddNewLabel
                         l_Lab.Text = " "
                         l_Lab.Style.BackColor = Color.Blue
@@ -535,8 +534,8 @@ Public Class CTimeSignal
 
                     'Corrected Peak Index
 
-                    l_CantControl = Me.C1Chart1.ChartGroups.Group0.DataCoordToCoord(m_CorrectedPeakIndex, 0, x, y)
-                    If l_CantControl Then
+                    l_IsConverted = Me.C1Chart1.ChartGroups.Group0.DataCoordToCoord(m_CorrectedPeakIndex, 0, x, y)
+                    If l_IsConverted Then
                         l_Lab = Me.C1Chart1.ChartLabels.LabelsCollection.AddNewLabel
                         l_Lab.Text = " "
                         l_Lab.Style.BackColor = Color.Orange
@@ -731,7 +730,7 @@ Public Class CTimeSignal
                     Dim l_Distance As Double = 0.0R
 
                     Dim l_IsInMittelwertBereich As Boolean = False
-                    Dim l_Speedinair As Double = 0.031557100842105265
+                    Dim l_WavelengthInAir As Double = 0.031557100842105265
                     Dim l_antRadLa As Double
                     Dim l_dk As Double
                     Dim l_DistancePipeCorrFac As Double
@@ -748,7 +747,7 @@ Public Class CTimeSignal
                             l_antRadLa = Math.Sqrt(2.2) - 1
                             l_ZeroRefLevelDistance += l_antRadLa * Convert.ToDouble(l_Configuration.AntennaExtension)
                         Else
-                            l_antRadLa = (l_Speedinair / 0.0374)
+                            l_antRadLa = (l_WavelengthInAir / 0.0374)
                             If (l_antRadLa < 1) Then
 
                                 ' Gives 1 / sqrt(1 - r²). With the constants above, r is about
@@ -762,7 +761,7 @@ Public Class CTimeSignal
                         End If
                     End If
                     If (Convert.ToDouble(l_Configuration.DistancePiece) > 0) Then
-                        l_antRadLa = (l_Speedinair / 0.0374)
+                        l_antRadLa = (l_WavelengthInAir / 0.0374)
                         If (l_antRadLa < 1) Then
                             l_antRadLa = 1 / Math.Sqrt(1 - (l_antRadLa * l_antRadLa))
 
@@ -774,7 +773,7 @@ Public Class CTimeSignal
                         ' The pipe ratio shrinks as the diameter grows. For example, a 50 mm pipe
                         ' gives 31.56 / 85 ≈ 0.371, so the correction factor is scaled by sqrt(1 -
                         ' 0.138) ≈ 0.929. At a ratio of 1 or more the factor is left unchanged.
-                        l_DistancePipeCorrFac = (l_Speedinair * 1000 / (1.7 * l_dk))
+                        l_DistancePipeCorrFac = (l_WavelengthInAir * 1000 / (1.7 * l_dk))
                         If (l_DistancePipeCorrFac < 1) Then
                             l_DistancePipeCorrFac = Math.Sqrt(1 - l_DistancePipeCorrFac * l_DistancePipeCorrFac)
                             l_LevelCorrectionFactor = l_LevelCorrectionFactor * l_DistancePipeCorrFac
