@@ -93,8 +93,7 @@ namespace ff45d001_1_00
 
         if (_fileVersion != null)
         {
-          string dtmVersion = String.Format("{0}.{1}.{2}.{3}", _fileVersion.Major, _fileVersion.Minor, _fileVersion.Build, _fileVersion.Revision);
-          _version += dtmVersion;
+          _version += String.Format("{0}.{1}.{2}.{3}", _fileVersion.Major, _fileVersion.Minor, _fileVersion.Build, _fileVersion.Revision);
         }
         else
           _version += "not yet accessible";

@@ -12,9 +12,9 @@ using System.Windows.Forms;
 
 namespace C1.Win.C1FlexGrid
 {
-    public enum AllowDraggingEnum { None, Columns, Rows, Both }
+    public enum AllowDraggingEnum { None }
 
-    public partial class RowColEventArgs : EventArgs
+    public class RowColEventArgs : EventArgs
     {
         public RowColEventArgs(int row, int col) { Row = row; Col = col; }
         public int Row { get; private set; }
@@ -23,25 +23,24 @@ namespace C1.Win.C1FlexGrid
     }
     public delegate void RowColEventHandler(object sender, RowColEventArgs e);
 
-    public partial class ValidateEditEventArgs : RowColEventArgs
+    public class ValidateEditEventArgs : RowColEventArgs
     {
         public ValidateEditEventArgs(int row, int col) : base(row, col) { }
     }
     public delegate void ValidateEditEventHandler(object sender, ValidateEditEventArgs e);
 
-    public partial class RangeEventArgs : EventArgs { }
+    public class RangeEventArgs : EventArgs { }
     public delegate void RangeEventHandler(object sender, RangeEventArgs e);
 
     /// <summary>The display style of a column (writes through to the grid's cells).</summary>
-    public partial class CellStyle
+    public class CellStyle
     {
         private readonly DataGridViewCellStyle m_Style;
         internal CellStyle(DataGridViewCellStyle style) { m_Style = style; }
         public Color BackColor { get { return m_Style.BackColor; } set { m_Style.BackColor = value; } }
-        public Color ForeColor { get { return m_Style.ForeColor; } set { m_Style.ForeColor = value; } }
     }
 
-    public partial class Column
+    public class Column
     {
         internal readonly DataGridViewColumn View;
         internal Column(DataGridViewColumn view) { View = view; AllowEditing = true; }
@@ -58,18 +57,16 @@ namespace C1.Win.C1FlexGrid
         public CellStyle StyleDisplay { get { return new CellStyle(View.DefaultCellStyle); } }
     }
 
-    public partial class ColumnCollection
+    public class ColumnCollection
     {
-        private readonly C1FlexGrid m_Grid;
         internal readonly List<Column> Items = new List<Column>();
-        internal ColumnCollection(C1FlexGrid grid) { m_Grid = grid; }
         public Column this[int index] { get { return Items[index]; } }
-        public int Count { get { return Items.Count; } set { m_Grid.SetColumnCount(value); } }
+        public int Count { get { return Items.Count; } }
         /// <summary>Leading columns that cannot be edited or selected into.</summary>
         public int Fixed { get; set; }
     }
 
-    public partial class RowCollection
+    public class RowCollection
     {
         private readonly C1FlexGrid m_Grid;
         private int m_DefaultSize = 17;
@@ -85,7 +82,7 @@ namespace C1.Win.C1FlexGrid
         }
     }
 
-    public partial class C1FlexGrid : UserControl, ISupportInitialize
+    public class C1FlexGrid : UserControl, ISupportInitialize
     {
         internal readonly GridView View;
         private int m_Row = -1, m_Col = -1;
@@ -103,7 +100,7 @@ namespace C1.Win.C1FlexGrid
                 SelectionMode = DataGridViewSelectionMode.CellSelect, BackgroundColor = SystemColors.AppWorkspace,
                 ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
             };
-            Cols = new ColumnCollection(this);
+            Cols = new ColumnCollection();
             Rows = new RowCollection(this);
             Controls.Add(View);
             View.CurrentCellChanged += (s, e) => { if (!m_Selecting) CursorMoved(); };

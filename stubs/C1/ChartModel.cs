@@ -17,7 +17,7 @@ namespace C1.Win.C1Chart
     public enum Chart2DTypeEnum { XYPlot, Bar }
 
     /// <summary>Base of the model parts: a change redraws the chart that owns the part.</summary>
-    public abstract partial class ChartPart
+    public abstract class ChartPart
     {
         internal C1Chart Owner;
         internal void Changed() { Owner?.ModelChanged(); }
@@ -29,7 +29,7 @@ namespace C1.Win.C1Chart
         }
     }
 
-    public partial class ChartDataArray : ChartPart
+    public class ChartDataArray : ChartPart
     {
         internal readonly List<double> Values = new List<double>();
 
@@ -39,7 +39,6 @@ namespace C1.Win.C1Chart
             set { Values[index] = ToDouble(value); Changed(); }
         }
         public int Length { get { return Values.Count; } }
-        public int Count { get { return Values.Count; } }
 
         public int Add(object value) { Values.Add(ToDouble(value)); Changed(); return Values.Count - 1; }
         public void Clear() { if (Values.Count == 0) return; Values.Clear(); Changed(); }
@@ -75,7 +74,7 @@ namespace C1.Win.C1Chart
         }
     }
 
-    public partial class LineStyle : ChartPart
+    public class LineStyle : ChartPart
     {
         private Color m_Color = Color.Black;
         private int m_Thickness = 1;
@@ -83,7 +82,7 @@ namespace C1.Win.C1Chart
         public int Thickness { get { return m_Thickness; } set { Set(ref m_Thickness, value); } }
     }
 
-    public partial class SymbolStyle : ChartPart
+    public class SymbolStyle : ChartPart
     {
         private SymbolShapeEnum m_Shape = SymbolShapeEnum.Dot;
         private Color m_Color = Color.Black, m_OutlineColor = Color.Black;
@@ -94,14 +93,14 @@ namespace C1.Win.C1Chart
         public int Size { get { return m_Size; } set { Set(ref m_Size, value); } }
     }
 
-    public partial class FillStyle : ChartPart
+    public class FillStyle : ChartPart
     {
         private Color m_Color1 = Color.Empty;
         /// <summary>Fill of bars; empty means the series' line colour.</summary>
         public Color Color1 { get { return m_Color1; } set { Set(ref m_Color1, value); } }
     }
 
-    public partial class ChartDataSeries : ChartPart
+    public class ChartDataSeries : ChartPart
     {
         private string m_Label = "";
         public ChartDataSeries(C1Chart owner)
@@ -123,7 +122,7 @@ namespace C1.Win.C1Chart
         internal int PointCount { get { return Math.Min(X.Length, Y.Length); } }
     }
 
-    public partial class ChartDataSeriesCollection : ChartPart
+    public class ChartDataSeriesCollection : ChartPart
     {
         private static readonly Color[] s_Palette = { Color.DarkBlue, Color.DarkRed, Color.DarkGreen, Color.DarkOrange, Color.Purple };
         internal readonly List<ChartDataSeries> Items = new List<ChartDataSeries>();
@@ -142,13 +141,13 @@ namespace C1.Win.C1Chart
         public void Clear() { Items.Clear(); Changed(); }
     }
 
-    public partial class ChartData : ChartPart
+    public class ChartData : ChartPart
     {
         public ChartData(C1Chart owner) { Owner = owner; SeriesList = new ChartDataSeriesCollection { Owner = owner }; }
         public ChartDataSeriesCollection SeriesList { get; private set; }
     }
 
-    public partial class ChartGroup : ChartPart
+    public class ChartGroup : ChartPart
     {
         private Chart2DTypeEnum m_ChartType = Chart2DTypeEnum.XYPlot;
         private bool m_Stacked, m_ShowOutline = true;
@@ -198,7 +197,7 @@ namespace C1.Win.C1Chart
         }
     }
 
-    public partial class ChartGroupsCollection : ChartPart
+    public class ChartGroupsCollection : ChartPart
     {
         internal readonly ChartGroup[] Items;
         public ChartGroupsCollection(C1Chart owner)
@@ -211,7 +210,7 @@ namespace C1.Win.C1Chart
         public ChartGroup Group1 { get { return Items[1]; } }
     }
 
-    public partial class AxisScrollBar : ChartPart
+    public class AxisScrollBar : ChartPart
     {
         private readonly Axis m_Axis;
         private double m_Min, m_Max;
@@ -245,13 +244,13 @@ namespace C1.Win.C1Chart
         }
     }
 
-    public partial class AxisGrid : ChartPart
+    public class AxisGrid : ChartPart
     {
         private bool m_Visible;
         public bool Visible { get { return m_Visible; } set { Set(ref m_Visible, value); } }
     }
 
-    public partial class Axis : ChartPart
+    public class Axis : ChartPart
     {
         private string m_Text = "";
         private double m_Min, m_Max = 1, m_Origin, m_UnitMajor, m_UnitMinor;
@@ -292,7 +291,7 @@ namespace C1.Win.C1Chart
         internal double SetMinor { get { return m_UnitMinor; } }
     }
 
-    public partial class Border : ChartPart
+    public class Border : ChartPart
     {
         private BorderStyleEnum m_BorderStyle = BorderStyleEnum.None;
         private Color m_Color = SystemColors.ControlDark;
@@ -302,7 +301,7 @@ namespace C1.Win.C1Chart
         public int Thickness { get { return m_Thickness; } set { Set(ref m_Thickness, value); } }
     }
 
-    public partial class Style : ChartPart
+    public class Style : ChartPart
     {
         private Color m_BackColor = Color.Transparent, m_ForeColor = Color.Empty;
         private Font m_Font;
@@ -315,7 +314,7 @@ namespace C1.Win.C1Chart
         public Border Border { get; private set; }
     }
 
-    public partial class Margins : ChartPart
+    public class Margins : ChartPart
     {
         private int m_Left, m_Top, m_Right, m_Bottom;
         public int Left { get { return m_Left; } set { Set(ref m_Left, value); } }
@@ -324,7 +323,7 @@ namespace C1.Win.C1Chart
         public int Bottom { get { return m_Bottom; } set { Set(ref m_Bottom, value); } }
     }
 
-    public partial class AlarmZone : ChartPart
+    public class AlarmZone : ChartPart
     {
         private Color m_BackColor = Color.Transparent, m_ForeColor = Color.Black;
         private double m_Lower, m_Upper, m_Near, m_Far;
@@ -345,7 +344,7 @@ namespace C1.Win.C1Chart
         public bool Visible { get { return m_Visible; } set { Set(ref m_Visible, value); } }
     }
 
-    public partial class AlarmZonesCollection : ChartPart
+    public class AlarmZonesCollection : ChartPart
     {
         internal readonly List<AlarmZone> Items = new List<AlarmZone>();
         public AlarmZone this[int index] { get { return Items[index]; } }
@@ -361,13 +360,13 @@ namespace C1.Win.C1Chart
         public void Clear() { if (Items.Count == 0) return; Items.Clear(); Changed(); }
     }
 
-    public partial class PlotArea : ChartPart
+    public class PlotArea : ChartPart
     {
         internal PlotArea(C1Chart owner) { Owner = owner; AlarmZones = new AlarmZonesCollection { Owner = owner }; }
         public AlarmZonesCollection AlarmZones { get; private set; }
     }
 
-    public partial class Area : ChartPart
+    public class Area : ChartPart
     {
         private bool m_Inverted;
         internal Size ShownSize;
@@ -393,7 +392,7 @@ namespace C1.Win.C1Chart
         public Size Size { get { Owner.EnsureLayout(); return ShownSize; } }
     }
 
-    public partial class Title : ChartPart
+    public class Title : ChartPart
     {
         private string m_Text = "";
         private bool m_Visible;
@@ -406,7 +405,7 @@ namespace C1.Win.C1Chart
         public Size Size { get { Owner.EnsureLayout(); return Bounds.Size; } }
     }
 
-    public partial class AttachMethodData : ChartPart
+    public class AttachMethodData : ChartPart
     {
         private int m_GroupIndex, m_SeriesIndex, m_PointIndex;
         private double m_X, m_Y;
@@ -417,7 +416,7 @@ namespace C1.Win.C1Chart
         public double Y { get { return m_Y; } set { Set(ref m_Y, value); } }
     }
 
-    public partial class Label : ChartPart
+    public class Label : ChartPart
     {
         private string m_Text = "";
         private AttachMethodEnum m_AttachMethod;
@@ -446,7 +445,7 @@ namespace C1.Win.C1Chart
         public LabelCompassEnum Compass { get { return m_Compass; } set { Set(ref m_Compass, value); } }
     }
 
-    public partial class LabelsCollection : ChartPart
+    public class LabelsCollection : ChartPart
     {
         internal readonly List<Label> Items = new List<Label>();
         public Label this[int index] { get { return Items[index]; } }
@@ -461,14 +460,14 @@ namespace C1.Win.C1Chart
         public void Clear() { if (Items.Count == 0) return; Items.Clear(); Changed(); }
     }
 
-    public partial class ChartLabels : ChartPart
+    public class ChartLabels : ChartPart
     {
         internal ChartLabels(C1Chart owner) { Owner = owner; LabelsCollection = new LabelsCollection { Owner = owner }; }
         public LabelsCollection LabelsCollection { get; private set; }
     }
 
     /// <summary>Tooltips of chart elements (see C1Chart.ShowTooltip).</summary>
-    public partial class ChartToolTip
+    public class ChartToolTip
     {
         public bool Enabled { get; set; }
         public int InitialDelay { get; set; } = 500;
@@ -476,7 +475,7 @@ namespace C1.Win.C1Chart
     }
 
     /// <summary>Mouse interaction: each *Data string is "axes;modifier key;mouse button", e.g. "AxesAll;Control;Right".</summary>
-    public partial class Interaction
+    public class Interaction
     {
         public bool Enabled { get; set; }
         public string RotateData { get; set; } = "AxesAll;None;None";
@@ -485,7 +484,7 @@ namespace C1.Win.C1Chart
         public string ZoomData { get; set; } = "AxesAll;None;Right";
     }
 
-    public partial class ShowTooltipEventArgs : EventArgs
+    public class ShowTooltipEventArgs : EventArgs
     {
         public ShowTooltipEventArgs(int seriesIndex, int pointIndex, string text)
         { SeriesIndex = seriesIndex; PointIndex = pointIndex; TooltipText = text; }
@@ -496,7 +495,7 @@ namespace C1.Win.C1Chart
     public delegate void ShowTooltipEventHandler(object sender, ShowTooltipEventArgs e);
 
     /// <summary>The axis limits a pan or zoom by the user is about to set; Cancel keeps the old ones.</summary>
-    public partial class TransformEventArgs : EventArgs
+    public class TransformEventArgs : EventArgs
     {
         public TransformEventArgs(double minX, double maxX, double minY, double maxY)
         { MinX = minX; MaxX = maxX; MinY = minY; MaxY = maxY; }

@@ -6,7 +6,7 @@ using System.Linq;
 
 namespace IksDtmPrivateFunctions
 {
-    public partial class CRawConv
+    public class CRawConv
     {
         /// <summary>Decodes the two hex chars at a_charOffset; False (a_value unchanged) when they are missing or not hex.</summary>
         public bool FromHex(ref byte a_value, string a_src, int a_charOffset)

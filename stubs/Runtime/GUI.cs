@@ -12,7 +12,7 @@ using JALDETO.GUI.Controls;
 namespace JALDETO.GUI
 {
     /// <summary>Base of the private screens: holds the arguments and environment the runtime hands in.</summary>
-    public partial class CJaldetoAuxPrivateGUI : UserControl, IExternGUIControl
+    public class CJaldetoAuxPrivateGUI : UserControl, IExternGUIControl
     {
         public CJaldetoAuxPrivateGUI() { }
 
@@ -94,7 +94,7 @@ namespace JALDETO.GUI
     }
 
     /// <summary>Base of the screens that talk to the device: forwards communication errors, writes arguments to the device.</summary>
-    public partial class CJaldetoAuxPrivateGUIComm : CJaldetoAuxPrivateGUI
+    public class CJaldetoAuxPrivateGUIComm : CJaldetoAuxPrivateGUI
     {
         private ICommunication m_Comm;
         private readonly HashSet<string> m_PendingWrites = new HashSet<string>();
@@ -177,7 +177,7 @@ namespace JALDETO.GUI
     /// (Next: State+1, or 0 after the last step; Back: State-1, not below 0; Cancel: 0) and then calls StateChanged with
     /// the button (Tag "Back"/"Next"/"Cancel") and that state; the wizard may set State to put the bar elsewhere.
     /// </summary>
-    public partial class CJaldetoAuxGUIMethod : CJaldetoAuxPrivateGUIComm
+    public class CJaldetoAuxGUIMethod : CJaldetoAuxPrivateGUIComm
     {
         private readonly Label m_Header = new Label();
         private string m_Caption = "";

@@ -10,7 +10,7 @@ namespace JALDETO.GUI
     public enum eStyleGuide { Button, PushButtonSmall }
 
     /// <summary>The style guide's colours.</summary>
-    public static partial class CJaldetoStyleGuideColors
+    public static class CJaldetoStyleGuideColors
     {
         /// <summary>Bands and separators of the navigation (caption band, step bar).</summary>
         public static readonly Color COLOR_JALDETO_NAVIGATION = Color.FromArgb(203, 225, 241);
@@ -24,7 +24,7 @@ namespace JALDETO.GUI
 namespace JALDETO.GUI.Controls
 {
     /// <summary>A push button drawn after the style guide.</summary>
-    public partial class CJaldetoButton : Button
+    public class CJaldetoButton : Button
     {
         private eStyleGuide m_StyleGuide;
         private bool m_ParentBackColorWhite;
@@ -83,10 +83,10 @@ namespace JALDETO.GUI.Controls
     /// Cancel 0. Setting State moves the marks and sets the buttons back to: Back and Cancel enabled past the start page,
     /// Next enabled.
     /// </summary>
-    public partial class CJaldetoProgressBar : UserControl
+    public class CJaldetoProgressBar : UserControl
     {
         private const int MARK = 22;
-        private const int MARK_GAP = 36;
+        private const int MARK_SPACING = 36;
         private int m_Steps = 1;
         private int m_State;
 
@@ -177,8 +177,8 @@ namespace JALDETO.GUI.Controls
             {
                 for (var i = 1; i <= m_Steps; i++)
                 {
-                    var x = 16 + (i - 1) * MARK_GAP;
-                    if (i > 1) g.DrawLine(pen, x - MARK_GAP + MARK, y + MARK / 2, x, y + MARK / 2);
+                    var x = 16 + (i - 1) * MARK_SPACING;
+                    if (i > 1) g.DrawLine(pen, x - MARK_SPACING + MARK, y + MARK / 2, x, y + MARK / 2);
                     var r = new Rectangle(x, y, MARK, MARK);
                     var done = i <= m_State;
                     g.FillEllipse(done ? fill : Brushes.White, r);
