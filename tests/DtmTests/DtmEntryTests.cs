@@ -23,10 +23,10 @@ namespace DtmTests
         public void AboutShowsTheVersionOnlyOnceInitialised()
         {
             var dtm = new CDtmMain();
-            var before = UiThread.CatchMessageBox(dtm.AboutDialog);
+            var before = ModalBox.CatchMessageBox(dtm.AboutDialog);
             Assert.Equal(Tuple.Create("IKS DTM Version: ", "About IKS DTM"), before);
             dtm.InitNew();
-            var after = UiThread.CatchMessageBox(dtm.AboutDialog);
+            var after = ModalBox.CatchMessageBox(dtm.AboutDialog);
             Assert.Equal(Tuple.Create("IKS DTM Version: 1.0.0.0", "About IKS DTM"), after);
         }
 

@@ -5,7 +5,7 @@ using System.Windows.Forms;
 namespace DtmTests
 {
     /// <summary>Runs an action that shows a modal box and returns the text and caption of the box it showed.</summary>
-    public static class UiThread
+    public static class ModalBox
     {
         public static Tuple<string, string> CatchMessageBox(Action a_show)
         {
