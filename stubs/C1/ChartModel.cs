@@ -86,11 +86,9 @@ namespace C1.Win.C1Chart
     {
         private SymbolShapeEnum m_Shape = SymbolShapeEnum.Dot;
         private Color m_Color = Color.Black, m_OutlineColor = Color.Black;
-        private int m_Size = 5;
         public SymbolShapeEnum Shape { get { return m_Shape; } set { Set(ref m_Shape, value); } }
         public Color Color { get { return m_Color; } set { Set(ref m_Color, value); } }
         public Color OutlineColor { get { return m_OutlineColor; } set { Set(ref m_OutlineColor, value); } }
-        public int Size { get { return m_Size; } set { Set(ref m_Size, value); } }
     }
 
     public class FillStyle : ChartPart
@@ -154,7 +152,6 @@ namespace C1.Win.C1Chart
         internal readonly int Index;
 
         public ChartGroup(C1Chart owner, int index) { Owner = owner; Index = index; ChartData = new ChartData(owner); }
-        public string Name { get; set; }
         public ChartData ChartData { get; private set; }
         public Chart2DTypeEnum ChartType { get { return m_ChartType; } set { Set(ref m_ChartType, value); } }
         public bool Stacked { get { return m_Stacked; } set { Set(ref m_Stacked, value); } }
@@ -203,7 +200,7 @@ namespace C1.Win.C1Chart
         public ChartGroupsCollection(C1Chart owner)
         {
             Owner = owner;
-            Items = new[] { new ChartGroup(owner, 0) { Name = "Group1" }, new ChartGroup(owner, 1) { Name = "Group2" } };
+            Items = new[] { new ChartGroup(owner, 0), new ChartGroup(owner, 1) };
         }
         public ChartGroup this[int index] { get { return Items[index]; } }
         public ChartGroup Group0 { get { return Items[0]; } }
@@ -295,10 +292,8 @@ namespace C1.Win.C1Chart
     {
         private BorderStyleEnum m_BorderStyle = BorderStyleEnum.None;
         private Color m_Color = SystemColors.ControlDark;
-        private int m_Thickness = 1;
         public BorderStyleEnum BorderStyle { get { return m_BorderStyle; } set { Set(ref m_BorderStyle, value); } }
         public Color Color { get { return m_Color; } set { Set(ref m_Color, value); } }
-        public int Thickness { get { return m_Thickness; } set { Set(ref m_Thickness, value); } }
     }
 
     public class Style : ChartPart
@@ -397,10 +392,9 @@ namespace C1.Win.C1Chart
         private string m_Text = "";
         private bool m_Visible;
         internal Rectangle Bounds;
-        internal Title(C1Chart owner) { Owner = owner; Style = new Style(owner); }
+        internal Title(C1Chart owner) { Owner = owner; }
         public string Text { get { return m_Text; } set { Set(ref m_Text, value ?? ""); } }
         public bool Visible { get { return m_Visible; } set { Set(ref m_Visible, value); } }
-        public Style Style { get; private set; }
         public Point Location { get { Owner.EnsureLayout(); return Bounds.Location; } }
         public Size Size { get { Owner.EnsureLayout(); return Bounds.Size; } }
     }
@@ -430,7 +424,6 @@ namespace C1.Win.C1Chart
             Style = new Style(owner);
             AttachMethodData = new AttachMethodData { Owner = owner };
         }
-        public string Name { get; set; }
         public string Text { get { return m_Text; } set { Set(ref m_Text, value ?? ""); } }
         public string TooltipText { get; set; }
         public Style Style { get; private set; }
@@ -452,7 +445,7 @@ namespace C1.Win.C1Chart
         public int Count { get { return Items.Count; } }
         public Label AddNewLabel()
         {
-            var l = new Label(Owner) { Name = "Label" + Items.Count };
+            var l = new Label(Owner);
             Items.Add(l);
             Changed();
             return l;
