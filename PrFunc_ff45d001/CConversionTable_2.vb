@@ -568,22 +568,21 @@ Friend Class CConversionTable_2
     Private Sub Chart_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles C1Chart1.MouseDown
 
         If e.Button = MouseButtons.Left Then
-            Dim i, j, k As Integer
-            Dim b As Boolean
+            Dim distance, seriesIdx, pointIdx As Integer
+            Dim found As Boolean
             Dim cg As C1.Win.C1Chart.ChartGroup
 
-            j = -1
-            k = -1
-            i = -1
+            seriesIdx = -1
+            pointIdx = -1
+            distance = -1
 
             cg = C1Chart1.ChartGroups(0)
-            ' k receives the point index and i the distance in pixels, so only a left click within
-            ' 10 pixels of a point selects that point's grid row.
-            b = cg.CoordToDataIndex(e.X, e.Y, C1.Win.C1Chart.CoordinateFocusEnum.PlotArea, j, k, i)
+            ' Only a left click within 10 pixels of a point selects that point's grid row.
+            found = cg.CoordToDataIndex(e.X, e.Y, C1.Win.C1Chart.CoordinateFocusEnum.PlotArea, seriesIdx, pointIdx, distance)
 
-            If b AndAlso i < 10 Then
+            If found AndAlso distance < 10 Then
                 With fgTable
-                    .Select(k + .Rows.Fixed, 0)
+                    .Select(pointIdx + .Rows.Fixed, 0)
                     .Focus()
                 End With
             End If

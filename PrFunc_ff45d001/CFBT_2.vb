@@ -422,10 +422,10 @@ Friend Class CFBT_2
                         End If
                     Next
                     If m_ParameterCounter > 0 Then
-                        Dim WriteCounter As Integer
+                        Dim NextIndex As Integer
                         ' Same derivation as the read: DataEndParam - remaining + 1.
-                        WriteCounter = m_JobCtrl.DataEndParam - m_ParameterCounter + 1
-                        WriteParameter(WriteCounter, m_FunArgs(WriteCounter).Value)
+                        NextIndex = m_JobCtrl.DataEndParam - m_ParameterCounter + 1
+                        WriteParameter(NextIndex, m_FunArgs(NextIndex).Value)
                     Else
                         m_JobCtrl.State = eStates.EmptySpectrumStartUpdateWrite
                         ' Completion of this write ends the job with Success.
